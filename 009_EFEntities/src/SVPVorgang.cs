@@ -1,0 +1,7 @@
+using System.ComponentModel.DataAnnotations;
+using System.ComponentModel.DataAnnotations.Schema;
+using InventoryBibliothek;
+
+namespace EFEntities
+{
+}

@@ -1,6 +1,5 @@
 using System;
 using InventoryBibliothek;
-using InventoryControl;
 using System.Windows;
 using System.Windows.Controls;
 

@@ -53,6 +53,13 @@ namespace Entities
             _date = date;
         }
 
+        /// <summary>
+        /// A message without a kind is shown as Info.
+        /// </summary>
+        public InfoMsg(string text) : this(text, enumErrorIcons.Info)
+        {
+        }
+
         public InfoMsg(string text, enumErrorIcons u_fehlerArt)
         {
             FehlerArt = u_fehlerArt;

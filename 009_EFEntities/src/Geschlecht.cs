@@ -9,5 +9,6 @@ namespace EFEntities
     weiblich = 1,
     divers = 2,
     unbekannt = 3,
+    X = unbekannt,
     }
 }

@@ -10,5 +10,14 @@ namespace EFEntities
         ausgeliehen=2,
         imLager=3,
         nichtDefiniert=4,
+        Ausgemustert = 5,
+        CONTAINER = 6,
+
+        // the same whereabouts in the spellings of other code parts
+        Verkauft = verkauft, sold = verkauft,
+        Verschwunden = verschwunden, Lost = verschwunden, VERSCHOLLEN = verschwunden,
+        Ausgeliehen = ausgeliehen, lent = ausgeliehen, Verliehen = ausgeliehen, Leihname = ausgeliehen, VonSchuelerEntliehen = ausgeliehen,
+        imBestand = imLager, inStock = imLager, AmLager = imLager, Verfuegbar = imLager, Eingang = imLager, AUF_SCHULE = imLager,
+        KeinScanMhr = nichtDefiniert,
     }
 }

@@ -5,7 +5,7 @@ using System;
 using System.Threading;
 using System.Security.Cryptography;
 
-namespace EFDBConnection.GetData
+namespace EFEntities
 {
     public class LizenzVerifier2
     {

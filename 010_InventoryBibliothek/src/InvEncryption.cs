@@ -1,0 +1,35 @@
+using System;
+using System.Security.Cryptography;
+using System.Text;
+
+namespace InventoryBibliothek
+{
+    /// <summary>
+    /// Protects stored passwords with DPAPI for the current user, the same way as the VB
+    /// library's helper.secEncryptString, so either side reads what the other wrote.
+    /// </summary>
+    public static class InvEncryption
+    {
+        private static readonly byte[] entropy = Encoding.Unicode.GetBytes("ENTROPY_PLACEHOLDER");
+
+        public static string secEncryptString(string input)
+        {
+            return Convert.ToBase64String(ProtectedData.Protect(Encoding.Unicode.GetBytes(input), entropy, DataProtectionScope.CurrentUser));
+        }
+
+        /// <summary>
+        /// Any failure (not Base64, another user, plain text) gives the empty string.
+        /// </summary>
+        public static string secDecryptString(string encryptedData)
+        {
+            try
+            {
+                return Encoding.Unicode.GetString(ProtectedData.Unprotect(Convert.FromBase64String(encryptedData), entropy, DataProtectionScope.CurrentUser));
+            }
+            catch (Exception)
+            {
+                return "";
+            }
+        }
+    }
+}

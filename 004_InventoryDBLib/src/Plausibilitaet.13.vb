@@ -411,15 +411,6 @@ Partial Public Class Plausibilitaet
 
     End Sub
 
-    ''' <summary>
-    ''' Nothing becomes an empty string. Single quotes are doubled, e.g. it's becomes it''s; no
-    ''' other character is changed.
-    ''' </summary>
-    Private Shared Function EscapeSqlLiteral(ByVal value As String) As String
-        If value Is Nothing Then Return String.Empty
-        Return value.Replace("'", "''")
-    End Function
-
     Private Shared Function ToSqlInteger(ByVal value As String) As String
         ' Surrounding blanks and a leading sign are accepted, and the output is canonical,
         ' e.g. "  0042 " gives "42". Non-digits throw FormatException, values outside the Long

@@ -8,17 +8,6 @@ Imports InventoryDBLib.helper
 
 Partial Public Class Plausibilitaet
 
-    ''' <summary>
-    ''' EM, _ExecQuery and m_HostAnwendung must be set before any method is called. The second
-    ''' argument of the query calls selects the connection; index 1 is used only for ASV and Schild
-    ''' here.
-    ''' </summary>
-    Public Property EM As ErrorManager
-
-    Public Property _ExecQuery As IExecQuery
-
-    Public Property m_HostAnwendung As HostProgramm
-
 #Region " Import Daten SVP"
 
 

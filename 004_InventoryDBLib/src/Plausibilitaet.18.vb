@@ -83,9 +83,9 @@ Partial Public Class Plausibilitaet
             ' the ID first.
             sql = "CREATE TABLE BU_SCH_ID_MAP(ID_INV varchar(10)  NOT NULL PRIMARY KEY," & _
                                              "ID_ASV varchar(40)NULL )"
-            DT = _ExecQuery.ExecQuery(sql, 0)
+            _ExecQuery.ExecQuery(sql, 0)
             sql = "CREATE SEQUENCE BU_SCH_ID_MAP_seq INCREMENT BY 1 MINVALUE 0 NO MAXVALUE START WITH 1; "
-            DT = _ExecQuery.ExecQuery(sql, 0)
+            _ExecQuery.ExecQuery(sql, 0)
 
             sql = " drop table BU_LEH_ID_MAP;  "
             _ExecQuery.ExecQuerySilent(sql, 0)
@@ -93,9 +93,9 @@ Partial Public Class Plausibilitaet
             _ExecQuery.ExecQuerySilent(sql, 0)
             sql = "CREATE TABLE BU_LEH_ID_MAP(ID_INV varchar(10)  NOT NULL PRIMARY KEY," & _
                                              "ID_ASV varchar(40)NULL )"
-            DT = _ExecQuery.ExecQuery(sql, 0)
+            _ExecQuery.ExecQuery(sql, 0)
             sql = "CREATE SEQUENCE BU_LEH_ID_MAP_seq INCREMENT BY 1 MINVALUE 0 NO MAXVALUE START WITH 1; "
-            DT = _ExecQuery.ExecQuery(sql, 0)
+            _ExecQuery.ExecQuery(sql, 0)
         End If
     End Sub
 
@@ -420,7 +420,7 @@ Partial Public Class Plausibilitaet
                                              "InventurJN varchar(1) NULL," &
                                              "Bemerkungen varchar(255) NULL," &
                                              "BeschDat varchar(255) NULL)"
-            DT = _ExecQuery.ExecQuery(sql, 0)
+            _ExecQuery.ExecQuery(sql, 0)
 
             ' Must be created after BU_BESTA, which it references. Deleting a title cascades to
             ' all of its copies.
@@ -440,19 +440,19 @@ Partial Public Class Plausibilitaet
                                              "RueckDatum varchar(255)  NULL," &
                                              "Bemerkungen varchar(255)  NULL," &
                                              "BeschDat varchar(255) NULL)"
-            DT = _ExecQuery.ExecQuery(sql, 0)
+            _ExecQuery.ExecQuery(sql, 0)
 
             sql = "CREATE TABLE BU_PAKET(ID varchar(10)  NOT NULL PRIMARY KEY," &
                                              "Paket_Bez varchar(255) NULL," &
                                              "Schulart varchar(255)  NULL," &
                                              "Fach varchar(255)  NULL," &
                                              "Jahrgang varchar(255)  NULL)"
-            DT = _ExecQuery.ExecQuery(sql, 0)
+            _ExecQuery.ExecQuery(sql, 0)
 
             sql = "CREATE TABLE BU_PAKET_BESTA(ID numeric(10,0) identity PRIMARY KEY," &
                                              "PAKET_ID varchar(10)  NULL," &
                                              "BESTA_ID varchar(10)  NULL)"
-            DT = _ExecQuery.ExecQuery(sql, 0)
+            _ExecQuery.ExecQuery(sql, 0)
 
             sql = "CREATE TABLE BU_LOG(BU_LOG_ID numeric(10,0) identity PRIMARY KEY," &
                                              "BLO_BU_INDI_ID varchar(10)NOT NULL," &
@@ -465,7 +465,7 @@ Partial Public Class Plausibilitaet
                                              "BLO_DATUM varchar(255)  NULL, " &
                                              "BLO_TIME varchar(255) NULL)"
 
-            DT = _ExecQuery.ExecQuery(sql, 0)
+            _ExecQuery.ExecQuery(sql, 0)
 
             Me.CreateDBTablesest_lizenzen()
 

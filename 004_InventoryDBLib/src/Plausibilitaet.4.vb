@@ -513,13 +513,6 @@ Partial Public Class Plausibilitaet
 
 #End Region
 
-    Private Shared Function EscapeSqlLiteral(value As String) As String
-        ' Nothing is returned unchanged. When concatenated into a query it yields an empty literal
-        ' ''.
-        If value Is Nothing Then Return value
-        Return value.Replace("'", "''")
-    End Function
-
     Private Shared Function SqlNumericLiteral(value As String) As String
         If value Is Nothing Then Return "null"
         Dim trimmed As String = value.Trim()

@@ -11,6 +11,9 @@ Public Module helper
 		Synchronisation
 		BasisImport
 		MigrationSVP
+		importASV
+		importASVSax
+		Synchronize = Synchronisation
 	End Enum
 
 	Public Const hlpMinPraktikantenId As Double = 900000000
@@ -61,6 +64,16 @@ Public Module helper
 		AdresseFehler = 64
 		sending = 128
 		Abgeschlossen = 256
+		nix = 0
+		AutoVORG = 8
+		Mahnung1 = Mahnstufe1
+		Mahnung2 = Mahnstufe2
+		MahnungNot = 16
+		VerlustAnzeige = 512
+		ClosedAndInvStatusNotify = 1024
+		Closed_RueckgabeMW = Abgeschlossen
+		inActive = Abgeschlossen
+		beendet = sending
 
 	End Enum
 
@@ -76,6 +89,10 @@ Public Module helper
 		SPlan
 		ASV
 		Schild
+		StudiPlaner
+		SchuCloud
+		FreesoftSchild3
+		ASV_IQES_Mvp3
 	End Enum
 
     Public hlpNamePraktikantenKnoten As String = "Gäste"

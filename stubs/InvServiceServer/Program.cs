@@ -1,0 +1,152 @@
+// Stands in for the vendor's WCF service IService1 (SOAP, basicHttpBinding, actions
+// http://tempuri.org/IService1/*) that 008_InvClient's ServiceReference2.Service1Client calls.
+// Usage: mono InvServiceServer.exe [baseAddress] [version] [dataFolder]
+//   baseAddress default http://127.0.0.1:18733/InvService ; version: the newest program version this
+//   stand-in knows (default 4084) ; dataFolder default ./data beside the exe (covers/, uploads/).
+// Book data comes from books.json beside the exe. Licence activation is always refused (null answer).
+// Encrypted arguments (InfoSRVUni, NewVersionInventoryExistsMSGb) are kept as they are, not decoded.
+// Stops on Ctrl+C / kill.
+using ServerEntities;
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Runtime.Serialization.Json;
+using System.Security.Cryptography;
+using System.ServiceModel;
+
+namespace InvServiceServer
+{
+    [ServiceContract(Namespace = "http://tempuri.org/")]
+    public interface IService1
+    {
+        [OperationContract] LicenseContainer DoLicensing(ClientIdentification ident);
+        [OperationContract] BookContainer GetBookWithISBN(ClientIdentification ident, string isbn);
+        [OperationContract] BookContainer GetBookWithISBNTi(ClientIdentification ident, string isbn, string Title1);
+        [OperationContract] byte[] InfoSRVUni(byte[] ba);
+        [OperationContract] void GetBookDeleteImage(BookContainer bc);
+        [OperationContract] bool SetUploadFile(ClientIdentification ident, FileContainer fc);
+        [OperationContract] bool NewVersionInventoryExists(int myVersion, ClientIdentification ident);
+        [OperationContract] string[] NewVersionInventoryExistsMSG(int myVersion, ClientIdentification ident);
+        [OperationContract] byte[] NewVersionInventoryExistsMSGb(byte[] ba);
+    }
+
+    public class Service1 : IService1
+    {
+        internal static int Version;
+        internal static string Covers, Uploads;
+        internal static List<BookContainer> Books;
+        static readonly object _lock = new object();
+
+        static void Log(string s) => Console.WriteLine(DateTime.Now.ToString("HH:mm:ss ") + s);
+
+        public LicenseContainer DoLicensing(ClientIdentification ident)
+        {
+            Log("DoLicensing refused: " + ident?.SchulName + " pin " + ident?.pincodeeingabe);
+            return null;
+        }
+
+        public BookContainer GetBookWithISBN(ClientIdentification ident, string isbn)
+        {
+            string key = new string((isbn ?? "").Where(char.IsLetterOrDigit).ToArray());
+            var b = Books.FirstOrDefault(x => x.ISBN == key);
+            Log("GetBookWithISBN " + key + (b == null ? " unknown" : " found"));
+            if (b == null) return null;
+            string cover = CoverFiles(key).FirstOrDefault();
+            return new BookContainer { ISBN = b.ISBN, Titel = b.Titel, Titel2 = b.Titel2, Autor = b.Autor, Verlag = b.Verlag, Preis = b.Preis,
+                Image = cover == null ? null : File.ReadAllBytes(cover) };
+        }
+
+        public BookContainer GetBookWithISBNTi(ClientIdentification ident, string isbn, string Title1) => GetBookWithISBN(ident, isbn);
+
+        // The cover upload comes encrypted: it is kept as received, under its SHA-1, without an answer.
+        public byte[] InfoSRVUni(byte[] ba)
+        {
+            string name = Path.Combine(Covers, "upload-" + Hex(ba) + ".bin");
+            File.WriteAllBytes(name, ba ?? new byte[0]);
+            Log("InfoSRVUni kept " + name);
+            return null;
+        }
+
+        public void GetBookDeleteImage(BookContainer bc)
+        {
+            foreach (var f in CoverFiles(bc?.ISBN ?? "").ToList()) File.Delete(f);
+            Log("GetBookDeleteImage " + bc?.ISBN);
+        }
+
+        // Fragments come in order (PaketCounter 0..PaketCounterMax-1); the last one checks the SHA-1
+        // of the whole file against the hash sent with every fragment.
+        public bool SetUploadFile(ClientIdentification ident, FileContainer fc)
+        {
+            string name = Path.Combine(Uploads, Path.GetFileName(fc.Filename ?? "upload.bin"));
+            lock (_lock)
+            {
+                using (var fs = new FileStream(name, fc.PaketCounter == 0 ? FileMode.Create : FileMode.Append))
+                    fs.Write(fc.DataContainer ?? new byte[0], 0, fc.DataContainer?.Length ?? 0);
+                bool ok = true;
+                if (fc.PaketCounter == fc.PaketCounterMax - 1)
+                    using (var sha1 = SHA1.Create())
+                        ok = Convert.ToBase64String(sha1.ComputeHash(File.ReadAllBytes(name))) == fc.Hash;
+                Log("SetUploadFile " + name + " " + fc.PaketCounter + "/" + fc.PaketCounterMax + (ok ? " ok" : " hash mismatch"));
+                return ok;
+            }
+        }
+
+        public bool NewVersionInventoryExists(int myVersion, ClientIdentification ident)
+        {
+            Log("NewVersionInventoryExists " + myVersion + " (known " + Version + ")");
+            return myVersion < Version;
+        }
+
+        public string[] NewVersionInventoryExistsMSG(int myVersion, ClientIdentification ident) =>
+            NewVersionInventoryExists(myVersion, ident) ? new[] { "Version " + Version + " ist verfügbar (installiert: " + myVersion + ")." } : null;
+
+        // The version travels encrypted here; without reading it there is nothing to report.
+        public byte[] NewVersionInventoryExistsMSGb(byte[] ba)
+        {
+            Log("NewVersionInventoryExistsMSGb " + (ba?.Length ?? 0) + " bytes, not readable: no answer");
+            return null;
+        }
+
+        static IEnumerable<string> CoverFiles(string isbn) =>
+            isbn.Length == 0 ? Enumerable.Empty<string>() : Directory.GetFiles(Covers, Path.GetFileName(isbn) + ".*");
+
+        static string Hex(byte[] b)
+        {
+            using (var sha1 = SHA1.Create())
+                return BitConverter.ToString(sha1.ComputeHash(b ?? new byte[0])).Replace("-", "");
+        }
+    }
+
+    [System.Runtime.Serialization.DataContract]
+    class BookFile
+    {
+        [System.Runtime.Serialization.DataMember] public string about;
+        [System.Runtime.Serialization.DataMember] public List<BookContainer> books;
+    }
+
+    static class Program
+    {
+        static void Main(string[] args)
+        {
+            string address = args.Length > 0 ? args[0] : "http://127.0.0.1:18733/InvService";
+            Service1.Version = args.Length > 1 ? int.Parse(args[1]) : 4084;
+            string exeDir = AppDomain.CurrentDomain.BaseDirectory;
+            string data = args.Length > 2 ? args[2] : Path.Combine(exeDir, "data");
+            Service1.Covers = Directory.CreateDirectory(Path.Combine(data, "covers")).FullName;
+            Service1.Uploads = Directory.CreateDirectory(Path.Combine(data, "uploads")).FullName;
+            using (var fs = File.OpenRead(Path.Combine(exeDir, "books.json")))
+                Service1.Books = ((BookFile)new DataContractJsonSerializer(typeof(BookFile)).ReadObject(fs)).books;
+
+            var binding = new BasicHttpBinding { MaxReceivedMessageSize = 16 * 1024 * 1024 };
+            binding.ReaderQuotas.MaxArrayLength = 16 * 1024 * 1024;
+            using (var host = new ServiceHost(typeof(Service1), new Uri(address)))
+            {
+                host.AddServiceEndpoint(typeof(IService1), binding, "");
+                host.Open();
+                Console.WriteLine("InvServiceServer listening on " + address + " (version " + Service1.Version + ", " + Service1.Books.Count + " books)");
+                System.Threading.Thread.Sleep(System.Threading.Timeout.Infinite);
+            }
+        }
+    }
+}

@@ -1,0 +1,55 @@
+Imports InventoryDBLib
+
+''' <summary>
+''' Barcode labels of the copies not yet printed (APT_LLPrintExec.CheckExemplare): the copies are
+''' picked in dlgDruckAnzExemplare, printed through List &amp; Label (stand-in) and, when the user
+''' confirms, marked as printed.
+''' </summary>
+<Collection("VB-Bibliothek")>
+Public Class EtikettenTests
+    Private ReadOnly U As TestUmgebung
+
+    Public Sub New(u As TestUmgebung)
+        Me.U = u
+    End Sub
+
+    <Fact>
+    Public Sub Nur_die_angehakten_Exemplare_bekommen_ein_Etikett()
+        Dim ordner = TestUmgebung.NeuerOrdner()
+        Dim p = U.NeuePlausi(ordner)
+        p.CreateDBTables()
+        Dim buchId = p.insertDB_BU_BESTA("978-3-12-345678-9", "Mathematik 7", "", "Klett", "", "M", "1", "7", "25,00", "20,00", "5,00", "GY", "2", "", "", "", "", "", "", "7", "7", "", "", "", "", "", "", "", "Autor", "N", "01.08.2024", "", "", "")
+        Dim erstes = p.CreateNewBU_IndiDummy(buchId)
+        Dim zweites = p.CreateNewBU_IndiDummy(buchId)
+        IO.Directory.CreateDirectory(IO.Path.Combine(ordner, "Listen"))
+        ' The school's own label layout (Druckliste 1) is used instead of the shipped one.
+        p.m_DListe1 = IO.Path.Combine(ordner, "Listen", "LabelLernmittel.lbl")
+        IO.File.WriteAllText(p.m_DListe1, "Etikett")
+        U.Meldungen()
+
+        U.Antworten("Haben Sie die angezeigten Labels ausgedruckt?") = "Yes"
+        U.FormHandler = Function(f)
+                            If Not TypeOf f Is dlgDruckAnzExemplare Then Return False
+                            f.BeginInvoke(New Action(Sub()
+                                                         Dim raster = f.Controls.OfType(Of DataGridView)().Single()
+                                                         Dim zeile = raster.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("id").Value.ToString().Trim() = zweites)
+                                                         zeile.Cells("Drucken").Value = False
+                                                         f.Controls.OfType(Of TableLayoutPanel)().Single().Controls.OfType(Of Button)().Single(Function(b) b.Text = "Drucken").PerformClick()
+                                                     End Sub))
+                            Return True
+                        End Function
+        Try
+            p.LLPrintManager.CheckExemplare()
+        Finally
+            U.FormHandler = Nothing
+            U.Antworten.Clear()
+        End Try
+
+        Dim etiketten = CType(combit.Reporting.ListLabel.LastJob.DataSource, DataSet).Tables("UEAP").Rows
+        Assert.Equal(1, etiketten.Count)
+        Assert.Equal("B" & erstes, etiketten(0)("Barcode"))
+        Assert.Equal("J", U.Tabelle("select bcdruckjn from bu_indi where id = '" & erstes & "'").Rows(0)(0).ToString())
+        Assert.Equal("N", U.Tabelle("select bcdruckjn from bu_indi where id = '" & zweites & "'").Rows(0)(0).ToString())
+        Assert.Equal({"Haben Sie"}, U.Meldungen().Select(Function(m) m.Substring(0, 9)))
+    End Sub
+End Class

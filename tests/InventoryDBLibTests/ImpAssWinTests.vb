@@ -1,0 +1,89 @@
+Imports InventoryDBLib
+Imports InventoryBibliothek
+Imports OfficeOpenXml
+
+''' <summary>
+''' The Excel import assistant under the X display: a SAX host's teacher sheet, written here as
+''' .xlsx, is picked in the file dialog, read through ImportZuordnung and written as
+''' Tabellen\Lehrer.xml for the program to load.
+''' </summary>
+<Collection("VB-Bibliothek")>
+Public Class ImpAssWinTests
+    Private ReadOnly U As TestUmgebung
+
+    Public Sub New(u As TestUmgebung)
+        Me.U = u
+    End Sub
+
+    Private Shared Function Suche(Of T As Control)(c As Control, pruefen As Func(Of T, Boolean)) As T
+        For Each k As Control In c.Controls
+            Dim treffer = TryCast(k, T)
+            If treffer IsNot Nothing AndAlso pruefen(treffer) Then Return treffer
+            treffer = Suche(k, pruefen)
+            If treffer IsNot Nothing Then Return treffer
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub Lehrer_aus_Excel_landen_in_Tabellen_und_der_Dialog_endet_mit_OK()
+        Dim ordner = TestUmgebung.NeuerOrdner()
+        Dim p = U.NeuePlausi(ordner)
+        ConfigurationDatabase.Schulverwaltung = "SAXSVS"
+        IO.Directory.CreateDirectory(IO.Path.Combine(ordner, "Tabellen"))
+        ' The program ships Tabellen\Lehrer.xml as the template of the teacher fields.
+        Dim vorlage As New DataSet
+        vorlage.Tables.Add("Lehrer").Columns.AddRange({"id", "geschlecht", "name", "vorname", "gebdat", "telefon", "ort", "strasse"}.Select(Function(n) New DataColumn(n)).ToArray())
+        vorlage.WriteXml(IO.Path.Combine(ordner, "Tabellen", "Lehrer.xml"), XmlWriteMode.WriteSchema)
+        helper.hlpDictionaryIntIntSet(IO.Path.Combine(ordner, "Tabellen", "AssLehrer.inv"), New Dictionary(Of Integer, Integer) From {{1, 1}})
+
+        Dim xlsx = IO.Path.Combine(ordner, "lehrer.xlsx")
+        Using paket As New ExcelPackage(New IO.FileInfo(xlsx))
+            Dim blatt = paket.Workbook.Worksheets.Add("Tabelle1")
+            Dim zeilen = {({"Nr", "Geschlecht", "Name", "Vorname", "Geburtsdatum", "Telefon", "Ort", "Strasse"}),
+                          ({"17", "w", "Lehmann", "Lena", "01.02.1980", "0911 1", "Fürth", "Hauptstr. 1"}),
+                          ({"18", "m", "Berger", "Bernd", "03.04.1975", "0911 2", "Erlangen", "Ringstr. 2"})}
+            For r = 0 To zeilen.Length - 1
+                For c = 0 To zeilen(r).Length - 1
+                    blatt.Cells(r + 1, c + 1).Value = zeilen(r)(c)
+                Next
+            Next
+            paket.Save()
+        End Using
+
+        Dim fenster As New ImpAssWin(helper.enumImpAssWin.importASVSax, p)
+        fenster.m_USERAppPath = ordner & "/"
+        U.FormHandler = Function(f)
+                            If f Is fenster Then
+                                ' Teachers button, then "import": as a user would click them.
+                                f.BeginInvoke(New Action(Sub()
+                                                             Suche(Of ToolStrip)(f, Function(t) t.Items.ContainsKey("Lehrer")).Items("Lehrer").PerformClick()
+                                                             Suche(Of Button)(f, Function(b) b.Name = "ButtonExecImport").PerformClick()
+                                                         End Sub))
+                                Return True
+                            ElseIf f.Text = "Open" Then
+                                f.BeginInvoke(New Action(Sub()
+                                                             Suche(Of ComboBox)(f, Function(c) c.Text = "Lehrer").Text = xlsx
+                                                             Suche(Of Button)(f, Function(b) b.Text = "Open").PerformClick()
+                                                         End Sub))
+                                Return True
+                            End If
+                            Return False
+                        End Function
+        Try
+            Assert.Equal(DialogResult.OK, fenster.ShowDialog())
+        Finally
+            U.FormHandler = Nothing
+        End Try
+
+        Assert.True(fenster.m_impLehrer)
+        Assert.False(fenster.m_impSchueler)
+        Dim ergebnis As New DataSet
+        ergebnis.ReadXml(IO.Path.Combine(ordner, "Tabellen", "Lehrer.xml"))
+        Dim lehrer = ergebnis.Tables("Lehrer").Rows.Cast(Of DataRow).ToList()
+        Assert.Equal({"17", "18"}, lehrer.Select(Function(r) r("id").ToString()))
+        Assert.Equal("Lehmann", lehrer(0)("name"))
+        Assert.Equal("Ringstr. 2", lehrer(1)("strasse"))
+        Assert.Empty(U.Meldungen())
+    End Sub
+End Class

@@ -1,0 +1,94 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports InventoryDBLib
+Imports Entities
+Imports EFEntities
+
+''' <summary>
+''' A dunning run of logicMahnwesen against the local SMTP stand-in (stubs/smtp/run_smtp.py:
+''' STARTTLS with a self-signed certificate, AUTH required), started by the test.
+''' </summary>
+<Collection("VB-Bibliothek")>
+Public Class MahnwesenTests
+    Implements IDisposable
+
+    Private ReadOnly U As TestUmgebung
+    Private ReadOnly P As Plausibilitaet
+    Private ReadOnly _smtp As Process
+    Private ReadOnly _port As Integer
+    Private ReadOnly _maildir As String
+
+    Public Sub New(u As TestUmgebung)
+        Me.U = u
+        P = u.NeuePlausi(TestUmgebung.NeuerOrdner())
+        P.CreateDBTables()
+        u.Meldungen()
+
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        _port = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        _maildir = TestUmgebung.NeuerOrdner()
+        ' Mono's System.Net.Mail.SmtpClient negotiates STARTTLS as TLS 1.0 only (.NET on Windows
+        ' uses TLS 1.2), which OpenSSL 3 refuses by default; the server's TLS context is opened
+        ' down to TLS 1.0 for this client.
+        Dim start = "import runpy, ssl, sys" & vbLf &
+            "orig = ssl.create_default_context" & vbLf &
+            "def legacy(*a, **k):" & vbLf &
+            "    ctx = orig(*a, **k); ctx.minimum_version = ssl.TLSVersion.TLSv1; ctx.set_ciphers('DEFAULT:@SECLEVEL=0'); return ctx" & vbLf &
+            "ssl.create_default_context = legacy" & vbLf &
+            "sys.argv = [sys.argv[1]] + sys.argv[2:]" & vbLf &
+            "runpy.run_path(sys.argv[0], run_name='__main__')"
+        Dim skript = IO.Path.Combine(_maildir, "start_smtp.py")
+        IO.File.WriteAllText(skript, start)
+        _smtp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-W ignore """ & skript & """ """ & TestUmgebung.RepoDatei("stubs/smtp/run_smtp.py") & """ --port " & _port & " --maildir """ & _maildir & """") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        Assert.Contains("smtp listening", _smtp.StandardOutput.ReadLine())
+        Dim zertifikat = New System.Security.Cryptography.X509Certificates.X509Certificate2(IO.Path.Combine(_maildir, "smtp-cert.pem"))
+        ServicePointManager.ServerCertificateValidationCallback = Function(s, cert, chain, fehler) cert IsNot Nothing AndAlso cert.GetCertHashString() = zertifikat.GetCertHashString()
+    End Sub
+
+    Private Function Mahnung(personId As String) As MahnwesenObj
+        Dim m As New MahnwesenObj With {.PersonID = personId, .ExemplarId = "0000000001", .Status = StatusMW.sending,
+            .Titel1 = "Mathematik 7", .Preis = "25,00", .ISBN = "9783123456789"}
+        P.insertDB_bu_Mahnwesen(m)
+        Return m
+    End Function
+
+    Private Function Status(personId As String) As Integer
+        Return CInt(U.Tabelle("select mw_status from bu_mahnwesen where mw_sch_id = " & personId).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub Mahnlauf_verschickt_die_Mail_und_setzt_den_Status()
+        Dim lm As New logicMahnwesen(P, "bibliothek@schule.example", "Testschule", "Bitte geben Sie zurück:", "Ihre Bibliothek", True, "127.0.0.1", CStr(_port), True)
+        Dim texte As New List(Of String)
+        AddHandler lm.EVESetStatusText, Sub(t) texte.Add(t)
+
+        Assert.True(lm.sendMail(New List(Of MahnwesenObj) From {Mahnung("4711")}, "w", "eltern@example.org", "Eva", "Muster"))
+
+        Assert.Equal(CInt(helper.enuStatusMahnwesen.EmailInfo), Status("4711"))
+        Assert.Contains("Die eMail wurde versendet!", texte)
+        Dim mail = IO.File.ReadAllText(IO.Path.Combine(_maildir, "1.eml"))
+        Assert.Contains("Infomail Testschule Lernmittelverwaltung", mail)
+        Assert.Contains("To: eltern@example.org", mail)
+        Dim inhalt = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(mail.Substring(mail.IndexOf(vbCrLf & vbCrLf))))
+        Assert.StartsWith("Sehr geehrte Frau" & vbCr & "Eva Muster" & vbCr & "Bitte geben Sie zurück:", inhalt)
+        Assert.Contains("- Mathematik 7 :25,00 € ISBN:9783123456789", inhalt)
+    End Sub
+
+    <Fact>
+    Public Sub Ungueltige_Adresse_wird_nicht_verschickt()
+        Dim lm As New logicMahnwesen(P, "bibliothek@schule.example", "Testschule", "", "", False, "127.0.0.1", CStr(_port), False)
+
+        Assert.False(lm.sendMail(New List(Of MahnwesenObj) From {Mahnung("4712")}, "m", "keine-adresse", "Max", "Muster"))
+
+        Assert.Equal(CInt(helper.enuStatusMahnwesen.AdresseFehler), Status("4712"))
+        Assert.False(IO.File.Exists(IO.Path.Combine(_maildir, "1.eml")))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ServicePointManager.ServerCertificateValidationCallback = Nothing
+        If Not _smtp.HasExited Then _smtp.Kill()
+    End Sub
+End Class

@@ -1,0 +1,56 @@
+Imports InventoryDBLib
+Imports InventoryBibliothek
+
+''' <summary>
+''' Backup and restore round trip of ImportManagerSicherung on the SVP host. The SVP host's own
+''' pupil, teacher and class tables, which the backup also reads, are made here with a few columns.
+''' The copy is lent without a log entry: on SVP the log insert leaves BLO_TIME empty and the
+''' restore of such a row fails (see the report), so the log is not part of this round trip.
+''' </summary>
+<Collection("VB-Bibliothek")>
+Public Class SicherungTests
+    Private ReadOnly U As TestUmgebung
+    Private ReadOnly P As Plausibilitaet
+    Private ReadOnly Ordner As String
+
+    Public Sub New(u As TestUmgebung)
+        Me.U = u
+        Ordner = TestUmgebung.NeuerOrdner()
+        P = u.NeuePlausi(Ordner)
+        P.CreateDBTables()
+        u.Ausfuehren("create table if not exists schueler(id bigint, name varchar(40), vorname varchar(40));" &
+                     "create table if not exists lehrer(id bigint, name varchar(40));" &
+                     "create table if not exists schueler_in_klassen(schueler_id bigint, klasse_id bigint);" &
+                     "create table if not exists klassen(id bigint, bezeichnung varchar(20), schuljahr_id int);" &
+                     "delete from schueler; insert into schueler values (4711, 'Muster', 'Eva');")
+        u.Meldungen()
+    End Sub
+
+    <Fact>
+    Public Sub Sicherung_und_Ruecksicherung_stellen_den_Bestand_wieder_her()
+        Dim buchId = P.insertDB_BU_BESTA("978-3-12-345678-9", "Mathematik 7", "", "Klett", "", "M", "1", "7", "25,00", "20,00", "5,00", "GY", "1", "", "", "", "", "", "", "7", "7", "", "", "", "", "", "", "", "Autor", "N", "01.08.2024", "", "", "")
+        Dim id = P.CreateNewBU_IndiDummy(buchId)
+        P.updateDB_BU_INDIAusgabe(id, "4711", "J"c, "N"c, "N"c, "N"c, New Date(2025, 7, 31), Date.Today, "N"c)
+
+        Dim sicherung As New ImportManagerSicherung(P, Ordner, Sub()
+                                                               End Sub, Sub(d)
+                                                                        End Sub)
+        Assert.True(sicherung.StartImportSicherung())
+        Assert.Equal({"Bestandsdaten wurden gesichert."}, U.Meldungen())
+
+        U.Ausfuehren("delete from bu_indi; delete from bu_besta")
+
+        Dim ruecksicherung As New ImportManagerSicherung(P, Ordner & "\\InvDS" & Date.Now.ToShortDateString, Sub()
+                                                                                                         End Sub, Sub(d)
+                                                                                                                  End Sub)
+        Assert.True(ruecksicherung.StartImportRuecksicherung(False))
+
+        Dim exemplar = U.Tabelle("select * from bu_indi").Rows
+        Assert.Equal(1, exemplar.Count)
+        Assert.Equal(id, exemplar(0)("id").ToString().Trim())
+        Assert.Equal("J", exemplar(0)("ausgeliehen").ToString().Trim())
+        Assert.Equal("4711", exemplar(0)("leihschuelerid").ToString().Trim())
+        Assert.Equal("Mathematik 7", U.Tabelle("select buchtitel1 from bu_besta where buchid = '" & buchId & "'").Rows(0)(0))
+        Assert.Empty(U.Meldungen())
+    End Sub
+End Class

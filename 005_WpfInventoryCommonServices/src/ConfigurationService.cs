@@ -218,7 +218,7 @@ namespace WpfInventory.Common.Services
             retValue = (new InvWCFSrvCommunication(ident)).DoLicensing(ident);
 
             if (retValue == null)
-            { return true; }
+            { return false; }
 
             OptionenObj aa = _container.Resolve<OptionenObj>("optio");
             aa.Schulname = retValue.schulname;

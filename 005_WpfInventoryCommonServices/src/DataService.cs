@@ -8,6 +8,7 @@ using System.Data;
 using System.Reflection;
 using Unity;
 using static InventoryDBLib.helper;
+using HostProgramm = InventoryDBLib.helper.HostProgramm;
 
 
 namespace WpfInventory.Common.Services

@@ -6,7 +6,7 @@ using System.Reflection;
 using Entities;
 using InterfacesService;
 using InvClient;
-using InventoryBibliothek.helpers;
+using static InventoryBibliothek.helpers;
 using InventoryBibliothek;
 using log4net;
 using Business;

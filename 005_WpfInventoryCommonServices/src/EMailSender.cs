@@ -5,7 +5,7 @@ using Entities;
 using InventoryBibliothek;
 using InterfacesService;
 using System.Text.RegularExpressions;
-using InventoryBibliothek.helpers;
+using static InventoryBibliothek.helpers;
 
 namespace WpfInventory.Common.Services
 {

@@ -5,7 +5,7 @@ using InventoryBibliothek;
 using EFEntities;
 using InventoryDBLib;
 using Entities;
-using InventoryDBLib.helper;
+using static InventoryDBLib.helper;
 using ServerEntities;
 using System.Data;
 using InterfacesService;

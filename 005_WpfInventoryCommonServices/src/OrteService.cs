@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Entities;
-using Entities.ExtendedEntities;
 using EFEntities;
 using log4net;
 using log4net.Repository.Hierarchy;

@@ -10,7 +10,6 @@ using System.Windows.Interop;
 
 using InventoryBibliothek;
 using InventoryDBLib;
-using InventoryDBLib.Models;
 using InterfacesService;
 using WpfInventory.Common.Properties;
 using Entities;
@@ -43,7 +42,7 @@ namespace WpfInventory.Common.Services
             string pathFile = "";
             // Person pictures are looked up as <Id>.jpg in the PicsP folder under
             // AllUsersBriririoPath. A missing file falls back to the large default picture.
-            pathFile = b.AllUsersBriririoPath + @"\PicsP\" + schueler.Id + ".jpg";
+            pathFile = b.AllUsersEstrellaPath + @"\PicsP\" + schueler.Id + ".jpg";
             if (File.Exists(pathFile))
             {
                 return LoadPictureFromFile(pathFile);

@@ -1,7 +1,6 @@
 using Entities;
 using InterfacesService;
 using System;
-using WpfInventory.ServerServices;
 
 namespace WpfInventory.Common.Services
 {

@@ -7,7 +7,8 @@ using InterfacesService;
 using InventoryBibliothek;
 
 using InventoryDBLib;
-using InventoryDBLib.helper;
+using static InventoryDBLib.helper;
+using HostProgramm = InventoryDBLib.helper.HostProgramm;
 
 using System;
 using System.Collections.Generic;

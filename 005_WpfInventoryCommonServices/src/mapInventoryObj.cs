@@ -1,5 +1,4 @@
 using System;
-using WpfInventory.Base;
 using System.Data;
 using System.Linq;
 using System.Reflection;

@@ -2,7 +2,7 @@ using System;
 using Entities;
 using InventoryBibliothek;
 using InterfacesService;
-using InventoryBibliothek.helpers;
+using static InventoryBibliothek.helpers;
 using MimeKit;
 using MailKit.Net.Smtp;
 

@@ -138,7 +138,7 @@ namespace InvServiceServer
             using (var fs = File.OpenRead(Path.Combine(exeDir, "books.json")))
                 Service1.Books = ((BookFile)new DataContractJsonSerializer(typeof(BookFile)).ReadObject(fs)).books;
 
-            var binding = new BasicHttpBinding { MaxReceivedMessageSize = 16 * 1024 * 1024 };
+            var binding = new BasicHttpBinding { MaxReceivedMessageSize = 16 * 1024 * 1024, HostNameComparisonMode = HostNameComparisonMode.Exact };
             binding.ReaderQuotas.MaxArrayLength = 16 * 1024 * 1024;
             using (var host = new ServiceHost(typeof(Service1), new Uri(address)))
             {

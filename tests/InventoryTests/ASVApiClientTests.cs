@@ -5,6 +5,7 @@ using Xunit;
 
 namespace InventoryTests
 {
+    [Collection("ASV API")]
     public class ASVApiClientTests
     {
         [Fact]

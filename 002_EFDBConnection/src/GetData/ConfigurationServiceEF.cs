@@ -1,10 +1,9 @@
 using ASVApiClient;
-using Common;
 using EFEntities;
 using Entities;
 using InterfacesService;
 using InventoryBibliothek;
-using InventoryBibliothek.helpers;
+using static InventoryBibliothek.helpers;
 using InvClient;
 using log4net;
 using ServerEntities;
@@ -16,6 +15,8 @@ using System.Reflection;
 using System.Security.Cryptography;
 using Unity;
 using WpfInventory.Common;
+using MetaKlasse = Entities.MetaKlasse;
+using Person = Entities.Person;
 
 namespace EFDBConnection.GetData
 {

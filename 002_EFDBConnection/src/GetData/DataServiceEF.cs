@@ -1,11 +1,8 @@
-using CommonTools;
-using EFDBConnection.Interface;
 using EFEntities;
-using EFEntities.SAX_Inventar;
 using Entities;
 using InterfacesService;
 using InventoryBibliothek;
-using InventoryBibliothek.helpers;
+using static InventoryBibliothek.helpers;
 using System;
 using System.Collections.Generic;
 using System.Data;

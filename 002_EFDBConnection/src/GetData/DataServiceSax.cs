@@ -4,7 +4,6 @@ using System.Data;
 using System.Linq;
 using Entities;
 using EFEntities;
-using EFEntities.SAX_Inventar;
 using System.Security.Policy;
 using InventoryBibliothek;
 using System.Windows;

@@ -1,13 +1,11 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using EFDBConnection.Exportieren;
 using EFDBConnection.Import;
 using EFEntities;
 using Entities;
 using InventoryBibliothek;
-using InventoryBibliothek.helpers;
-using InventoryBibliothek.EpplusWork;
+using static InventoryBibliothek.helpers;
 using InterfacesService;
 using log4net;
 using System.Data.Entity;

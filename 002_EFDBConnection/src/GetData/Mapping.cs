@@ -322,7 +322,7 @@ namespace EFDBConnection.GetData
                 Id = item.id,
                 Jahrgang = item.jahrgang?.bezeichnung,
                 Schulart = item.schulart,
-                SortOrder = item.sort?? 0,
+                SortOrder = item.sort,
                 hasChanges = false,
                 Bezeichnung = item.bezeichnung,
                 Fach = item.fach?.bezeichnung

@@ -1,7 +1,6 @@
 using EFEntities;
 using Entities;
 using InterfacesService;
-using InventoryBibliothek.Sonstige;
 using System;
 using System.Collections.Generic;
 using System.Data.Entity;

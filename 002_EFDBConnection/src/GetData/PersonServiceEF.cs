@@ -2,7 +2,7 @@ using EFEntities;
 using Entities;
 using InterfacesService;
 using InventoryBibliothek;
-using InventoryBibliothek.helpers;
+using static InventoryBibliothek.helpers;
 using Npgsql;
 using System;
 using System.Collections.Generic;

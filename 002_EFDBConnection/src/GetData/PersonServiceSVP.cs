@@ -1,10 +1,8 @@
-using EFDBConnection.Context;
 using EFEntities;
 using Entities;
 using InventoryBibliothek;
 using InvClient;
-using InventoryBibliothek.extend;
-using InventoryBibliothek.helpers;
+using static InventoryBibliothek.helpers;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel.Design;
@@ -20,7 +18,6 @@ using log4net;
 using InventoryDBLib;
 using System.Windows.Media.Effects;
 using InterfacesService;
-using EFEntities.extend;
 using System.Data;
 
 namespace EFDBConnection.GetData

@@ -11,7 +11,7 @@ namespace EFDBConnection.GetData
     using Entities;
     using EFDBConnection.Import;
     using InventoryBibliothek;
-    using InventoryBibliothek.helpers;
+    using static InventoryBibliothek.helpers;
 
     using InventoryDBLib;
 

@@ -1,9 +1,7 @@
-using EFDBConnection.Classes;
 using EFEntities;
 using Entities;
 using InventoryBibliothek;
 using InventoryDBLib;
-using InventoryServer;
 using System;
 using System.Collections.Generic;
 using System.Collections;
@@ -11,7 +9,6 @@ using System.Data.Common;
 using System.Data.Entity;
 using System.Linq;
 using System.Reflection;
-using Entities.ServerEntities;
 using log4net;
 using Unity;
 using System.Windows;

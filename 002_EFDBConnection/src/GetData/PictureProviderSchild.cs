@@ -1,5 +1,3 @@
-using InventoryBibliothek.Lehrer;
-using InventoryBibliothek.Lernmittel;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -7,16 +7,11 @@ using System.Linq;
 using Business;
 using Entities;
 using InventoryBibliothek;
-using InventoryBibliothek.Enum;
 using InterfacesService;
-using InventoryDBLib.DBModels.Models.Enums;
-using Common;
 using System.Windows.Documents;
 using EFEntities;
-using ASVApiClient.Models.ExernalAPIs.VoMa;
 using Exemplar = Entities.Exemplar;
 using Exportklasse = Entities.Exportklasse;
-using InventoryDBLib.DBModels.Models;
 
 namespace EFDBConnection.GetData
 {

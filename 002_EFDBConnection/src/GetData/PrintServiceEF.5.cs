@@ -1,5 +1,4 @@
 using Business;
-using Common;
 using EFEntities;
 using Entities;
 using InterfacesService;
@@ -300,7 +299,7 @@ namespace EFDBConnection.GetData
                                 InvBase lmittel = Mapping.MapLernmittel(t);
                                 InvBase excmm = Mapping.MapExemplar(temp3);
 
-                                SubjDatenExtraMappingLM(lmittel, excmm, drUeap);
+                                SubjDatenExtraMappingLM((Lernmittel)lmittel, (Exemplar)excmm, drUeap);
                             }
                         }
 

@@ -1,6 +1,4 @@
 using Business;
-using Common;
-using EFDBConnection.Mappings;
 using EFEntities;
 using Entities;
 using InterfacesService;
@@ -198,7 +196,7 @@ namespace EFDBConnection.GetData
                         // _aktuellePerson is left on the last non-null person of the class or
                         // group after the loop.
                         _aktuellePerson = pers;
-                        var tmpindi = context.BU_Indi.Where(s => s.personart == (int)pers.personArt && s.personid == pers.Id).Where(s => s.geloeschtjn == null || s.geloeschtjn == false).ToList();
+                        var tmpindi = context.BU_Indi.Where(s => (int)s.personart == (int)pers.personArt && s.personid == pers.Id).Where(s => s.geloeschtjn == null || s.geloeschtjn == false).ToList();
 
                         if (tmpindi != null)
                         {

@@ -20,7 +20,6 @@ namespace EFDBConnection.GetData
         /// Logger is static and named after the declaring type, so every instance writes to the
         /// same log category.
         /// </summary>
-        private static readonly ILog log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
         #endregion
 
         #region DropDownVorlagen

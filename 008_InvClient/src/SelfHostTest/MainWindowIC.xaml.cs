@@ -1,5 +1,6 @@
 using InvClient;
 using InvClient.ServiceReference2;
+using WpfInventory.Common.Infrastructure;
 using log4net;
 
 using ServerEntities;

@@ -5,7 +5,10 @@ using System.Linq.Expressions;
 using System.Reflection;
 using System.Windows;
 using System.Windows.Input;
-namespace SelfHostTest
+using System.IO;
+using System.Windows.Media.Imaging;
+using log4net;
+namespace WpfInventory.Common.Infrastructure
 {
     /// <summary>
     /// The event is marked NonSerialized so that handlers are not written along with the object.
@@ -13,6 +16,33 @@ namespace SelfHostTest
     [Serializable]
     public abstract class ObservableObject : DependencyObject, INotifyPropertyChanged, IDisposable
     {
+        public static readonly ILog log = LogManager.GetLogger(typeof(ObservableObject));
+
+        /// <summary>
+        /// Hook for a view model to create its commands; the base has none.
+        /// </summary>
+        public virtual void AnmeldenAnCommands()
+        {
+        }
+
+        /// <summary>
+        /// Null or empty data gives null.
+        /// </summary>
+        public BitmapImage ConvertByteArrayToBitmapImage(byte[] data)
+        {
+            if (data == null || data.Length == 0)
+                return null;
+            var image = new BitmapImage();
+            using (var ms = new MemoryStream(data))
+            {
+                image.BeginInit();
+                image.CacheOption = BitmapCacheOption.OnLoad;
+                image.StreamSource = ms;
+                image.EndInit();
+            }
+            image.Freeze();
+            return image;
+        }
 
 
         // Verantwortlich für das Anzeigen in der View

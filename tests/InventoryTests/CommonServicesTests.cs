@@ -1,0 +1,204 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using EFEntities;
+using Entities;
+using InventoryBibliothek;
+using Npgsql;
+using WpfInventory.Common.Services;
+using Xunit;
+
+namespace InventoryTests
+{
+    /// <summary>
+    /// The ADO services of 005 over the VB library on PostgreSQL, wired as the program does for
+    /// "SVP": BaseDBData, its adapter and Plausibilitaet, whose own DDL makes the bu_* tables. The
+    /// tables live in a database of their own (the INVENTORY_PG database's name + "_services"),
+    /// because CreateDBTables drops and remakes them.
+    /// </summary>
+    public sealed class CommonServicesDb
+    {
+        public BaseDBData Base { get; }
+        readonly string _connection;
+
+        public CommonServicesDb()
+        {
+            var csb = new NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("INVENTORY_PG")
+                ?? "Server=127.0.0.1;Port=5432;Database=inventory;User Id=inventory;Password=inventory");
+            string db = csb.Database + "_services";
+            using (var con = new NpgsqlConnection(csb.ConnectionString))
+            {
+                con.Open();
+                var exists = new NpgsqlCommand("SELECT 1 FROM pg_database WHERE datname = @n", con);
+                exists.Parameters.AddWithValue("n", db);
+                if (exists.ExecuteScalar() == null)
+                    new NpgsqlCommand("CREATE DATABASE " + db, con).ExecuteNonQuery();
+            }
+            csb.Database = db;
+            _connection = csb.ConnectionString;
+
+            ConfigurationDatabase.Schulverwaltung = "SVP";
+            var cdb = new ConfigurationDatabase
+            {
+                Server = csb.Host, Port = csb.Port, Datenbank = db,
+                Benutzer = csb.Username, Passwort = csb.Password, Schema = "public"
+            };
+            var optionen = new OptionenObj();
+            Base = new BaseDBData(cdb, optionen);
+            Base.SetPlausi(optionen, cdb, Base.GetAdapter(), () => { }, max => { });
+            Base.SetOptionenPlausi();
+            Base.db.CreateDBTables();
+        }
+
+        /// <summary>Reads and writes test rows on a connection of its own, beside the adapter's.</summary>
+        public DataTable Query(string sql, params object[] values)
+        {
+            using (var con = new NpgsqlConnection(_connection))
+            {
+                var cmd = new NpgsqlCommand(sql, con);
+                for (int i = 0; i < values.Length; i++)
+                    cmd.Parameters.AddWithValue("p" + i, values[i]);
+                var table = new DataTable();
+                new NpgsqlDataAdapter(cmd).Fill(table);
+                return table;
+            }
+        }
+
+        /// <summary>A title with one copy per id; a copy lent to someone gets the borrower id.</summary>
+        public void Copies(string buchId, params (string id, string schueler)[] copies)
+        {
+            Query("INSERT INTO bu_besta (buchid, buchtitel1) VALUES (@p0, @p1)", buchId, "Titel " + buchId);
+            foreach (var c in copies)
+                Query("INSERT INTO bu_indi (id, buchid, leihschuelerid, leihlehrerid, zustand, verkauft, verschwunden, ausgeliehen) " +
+                      "VALUES (@p0, @p1, @p2, '', 'G', 'N', 'N', @p3)", c.id, buchId, c.schueler, c.schueler == "" ? "N" : "J");
+        }
+    }
+
+    [CollectionDefinition("CommonServices", DisableParallelization = true)]
+    public class CommonServicesCollection : ICollectionFixture<CommonServicesDb> { }
+
+    [Collection("CommonServices")]
+    public class LendingServiceTests
+    {
+        readonly CommonServicesDb _db;
+        public LendingServiceTests(CommonServicesDb db) { _db = db; }
+
+        [Fact]
+        public void FreeCopyIsOneNotLentOut()
+        {
+            _db.Copies("L000000001", ("E000000001", "S1"), ("E000000002", ""));
+            var lending = new LendingService(_db.Base, null, new OptionenObj(), null);
+
+            Exemplar frei = lending.GetFreeExemplarViaLernmittelID("L000000001");
+
+            Assert.Equal("E000000002", frei.IdExemplar.Trim());
+            Assert.Null(lending.GetFreeExemplarViaLernmittelID("L999999999"));
+        }
+    }
+
+    [Collection("CommonServices")]
+    public class MahnServiceTests
+    {
+        readonly CommonServicesDb _db;
+        public MahnServiceTests(CommonServicesDb db) { _db = db; }
+
+        MahnwesenObj Fall(string exemplar) =>
+            new MahnwesenObj { ExemplarId = exemplar, PersonID = "17", Status = StatusMW.Mahnstufe1, Bemerkung = "offen" };
+
+        [Fact]
+        public void OpenedCaseIsStoredAndDeadlineMovesTheCopysReturnDate()
+        {
+            _db.Copies("M000000001", ("F000000001", "17"));
+            var mahn = new MahnService(_db.Base, null, new OptionenObj());
+            var fall = Fall("F000000001");
+
+            string id = mahn.OpenVorgangMahnwesen(fall);
+            mahn.FristVerlaengern(new List<MahnwesenObj> { fall }, new DateTime(2031, 3, 14));
+
+            Assert.Equal(id, fall.Id);
+            DataRow row = _db.Query("SELECT * FROM bu_mahnwesen WHERE mw_id = @p0", long.Parse(id)).Rows[0];
+            Assert.Equal("F000000001", row["mw_bu_indi_id"]);
+            Assert.Equal((int)StatusMW.Mahnstufe1, row["mw_status"]);
+            Assert.Equal(new DateTime(2031, 3, 14), _db.Query("SELECT rueckdatum FROM bu_indi WHERE id = @p0", "F000000001").Rows[0][0]);
+        }
+
+        [Fact]
+        public void ClosingOnlyTheCaseDeletesItsRow()
+        {
+            _db.Copies("M000000003", ("F000000003", "17"));
+            var mahn = new MahnService(_db.Base, null, new OptionenObj());
+            var fall = Fall("F000000003");
+            mahn.OpenVorgangMahnwesen(fall);
+
+            mahn.CloseVorgang(new List<MahnwesenObj> { fall }, enumMahnwesenStatusFinishVorgang.NurVorgangLMDeleteAktiv);
+
+            Assert.Equal(0, _db.Query("SELECT * FROM bu_mahnwesen WHERE mw_id = @p0", long.Parse(fall.Id)).Rows.Count);
+            Assert.Equal("17", _db.Query("SELECT leihschuelerid FROM bu_indi WHERE id = @p0", "F000000003").Rows[0][0].ToString().Trim());
+        }
+    }
+
+    [Collection("CommonServices")]
+    public class PaketeServiceTests
+    {
+        readonly CommonServicesDb _db;
+        public PaketeServiceTests(CommonServicesDb db) { _db = db; }
+
+        [Fact]
+        public void NewPackageGetsTheNextIdAndIsUpdatedInPlace()
+        {
+            var pakete = new PaketeService(_db.Base);
+            int vorher = pakete.GetPaketeAlle().Count;
+
+            pakete.SaveUpdatePaket(new Paket { Bezeichnung = "Deutsch 5", Schulart = "GY", Fach = "D", Jahrgang = "5", SortOrder = 3 });
+            Paket neu = pakete.GetPaketByID((vorher + 1).ToString("0000000000"));
+            neu.Bezeichnung = "Deutsch 5a";
+            pakete.SaveUpdatePaket(neu);
+
+            Paket gelesen = pakete.GetPaketByID(neu.Id);
+            Assert.Equal("Deutsch 5a", gelesen.Bezeichnung);
+            Assert.Equal(3, gelesen.SortOrder);
+            Assert.Equal(vorher + 1, pakete.GetPaketeAlle().Count);
+            Assert.Null(pakete.GetPaketByID("0000009999"));
+        }
+
+        [Fact]
+        public void TitlesJoinAndLeaveAPackageAndGoWithIt()
+        {
+            InterfacesService.IPaketeService pakete = new PaketeService(_db.Base);
+            var paket = new Paket { Bezeichnung = "Mathe 7" };
+            pakete.SaveUpdatePaket(paket);
+            string id = new PaketeService(_db.Base).GetPaketeAlle().Find(p => p.Bezeichnung == "Mathe 7").Id;
+            var service = (PaketeService)pakete;
+
+            pakete.addLMToPaket("B000000001", id, 2);
+            pakete.addLMToPaket("B000000002", id, 1);
+            pakete.RemoveLernmittelFromPaket("B000000001", id);
+            List<Paket_Besta> inhalt = service.GetElementsOfPaketById(id);
+
+            Assert.Single(inhalt);
+            Assert.Equal("B000000002", inhalt[0].BestaId.Trim());
+            Assert.True(pakete.DeletePaket(new Paket { Id = id }));
+            Assert.Null(pakete.GetPaketByID(id));
+            Assert.Empty(service.GetElementsOfPaketById(id));
+        }
+    }
+
+    [Collection("CommonServices")]
+    public class OrteServiceTests
+    {
+        readonly CommonServicesDb _db;
+        public OrteServiceTests(CommonServicesDb db) { _db = db; }
+
+        [Fact]
+        public void NewLocationTypeIsListedAfterTheCachedOnes()
+        {
+            var orte = new OrteService(_db.Base);
+            int vorher = orte.GetOrte_Art().Count;
+
+            int id = orte.SaveNewOrt_Art(new Ort_Art { Bezeichnung = "Garage" });
+
+            Assert.Contains(orte.GetOrte_Art(), a => a.Bezeichnung == "Garage" && a.Id == id.ToString());
+            Assert.Equal(vorher + 1, orte.GetOrte_Art().Count);
+        }
+    }
+}

@@ -1,0 +1,171 @@
+using System;
+using System.IO;
+using System.Linq;
+using ASVApiClient;
+using EFDBConnection.GetData;
+using InvClient;
+using InventoryBibliothek;
+using MimeKit;
+using ServerEntities;
+using Xunit;
+
+namespace InventoryTests
+{
+    /// <summary>
+    /// The stand-ins for the outside servers, started by stubs/run-standins.sh (.ci/run sources it
+    /// before the tests): WCF IService1 at the address in App.config, the ASV API and SMTP.
+    /// </summary>
+    internal static class StandIns
+    {
+        public const string AsvApi = "http://127.0.0.1:17178", AsvToken = "INVTOKEN";
+
+        /// <summary>
+        /// Mono's WCF finds the contract App.config names by scanning the types of the loaded
+        /// assemblies; the first scan of one with WPF-typed fields throws (it is skipped after that),
+        /// so a client is made here until one comes up, before the program's own calls.
+        /// </summary>
+        static StandIns()
+        {
+            for (int i = 0; i < 20; i++)
+                try { new InvClient.ServiceReference2.Service1Client().Abort(); break; }
+                catch (System.Reflection.ReflectionTypeLoadException) { }
+        }
+
+        /// <summary>The folder of the servers' logs and received mails.</summary>
+        public static string Run
+        {
+            get
+            {
+                string run = Environment.GetEnvironmentVariable("INVENTORY_STUBRUN");
+                Assert.False(string.IsNullOrEmpty(run), "INVENTORY_STUBRUN is not set: the stand-in servers are not running (source stubs/run-standins.sh first).");
+                return run;
+            }
+        }
+
+        public static int LogLines(string log, string text)
+            => File.ReadAllLines(Path.Combine(Run, "logs", log)).Count(l => l.Contains(text));
+    }
+
+    public class InvServiceIsbnTests
+    {
+        [Fact]
+        public void IsbnLookupBringsTheBookDataOfTheClearedIsbn()
+        {
+            _ = StandIns.Run;
+            var wcf = new InvWCFSrvCommunication(new ClientIdentification { SchulName = "Testschule" });
+
+            BookContainer book = wcf.DoISBNgetBookTi(" 978-3-000-11100-6 ", "Rechnen mit Freude");
+
+            Assert.Equal("9783000111006", book.ISBN);
+            Assert.Equal("Rechnen mit Freude 5", book.Titel);
+            Assert.Equal("Mathematik für die Klasse 5", book.Titel2);
+            Assert.Equal("Erika Zahl", book.Autor);
+            Assert.Equal("Beispielverlag Lernen", book.Verlag);
+            Assert.Equal("24,50", book.Preis);
+        }
+
+        [Fact]
+        public void IsbnTheServiceDoesNotKnowGivesNoBook()
+        {
+            _ = StandIns.Run;
+            Assert.Null(new InvWCFSrvCommunication(new ClientIdentification()).DoISBNgetBookTi("978-0-000-00000-0", null));
+        }
+    }
+
+    [Collection("EF")]
+    public class InvServiceLicenceAndUpdateTests : IDisposable
+    {
+        private sealed class Db : EFInventoryDb { public Db() : base("inv_t_wcf") { } }
+        private readonly Db _db = new Db();
+
+        public void Dispose() => _db.Dispose();
+
+        [Fact]
+        public void ActivationIsRefusedAndTheProgramStaysUnlicensed()
+        {
+            int before = StandIns.LogLines("invservice.log", "DoLicensing refused: Testschule pin 482913");
+            var config = new ConfigurationServiceEF(null);
+            // The request GetLizenzWCFPincode builds. InvWCFSrvCommunication.DoLicensing cannot be
+            // compiled on Mono (it names WPF's MessageBox), so its generated client call is made here.
+            var ci = new ClientIdentification { SchulName = "Testschule", TransferIdent = config.GetPinCode(), pincodeeingabe = "482913" };
+
+            using (var srv = new InvClient.ServiceReference2.Service1Client())
+                Assert.Null(srv.DoLicensing(ci));
+
+            Assert.Equal(before + 1, StandIns.LogLines("invservice.log", "DoLicensing refused: Testschule pin 482913"));
+            Assert.False(config.CheckLizenzVorhanden());
+        }
+
+        [Fact]
+        public void UpdateCheckAsksTheServerAndOffersNoDownloadWithoutAnAnswer()
+        {
+            int before = StandIns.LogLines("invservice.log", "NewVersionInventoryExistsMSGb");
+            var config = new ConfigurationServiceEF(null);
+            config.SetConfigurationDatabase(new ConfigurationDatabase(), null);
+
+            var update = new WpfInventory.Common.Lizenzierung(config, null, new ConfigurationDatabase()).CheckDLLForUpdate();
+
+            Assert.Null(update);
+            Assert.Equal(before + 1, StandIns.LogLines("invservice.log", "NewVersionInventoryExistsMSGb"));
+        }
+    }
+
+    /// <summary>The ASV API classes keep their state in statics: one run in the program's order.</summary>
+    [Collection("ASV API")]
+    public class ASVApiStandInTests
+    {
+        [Fact]
+        public void SchoolsYearsClassesAndPupilsAreReadFromTheApi()
+        {
+            _ = StandIns.Run;
+            Assert.True(new CheckApiAlive(StandIns.AsvApi, StandIns.AsvToken).ASVApiRequestConnectioAlive());
+
+            var schulen = new GetApiSchulen(StandIns.AsvApi);
+            Assert.True(schulen.ASVApiRequestGetSchulen(), schulen.ErrorMessage);
+            Assert.Equal(new[] { "S1", "S2" }, schulen.MySchulen.Select(s => s.Id));
+
+            var jahre = new GetApiSchuljahre(StandIns.AsvApi, StandIns.AsvToken) { SchulestammId = "S1" };
+            Assert.True(jahre.ASVApiRequestGetSchuljahre(), jahre.ErrorMessage);
+            ASVApiClient.Schuljahr jahr = Assert.Single(jahre.MySchuljahre);
+            Assert.Equal("2025/26", jahr.Bezeichnung);
+
+            var klassen = new GetApiKlassen(StandIns.AsvApi) { SchuljahrId = jahr.SchuljahrId };
+            Assert.True(klassen.ASVApiRequestGetKlassen(), klassen.ErrorMessage);
+            Assert.Equal(new[] { "5a", "5b" }, klassen.MyKlassen.Select(k => k.Bezeichnung));
+
+            var schueler = new GetApiSchueler(StandIns.AsvApi) { KlassenID = klassen.MyKlassen[0].Id };
+            Assert.True(schueler.ASVApiRequestGetSchuelerDerKlasse(), schueler.ErrorMessage);
+            Assert.Equal(new[] { "Beispiel", "Muster" }, schueler.MyPersonen.Select(p => p.Name));
+            Assert.Equal("anna.beispiel@mail.example", schueler.MyPersonen[0].eMail);
+            Assert.Equal("Lindenstraße", schueler.MyPersonen[0].Strasse);
+        }
+    }
+
+    public class DunningMailTests
+    {
+        [Fact]
+        public void DunningMailArrivesWithThePersonsAddressAndText()
+        {
+            string mailDir = Path.Combine(StandIns.Run, "mail");
+            var optionen = new OptionenObj { Schulname = "Testschule", mwadPostausgangsserver = "localhost", mwPort = "2525",
+                mwMailadresse = "bibliothek@schule.example", mwPasswort = "geheim" };
+            string text = "Liebe Anna Beispiel,\nbitte gib zurück:\n- Rechnen mit Freude 5";
+            int before = Directory.GetFiles(mailDir, "*.eml").Length;
+            // The client MahnServiceEF.SendMail hands its text to (internal to EFDBConnection); SendMail
+            // itself takes an Entities.Person, which Mono cannot load (a WPF-typed field).
+            Type mailClient = typeof(ConfigurationServiceEF).Assembly.GetType("EFDBConnection.Import.myMailClient", true);
+            object client = Activator.CreateInstance(mailClient, optionen);
+
+            string answer = (string)mailClient.GetMethod("GetOrCreateEmailClient").Invoke(client, new object[] { text, optionen.Schulname, "anna.beispiel@mail.example" });
+
+            Assert.Equal("", answer);
+            string[] mails = Directory.GetFiles(mailDir, "*.eml");
+            Assert.Equal(before + 1, mails.Length);
+            MimeMessage mail = MimeMessage.Load(mails.OrderBy(File.GetLastWriteTimeUtc).Last());
+            Assert.Equal("anna.beispiel@mail.example", mail.To.Mailboxes.Single().Address);
+            Assert.Equal("bibliothek@schule.example", mail.From.Mailboxes.Single().Address);
+            Assert.Equal("Testschule", mail.Subject);
+            Assert.Equal(text, mail.TextBody.Replace("\r\n", "\n").TrimEnd());
+        }
+    }
+}

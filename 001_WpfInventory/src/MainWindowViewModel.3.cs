@@ -1,7 +1,6 @@
 using InventoryBibliothek;
-using InventoryBibliothek.helpers;
+using static InventoryBibliothek.helpers;
 using InventoryDBLib;
-using InventoryDBLib.Service;
 using InterfacesService;
 using System;
 using System.Linq;
@@ -14,7 +13,6 @@ using Entities;
 using WpfInventory.Views.Navig;
 using Business;
 using WpfInventory.Views.PopUp;
-using Common;
 using WpfInventory;
 using Unity;
 

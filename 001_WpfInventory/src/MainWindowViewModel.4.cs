@@ -10,8 +10,6 @@ using Unity;
 using Unity.Resolution;
 using WpfInventory.Common;
 using WpfInventory.Common.Infrastructure;
-using WpfInventory.Common.MVVM;
-using WpfInventory.Common.UserDialog;
 using WpfInventory.Views;
 using WpfInventory.Views.Navig;
 

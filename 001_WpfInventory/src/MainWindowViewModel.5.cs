@@ -7,7 +7,6 @@ using System.Windows;
 using System.Windows.Interop;
 
 using InterfacesService;
-using ExtendedGrid.Helpers;
 using Business;
 using Unity;
 using WpfInventory.Common.Infrastructure;
@@ -43,7 +42,7 @@ namespace WpfInventory
                 // The password is taken from the application settings and decrypted before saving,
                 // so the stored options carry the clear value rather than whatever the dialog
                 // held.
-                o.PasswortAnmeldung = WpfInventory.Properties.Settings.Default.optLogOnPasswort.secDecryptString();
+                o.PasswortAnmeldung = InvEncryption.secDecryptString(WpfInventory.Properties.Settings.Default.optLogOnPasswort);
                 _container.Resolve<IOptionenService>().SaveOptionen(o);
 
                 // Services are updated first and the properties written afterwards, so both see
@@ -104,7 +103,7 @@ namespace WpfInventory
         {
             // Both branches close an open manager window, so every call shows a fresh window.
             // Errors while closing are ignored so that the new window still opens.
-            if (_aktViewDLM?.IsLoaded == true && !variante.IsNullOrEmpty())
+            if (_aktViewDLM?.IsLoaded == true && !string.IsNullOrEmpty(variante))
             {
                 try
                 {
@@ -112,7 +111,7 @@ namespace WpfInventory
                 }
                 catch (Exception) { }
             }
-            else if (_aktViewDLM?.IsLoaded == true && variante.IsNullOrEmpty())
+            else if (_aktViewDLM?.IsLoaded == true && string.IsNullOrEmpty(variante))
             {
                 try
                 {
@@ -667,7 +666,7 @@ namespace WpfInventory
                     IGruppenService gs = _container.Resolve<IGruppenService>();
                     // An empty Id marks a new group, which is inserted and added to the navigator.
                     // A group that already has an Id is only updated.
-                    if (neueGruppe.Id.IsNullOrEmpty())
+                    if (string.IsNullOrEmpty(neueGruppe.Id))
                     {
                         gs.InsertGruppe(neueGruppe);
                         _container.Resolve<trvNavigatorVM>().SetNewGroupToNavi(neueGruppe);

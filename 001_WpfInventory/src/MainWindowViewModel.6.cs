@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Windows;
 using System.Windows.Controls;
-using InventoryDBLib.Sicherung;
 using Unity;
 using WpfInventory.Common.Infrastructure;
 using WpfInventory.Views;
@@ -13,7 +12,6 @@ using EFDBConnection;
 using EFEntities;
 using Entities;
 using InterfacesService;
-using Common;
 using IDialogService = InterfacesService.IDialogService;
 using DialogButton = InterfacesService.DialogButton;
 using DialogImage = InterfacesService.DialogImage;
@@ -22,9 +20,6 @@ using System.IO;
 using WpfInventory.Helpers;
 using Business;
 using EFDBConnection.GetData;
-using Business.Drucken;
-using EFDBConnection.Sicherung;
-using InventoryBibliothek.RestAufrufe;
 
 namespace WpfInventory
 {
@@ -528,7 +523,7 @@ namespace WpfInventory
             vb.Width = 520;
             // The dialog lists the backups stored in the database. SelectedVersion is read only
             // after the user confirms.
-            List<Datensicherung> listsicherungen = service.GetAllDatasavesFromDB();
+            List<string> listsicherungen = service.GetAllDatasavesFromDB();
             vm.SetData(listsicherungen);
             bool? result = vb.ShowDialog();
             if (result == true)

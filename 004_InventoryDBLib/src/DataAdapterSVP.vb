@@ -216,7 +216,7 @@ Public Class DataAdapterSVP
         For Each p As NpgsqlParameter In para
             cmd.Parameters.Add(p)
         Next
-        Dim _reader As NpgsqlDataReader = cmd.ExecuteReader(CommandBehavior.Default)
+        cmd.ExecuteNonQuery()
         Return 0
     End Function
     ''' <summary>

@@ -17,5 +17,11 @@ namespace InterfacesService
         List<string> DownloadNewVersion();
         bool GetLizenzWCFPincode(string pincodeeingabe);
         InventoryBibliothek.ConfigurationDatabase _configurationDatabase { get; set; }
+        List<Entities.InvConfigListe> GetConfigParameter(string identgruppe);
+        void SetConfigParameter(List<Entities.InvConfigListe> icl);
+        string CheckDBConnectionInventory(Action<int, string> pgpower, string mandant);
+        bool CheckDBConnectionFremdDB(Action<int, string> pgpower, string mandant);
+        bool CheckDBConnectionInventoryAccess(Action<int, string> pgpower, InventoryBibliothek.ConfigurationDatabase cdb);
+        bool CheckDBConnectionFremdDBSchild(Action<int, string> pgpower, InventoryBibliothek.ConfigurationDatabase cdb);
     }
 }

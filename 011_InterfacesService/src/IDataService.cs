@@ -27,5 +27,6 @@ namespace InterfacesService
         bool SetFach(Entities.Fach fa);
         bool SetSchulart(Entities.Schulart sa);
         void SetUserPasswort(InventoryBibliothek.Users user);
+        List<InventoryBibliothek.Users> GetAllUsers();
     }
 }

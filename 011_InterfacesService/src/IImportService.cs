@@ -14,5 +14,8 @@ namespace InterfacesService
         void ImportLernmittelSVP();
         List<Entities.BU_MOBIL> ReadAllMobilExportData();
         bool BestandsdatenSicherung(Action SetProgressBarValue = null, Action<double> SetProgressBarMaxValue = null);
+        bool MobilPhoneDataExport(string PathSourceDirectory, string SchuljahrId, Action SetProgressBarValue, Action<double> SetProgressBarMaxValue, int VersionsNr);
+        List<List<Entities.VorgangBuchenObj>> ReadExterneDatenBuchungen(string PathToDirectoryRoot);
+        bool insertMobilExportData(Entities.BU_MOBIL obj);
     }
 }

@@ -51,5 +51,8 @@ namespace InterfacesService
         bool DeleteExemplar(string IdExemplar);
         string InetLookup(ref Entities.Lernmittel tmpLernmittel);
         ServerEntities.BookContainer InetLookupBC(ref Entities.Lernmittel tmpLernmittel);
+        void SetExemplarBemerkung(string ExemplarId, string Bemerkung);
+        bool DeleteLernmittel(Entities.Lernmittel lm, bool delAlways);
+        void LookupDeleteIcon(Entities.Lernmittel tmpLernmittel);
     }
 }

@@ -6,5 +6,7 @@ namespace InterfacesService
     public interface ILogOnService
     {
         List<InventoryBibliothek.UsersMandanten> GetAktivUsers();
+        List<InventoryBibliothek.Schule> GetRoutedSchulen(InventoryBibliothek.UsersMandanten user);
+        bool SaveUpdateUser(InventoryBibliothek.UsersMandanten um);
     }
 }

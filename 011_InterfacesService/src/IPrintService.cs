@@ -33,5 +33,6 @@ namespace InterfacesService
         Func<Entities.Person, List<Entities.Exemplar>> funcGetListExemplareDruck { get; set; }
         Func<List<Entities.Paket>> funcGetPaketeDruckliste { get; set; }
         List<EFEntities.est_Druckliste> GetDLVersionenAll(string dlBezeichner);
+        void PrintExmplarLabelList(List<Entities.Exemplar> exemplare, bool designer = false);
     }
 }

@@ -135,6 +135,26 @@ namespace InventoryTests
             Assert.Equal(0, _db.Query("SELECT * FROM bu_mahnwesen WHERE mw_id = @p0", long.Parse(fall.Id)).Rows.Count);
             Assert.Equal("17", _db.Query("SELECT leihschuelerid FROM bu_indi WHERE id = @p0", "F000000003").Rows[0][0].ToString().Trim());
         }
+
+        [Fact]
+        public void ClosingAsLostBookClosesTheCaseAndMarksTheCopyMissing()
+        {
+            _db.Copies("M000000002", ("F000000002", "17"));
+            var mahn = new MahnService(_db.Base, null, new OptionenObj());
+            var fall = Fall("F000000002");
+            mahn.OpenVorgangMahnwesen(fall);
+
+            // A case without an id is passed over.
+            bool ok = mahn.CloseVorgang(new List<MahnwesenObj> { new MahnwesenObj(), fall },
+                                        enumMahnwesenStatusFinishVorgang.BuchVerloren_CloseVorgangLostBook);
+
+            Assert.True(ok);
+            Assert.Equal((int)StatusMW.Closed_RueckgabeMW, _db.Query("SELECT mw_status FROM bu_mahnwesen WHERE mw_id = @p0", long.Parse(fall.Id)).Rows[0][0]);
+            DataRow copy = _db.Query("SELECT * FROM bu_indi WHERE id = @p0", "F000000002").Rows[0];
+            Assert.Equal("J", copy["verschwunden"].ToString().Trim());
+            Assert.Equal("", copy["leihschuelerid"].ToString().Trim());
+            Assert.Equal(1, _db.Query("SELECT * FROM bu_log WHERE blo_bu_indi_id = @p0", "F000000002").Rows.Count);
+        }
     }
 
     [Collection("CommonServices")]

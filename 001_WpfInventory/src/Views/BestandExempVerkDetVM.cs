@@ -10,10 +10,8 @@ using WpfInventory.Common.Infrastructure;
 using Business;
 using System.Collections.Concurrent;
 using System.Linq.Expressions;
-using Entities.Helpers;
 using InventoryDBLib;
 using System.Windows.Controls;
-using Common;
 
 
 namespace WpfInventory.Views

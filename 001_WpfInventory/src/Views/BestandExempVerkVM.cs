@@ -1,6 +1,5 @@
 using Business;
 using Entities;
-using Entities.Helpers;
 using EFEntities;
 using ExtendedGrid;
 using InterfacesService;
@@ -12,7 +11,6 @@ using System.Collections.ObjectModel;
 using System.Linq;
 using System.Windows;
 using System.Windows.Threading;
-using WpfInventory.Common.Enum;
 using WpfInventory.Common.Infrastructure;
 
 

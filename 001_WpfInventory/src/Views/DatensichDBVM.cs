@@ -1,4 +1,3 @@
-using Common.ConnectionInfo;
 using EFDBConnection;
 using InterfacesService;
 using System;

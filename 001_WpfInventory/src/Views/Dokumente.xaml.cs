@@ -1,4 +1,3 @@
-using Common;
 using Entities;
 using InventoryBibliothek;
 using System.Windows;

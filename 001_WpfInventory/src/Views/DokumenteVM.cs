@@ -9,7 +9,6 @@ using System.IO;
 using InventoryBibliothek;
 using System.Collections.Concurrent;
 using WpfInventory.Common.Infrastructure;
-using Common;
 using Business;
 using System.Diagnostics;
 using System.Windows.Forms;

@@ -14,7 +14,6 @@ using System.Security.Cryptography.X509Certificates;
 using System.Net.Mail;
 using ExtendedGrid;
 using InventoryBibliothek;
-using Entities.Boxen;
 using WpfInventory.Common.Infrastructure;
 
 

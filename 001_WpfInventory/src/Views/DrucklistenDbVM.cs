@@ -15,7 +15,6 @@ using InventoryBibliothek;
 using static InventoryBibliothek.helpers;
 using System.ComponentModel;
 using WpfInventory.Common.Infrastructure;
-using Entities.Boxen;
 using ExtendedGrid;
 
 namespace WpfInventory.Views

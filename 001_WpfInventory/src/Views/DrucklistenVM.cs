@@ -13,6 +13,7 @@ using System.IO;
 using System.Net;
 using System.Windows.Input;
 using WpfInventory.Properties;
+using Settings = WpfInventory.Properties.Settings;
 
 namespace WpfInventory.Views
 {

@@ -7,7 +7,6 @@ using System.Windows.Media;
 using InventoryBibliothek;
 
 using WpfInventory.Common.Infrastructure;
-using WpfInventory.Communication;
 using Business;
 using Entities;
 

@@ -1,3 +1,4 @@
+using System.Windows;
 using System.Windows.Controls;
 
 
@@ -15,6 +16,17 @@ namespace WpfInventory.Views
         {
             InitializeComponent();
 
+        }
+
+        // The person grid accepts people dragged from the navigator; the view model decides.
+        private void dataGridPerson_DragOver(object sender, DragEventArgs e)
+        {
+            ((GruppenVM)this.DataContext).listboxdragover(sender, e);
+        }
+
+        private void dataGridPerson_Drop(object sender, DragEventArgs e)
+        {
+            ((GruppenVM)this.DataContext).listboxdrop(sender, e);
         }
 
     }

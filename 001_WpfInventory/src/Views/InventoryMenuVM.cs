@@ -2,11 +2,9 @@ using Business;
 using EFDBConnection;
 using EFDBConnection.GetData;
 using Entities;
-using ExtendedGridControl;
 using InterfacesService;
 using InventoryBibliothek;
 using static InventoryBibliothek.helpers;
-using InventoryDB;
 using InventoryDBLib;
 using System;
 using System.Collections.Generic;
@@ -21,7 +19,6 @@ using System.Xml;
 using Unity;
 using WpfInventory.Common.Infrastructure;
 using WpfInventory.Common.Services;
-using WpfInventory.Views.Controls;
 using WpfInventory.Views.Import;
 
 namespace WpfInventory.Views

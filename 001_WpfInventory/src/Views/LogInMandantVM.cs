@@ -12,7 +12,6 @@ using InterfacesService;
 using InventoryBibliothek;
 using static InventoryBibliothek.helpers;
 using WpfInventory.Common.Infrastructure;
-using Entities.Boxen;
 using ExtendedGrid;
 
 namespace WpfInventory.Views

@@ -1,7 +1,7 @@
 using Entities;
 using EFEntities;
 using InventoryBibliothek;
-using InventoryBibliothek.helpers;
+using static InventoryBibliothek.helpers;
 using InterfacesService;
 using System;
 using System.Collections.Generic;

@@ -8,19 +8,13 @@ using System.Windows.Input;
 using System.Windows.Media;
 using System.Windows.Navigation;
 using WpfInventory.Common.Infrastructure;
-using WpfInventory.ViewModels;
 using Microsoft.Win32;
 using Unity;
 using EFEntities;
-using Services.Interfaces;
 using Entities;
-using EFService;
-using Localize;
-using InventoryBusiness;
 using System.Runtime.ConstrainedExecution;
 using System.Diagnostics;
 using System.Windows.Threading;
-using DataGridSpace;
 
 namespace WpfInventory.Views
 {

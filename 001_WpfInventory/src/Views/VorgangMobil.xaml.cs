@@ -5,7 +5,6 @@ using System.Windows.Controls;
 using System.Collections.Generic;
 using WpfInventory.Common;
 using WpfInventory.Common.Infrastructure;
-using Common;
 using System.Collections.ObjectModel;
 using InterfacesService;
 

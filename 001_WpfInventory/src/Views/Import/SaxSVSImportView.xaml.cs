@@ -1,7 +1,6 @@
 using System.Collections.Generic;
 using System.Windows.Input;
 using WpfInventory;
-using WpfInventory.Views.Base;
 using WpfInventory.Common;
 using WpfInventory.Common.Infrastructure;
 

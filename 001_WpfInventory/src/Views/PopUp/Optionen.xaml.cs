@@ -3,7 +3,6 @@ using System.Windows.Input;
 using WpfInventory.Helpers;
 using WpfInventory.Properties;
 using WpfInventory.Views;
-using WpfInventory.Views.Help;
 
 namespace WpfInventory.Views.PopUp
 {

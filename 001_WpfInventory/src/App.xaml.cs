@@ -37,7 +37,6 @@ namespace WpfInventory
             _container.RegisterType<trvNavigatorVM>("1", new ContainerControlledLifetimeManager());
             _container.RegisterType<trvNavigatorVM>("2", new ContainerControlledLifetimeManager());
             _container.RegisterType<trvNavigatorVM>(new ContainerControlledLifetimeManager());
-            _container.RegisterType<Navigator>(new ContainerControlledLifetimeManager());
             // View models that are resolved again wherever they are needed and must be the one the
             // view or the event wiring uses.
             _container.RegisterType<CommandsVM>(new ContainerControlledLifetimeManager());
@@ -70,6 +69,7 @@ namespace WpfInventory
             if (closed)
             {
                 log.Info("Start ended before the main window was shown");
+                Shutdown();
                 return;
             }
 

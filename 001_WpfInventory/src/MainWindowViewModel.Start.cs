@@ -150,7 +150,6 @@ namespace WpfInventory
         /// </summary>
         private bool InitConnection()
         {
-            _dialogService = _container.Resolve<IDialogService>();
             string connection = CheckDBConnection();
             _appConnectedToDB = string.IsNullOrEmpty(connection);
             if (!_appConnectedToDB)
@@ -188,7 +187,6 @@ namespace WpfInventory
         /// </summary>
         private void InitAppWithoutDBConnection()
         {
-            _appConnectedToDB = false;
             _dialogService = _container.Resolve<IDialogService>();
             _myBase = _container.Resolve<MainWindow>();
             InitMenu();

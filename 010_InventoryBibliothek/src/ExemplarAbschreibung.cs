@@ -9,13 +9,11 @@ namespace InventoryBibliothek
     public static class ExemplarAbschreibung
     {
         private static int _laufzeitJahre = 6;
-        private static bool _linear = true;
         private static bool _verwenden;
 
         public static void Initialize(int laufzeitJahre, bool linear, bool abschreibungVerwenden)
         {
             _laufzeitJahre = laufzeitJahre;
-            _linear = linear;
             _verwenden = abschreibungVerwenden;
         }
 
@@ -26,7 +24,7 @@ namespace InventoryBibliothek
         /// </summary>
         public static string GetAbschreibewertStr(DateTime? beschaffungsDatum, string preis)
         {
-            if (!_verwenden || !_linear || beschaffungsDatum == null || _laufzeitJahre <= 0)
+            if (!_verwenden || beschaffungsDatum == null || _laufzeitJahre <= 0)
                 return preis;
             double wert;
             try { wert = helpers.convertPreisToDouble(preis); }

@@ -74,10 +74,6 @@ namespace Npgsql
     {
         public string BaseConnectionString { get; set; } = "Server=127.0.0.1;Port=5432";
 
-        public NpgsqlConnectionFactory() { }
-
-        public NpgsqlConnectionFactory(string baseConnectionString) { BaseConnectionString = baseConnectionString; }
-
         public DbConnection CreateConnection(string nameOrConnectionString)
             => new NpgsqlConnection(nameOrConnectionString.Contains("=") ? nameOrConnectionString
                 : BaseConnectionString + ";Database=" + nameOrConnectionString);

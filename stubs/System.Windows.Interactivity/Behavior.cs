@@ -1,24 +1,12 @@
 // Stand-in for System.Windows.Interactivity.Behavior<T> (Blend SDK behaviours,
-// System.Windows.Interactivity.dll): a behaviour bound to one element of type T. Attach and Detach
-// run OnAttached and OnDetaching; no first-commit XAML uses the Interaction.Behaviors property, so
-// it is not here.
+// System.Windows.Interactivity.dll): a behaviour bound to one element of type T. No first-commit
+// code or XAML attaches a behaviour (there is no Interaction.Behaviors use), so only the members the
+// behaviour classes override or read are here.
 namespace System.Windows.Interactivity
 {
     public abstract class Behavior<T> : DependencyObject where T : DependencyObject
     {
-        protected T AssociatedObject { get; private set; }
-
-        public void Attach(DependencyObject dependencyObject)
-        {
-            AssociatedObject = (T)dependencyObject;
-            OnAttached();
-        }
-
-        public void Detach()
-        {
-            OnDetaching();
-            AssociatedObject = null;
-        }
+        protected T AssociatedObject { get; }
 
         protected virtual void OnAttached() { }
 

@@ -19,7 +19,7 @@ namespace WpfInventory.Common.Infrastructure
 
         public RelayCommand(Action<object> execute, Predicate<object> canExecute)
         {
-            _execute = execute ?? throw new ArgumentNullException(nameof(execute));
+            _execute = execute;
             _canExecute = canExecute;
         }
 
@@ -46,22 +46,15 @@ namespace WpfInventory.Common.Infrastructure
     public class RelayCommand<T> : ICommand
     {
         readonly Action<T> _execute;
-        readonly Predicate<T> _canExecute;
 
         public RelayCommand(Action<T> execute)
-            : this(execute, null)
         {
-        }
-
-        public RelayCommand(Action<T> execute, Predicate<T> canExecute)
-        {
-            _execute = execute ?? throw new ArgumentNullException(nameof(execute));
-            _canExecute = canExecute;
+            _execute = execute;
         }
 
         public bool CanExecute(object parameter)
         {
-            return _canExecute == null || _canExecute(parameter == null ? default(T) : (T)parameter);
+            return true;
         }
 
         public event EventHandler CanExecuteChanged
@@ -81,11 +74,6 @@ namespace WpfInventory.Common.Infrastructure
     /// </summary>
     public class DelegateCommand : DelegateCommand<object>
     {
-        public DelegateCommand(Action<object> execute)
-            : base(execute)
-        {
-        }
-
         public DelegateCommand(Action<object> execute, Predicate<object> canExecute)
             : base(execute, canExecute)
         {

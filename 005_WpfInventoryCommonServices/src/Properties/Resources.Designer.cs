@@ -24,15 +24,6 @@ namespace WpfInventory.Common.Properties {
             }
         }
 
-        public static global::System.Globalization.CultureInfo Culture {
-            get {
-                return resourceCulture;
-            }
-            set {
-                resourceCulture = value;
-            }
-        }
-
         public static System.Drawing.Bitmap accept_small {
             get { return (System.Drawing.Bitmap)ResourceManager.GetObject("accept_small", resourceCulture); }
         }
@@ -121,16 +112,8 @@ namespace WpfInventory.Common.Properties {
             get { return (System.Drawing.Bitmap)ResourceManager.GetObject("dl28", resourceCulture); }
         }
 
-        public static System.Drawing.Bitmap dl29 {
-            get { return (System.Drawing.Bitmap)ResourceManager.GetObject("dl29", resourceCulture); }
-        }
-
         public static System.Drawing.Bitmap dl3 {
             get { return (System.Drawing.Bitmap)ResourceManager.GetObject("dl3", resourceCulture); }
-        }
-
-        public static System.Drawing.Bitmap dl32 {
-            get { return (System.Drawing.Bitmap)ResourceManager.GetObject("dl32", resourceCulture); }
         }
 
         public static System.Drawing.Bitmap dl4 {
@@ -165,16 +148,8 @@ namespace WpfInventory.Common.Properties {
             get { return (System.Drawing.Bitmap)ResourceManager.GetObject("dl9", resourceCulture); }
         }
 
-        public static string Error {
-            get { return ResourceManager.GetString("Error", resourceCulture); }
-        }
-
         public static System.Drawing.Bitmap Input {
             get { return (System.Drawing.Bitmap)ResourceManager.GetObject("Input", resourceCulture); }
-        }
-
-        public static System.Drawing.Bitmap Lernm3 {
-            get { return (System.Drawing.Bitmap)ResourceManager.GetObject("Lernm3", resourceCulture); }
         }
 
         public static System.Drawing.Bitmap Output {

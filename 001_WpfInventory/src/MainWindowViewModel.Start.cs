@@ -145,18 +145,21 @@ namespace WpfInventory
 
         /// <summary>
         /// Tests the connections and, when they answer, sets up services, options, the user, the
-        /// views and their events. Returns false without a connection (or when the log-in is
-        /// cancelled); the program then runs without the database so the configuration can be fixed.
+        /// views and their events. Without a connection the database configuration is offered; the
+        /// result is then that of its new connection. Returns false when the log-in is cancelled or
+        /// no connection is made; the program then runs without the database.
         /// </summary>
         private bool InitConnection()
         {
+            // The update download of the connection check closes the main window.
+            _myBase = _container.Resolve<MainWindow>();
             string connection = CheckDBConnection();
             _appConnectedToDB = string.IsNullOrEmpty(connection);
             if (!_appConnectedToDB)
             {
                 log.Warn("Keine Verbindung zur Datenbank: " + connection);
-                InitAppWithoutDBConnection();
-                return false;
+                // After an update download the main window is closed and the program ends.
+                return connection != "Download update" && InitAppWithoutDBConnection();
             }
 
             InitServices();
@@ -183,14 +186,17 @@ namespace WpfInventory
         }
 
         /// <summary>
-        /// Without a database only the menu runs, so the database configuration can be opened.
+        /// Without a database only the menu runs, and the database configuration is opened (its
+        /// menu entry needs a user of the database); its OK tries the connection again. Returns
+        /// true when that connection is made.
         /// </summary>
-        private void InitAppWithoutDBConnection()
+        private bool InitAppWithoutDBConnection()
         {
             _dialogService = _container.Resolve<IDialogService>();
             _myBase = _container.Resolve<MainWindow>();
             InitMenu();
             WindowTitle = InventoryName + " - keine Verbindung zur Datenbank";
+            return ShowViewDBConfig();
         }
 
         /// <summary>

@@ -80,14 +80,20 @@ namespace InventoryBibliothek
         public string APIURI { get; set; }
         public string APIToken { get; set; }
 
-        // folders, each ending with a separator
+        // folders, each ending with a separator; the program's own folders are made when first asked for
         public string folderAppStart { get { return AppDomain.CurrentDomain.BaseDirectory; } }
         public string folderRoaming
         {
-            get { return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Inventory") + Path.DirectorySeparatorChar; }
+            get { return Folder(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Inventory")); }
         }
-        public string folderPicturesLM { get { return Path.Combine(folderRoaming, "Pictures", "Lernmittel") + Path.DirectorySeparatorChar; } }
-        public string folderPicturesPerson { get { return Path.Combine(folderRoaming, "Pictures", "Personen") + Path.DirectorySeparatorChar; } }
+        public string folderPicturesLM { get { return Folder(Path.Combine(folderRoaming, "Pictures", "Lernmittel")); } }
+        public string folderPicturesPerson { get { return Folder(Path.Combine(folderRoaming, "Pictures", "Personen")); } }
+
+        private static string Folder(string path)
+        {
+            Directory.CreateDirectory(path);
+            return path + Path.DirectorySeparatorChar;
+        }
 
         public ConfigurationDatabase copy()
         {

@@ -12,9 +12,12 @@ namespace InventoryBibliothek
     {
         private static readonly byte[] entropy = Encoding.Unicode.GetBytes("ENTROPY_PLACEHOLDER");
 
+        /// <summary>
+        /// A password that was never set (null) is stored like an empty one.
+        /// </summary>
         public static string secEncryptString(string input)
         {
-            return Convert.ToBase64String(ProtectedData.Protect(Encoding.Unicode.GetBytes(input), entropy, DataProtectionScope.CurrentUser));
+            return Convert.ToBase64String(ProtectedData.Protect(Encoding.Unicode.GetBytes(input ?? ""), entropy, DataProtectionScope.CurrentUser));
         }
 
         /// <summary>

@@ -2,7 +2,9 @@ using System;
 using System.Data.Entity;
 using System.Data.Entity.Migrations;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
+using System.Xml.Linq;
 using System.Runtime.Remoting.Messaging;
 using System.Runtime.Remoting.Proxies;
 using EFDBConnection;
@@ -153,6 +155,53 @@ namespace InventoryTests
             using (var ctx = new ModelDBInventory())
                 Assert.Equal(6, ctx.BU_Update.Count());
             Assert.Single(import.Calls);
+        }
+    }
+
+    /// <summary>The start with the shipped settings of 001's App.config (ASV, one PostgreSQL server).</summary>
+    [Collection("EF")]
+    public class EFConnectionTests : IDisposable
+    {
+        private sealed class Db : EFInventoryDb { public Db() : base("inv_t_conn") { } }
+        private readonly Db _db = new Db();
+
+        public void Dispose() => _db.Dispose();
+
+        [Fact]
+        public void ShippedSettingsReachTheASVDatabaseTheInventoryDatabaseAndTheSchools()
+        {
+            _ = StandIns.Run; // database asv is made by the stand-ins' script
+            string root = AppDomain.CurrentDomain.BaseDirectory;
+            while (!File.Exists(Path.Combine(root, "WpfInventory.sln"))) root = Path.GetDirectoryName(root.TrimEnd('/'));
+            var settings = XDocument.Load(Path.Combine(root, "001_WpfInventory", "src", "App.config")).Descendants("setting")
+                .ToDictionary(s => (string)s.Attribute("name"), s => (string)s.Element("value"));
+            ConfigurationDatabase.Schulverwaltung = settings["conSchulverwaltung"];
+            // the password is entered in the DB configuration; the strings as GetConfigurationFromStringsDual builds them
+            var config = new ConfigurationDatabase { Server = settings["conHost"], Port = int.Parse(settings["conPort"]), Datenbank = settings["conDB"], Benutzer = settings["conUser"], Passwort = "inventory" };
+            string server = "Port=" + config.Port + ";Server=" + config.Server + ";User Id=" + config.Benutzer + ";Password=" + config.Passwort;
+            config.ConnectionStrASV = server + ";Database=" + config.Datenbank;
+            ModelDBInventory.myConnection = config.ConnectionStrInventory = server + ";Database=" + new NpgsqlConnectionStringBuilder(ModelDBInventory.myConnection).Database;
+            ModelDBASV.myConnection = config.ConnectionStrASV;
+            var dialog = new CallRecorder<IDialogService>();
+            var service = new ConfigurationServiceEF(dialog.Object);
+            service.SetConfigurationDatabase(config, new UnityContainer());
+
+            // A new database is made by the migrations on first use (the check's own CreateIfNotExists
+            // lists the types of EFDBConnection, which Mono cannot).
+            using (var ctx = new ModelDBInventory())
+                ctx.Database.Initialize(false);
+            Assert.Equal("", service.CheckDBConnectionInventory((p, t) => { }, "inventory"));
+            Assert.True(service.CheckDBConnectionFremdDB((p, t) => { }, "inventory"));
+            Assert.Empty(dialog.Calls);
+
+            var schulen = new PersonServiceEF(config).InitSchulen();
+            Assert.Equal(new[] { "S1", "S2" }, schulen.Select(s => s.Id));
+            Assert.Equal("2025/26", Assert.Single(new PersonServiceEF(config).InitSchuljahr(schulen[0])).Bezeichnung);
+
+            // the ISBN run lists the cover folder of a new installation
+            string roaming = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Inventory");
+            if (Directory.Exists(roaming)) Directory.Delete(roaming, true);
+            Assert.Empty(Directory.GetFiles(config.folderPicturesLM));
         }
     }
 

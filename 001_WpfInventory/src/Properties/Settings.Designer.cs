@@ -274,7 +274,7 @@ namespace WpfInventory.Properties {
         
         [global::System.Configuration.UserScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("")]
+        [global::System.Configuration.DefaultSettingValueAttribute("inventory")]
         public string conUser {
             get {
                 return ((string)(this["conUser"]));

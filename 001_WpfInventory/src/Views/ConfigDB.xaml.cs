@@ -97,6 +97,8 @@ namespace WpfInventory.Views
             tbSchild.Text = DBConfigNetzwerkPfadSchild;
             DBConfigNetzwerkPfadInv = ((ConfigDBVM)DataContext).config.NetzwerkpfadInventory;
             tbSchildInv.Text = DBConfigNetzwerkPfadInv;
+            pwbox.Password = ((ConfigDBVM)DataContext).config.Passwort;
+            pwboxinv.Password = ((ConfigDBVM)DataContext).config.pgPasswortInv;
         }
         private void Button_Click(object sender, RoutedEventArgs e)
         {
@@ -107,6 +109,10 @@ namespace WpfInventory.Views
         {
             ((ConfigDBVM)DataContext).config.NetzwerkpfadSchild = this.tbSchild.Text;
             ((ConfigDBVM)DataContext).config.NetzwerkpfadInventory = this.tbSchildInv.Text;
+            ((ConfigDBVM)DataContext).config.Passwort = this.pwbox.Password;
+            ((ConfigDBVM)DataContext).config.pgPasswortInv = this.pwboxinv.Password;
+            // The Schulverwaltung field edits the dialog's copy; the save and the start read the static.
+            InventoryBibliothek.ConfigurationDatabase.Schulverwaltung = ((ConfigDBVM)DataContext).config.SV;
             this.DialogResult = true;
         }
         /// <summary>

@@ -109,6 +109,7 @@ namespace WpfInventory.Views
                     // folder; a still open viewer holding that file makes the write fail and the
                     // message is shown.
                     string ords = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\Briririo" ;
+                    Directory.CreateDirectory(ords);
                     string path = Path.Combine(ords, "InventoryExport.pdf");
 
                     File.WriteAllBytes(path, AktuellesObjekt.dokument);

@@ -29,19 +29,7 @@ Public Class MahnwesenTests
         _port = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         _maildir = TestUmgebung.NeuerOrdner()
-        ' Mono's System.Net.Mail.SmtpClient negotiates STARTTLS as TLS 1.0 only (.NET on Windows
-        ' uses TLS 1.2), which OpenSSL 3 refuses by default; the server's TLS context is opened
-        ' down to TLS 1.0 for this client.
-        Dim start = "import runpy, ssl, sys" & vbLf &
-            "orig = ssl.create_default_context" & vbLf &
-            "def legacy(*a, **k):" & vbLf &
-            "    ctx = orig(*a, **k); ctx.minimum_version = ssl.TLSVersion.TLSv1; ctx.set_ciphers('DEFAULT:@SECLEVEL=0'); return ctx" & vbLf &
-            "ssl.create_default_context = legacy" & vbLf &
-            "sys.argv = [sys.argv[1]] + sys.argv[2:]" & vbLf &
-            "runpy.run_path(sys.argv[0], run_name='__main__')"
-        Dim skript = IO.Path.Combine(_maildir, "start_smtp.py")
-        IO.File.WriteAllText(skript, start)
-        _smtp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-W ignore """ & skript & """ """ & TestUmgebung.RepoDatei("stubs/smtp/run_smtp.py") & """ --port " & _port & " --maildir """ & _maildir & """") With {
+        _smtp = Process.Start(New ProcessStartInfo("/usr/bin/python3", """" & TestUmgebung.RepoDatei("stubs/smtp/run_smtp.py") & """ --port " & _port & " --maildir """ & _maildir & """") With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
         Assert.Contains("smtp listening", _smtp.StandardOutput.ReadLine())
         Dim zertifikat = New System.Security.Cryptography.X509Certificates.X509Certificate2(IO.Path.Combine(_maildir, "smtp-cert.pem"))

@@ -11,8 +11,10 @@ using Xunit;
 namespace InventoryTests
 {
     /// <summary>
-    /// The ADO services of 005 over the VB library on PostgreSQL, wired as the program does for
-    /// "SVP": BaseDBData, its adapter and Plausibilitaet, whose own DDL makes the bu_* tables. The
+    /// The ADO services of 005 over the VB library, wired as RegisterServicesADO does: BaseDBData,
+    /// its adapter and Plausibilitaet, whose own DDL makes the bu_* tables. The program runs them for
+    /// STANDALONE, SPLAN and SCHILD on Access files (not to be had here); with Schulverwaltung "SVP"
+    /// BaseDBData.GetAdapter gives them its PostgreSQL adapter, which is what runs here. The
     /// tables live in a database of their own (the INVENTORY_PG database's name + "_services"),
     /// because CreateDBTables drops and remakes them.
     /// </summary>

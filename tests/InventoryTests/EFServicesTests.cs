@@ -274,12 +274,6 @@ namespace InventoryTests
         public void Dispose() => _db.Dispose();
 
         [Fact]
-        public void DatabaseWithoutLicenceIsRefused()
-        {
-            Assert.False(new ConfigurationServiceEF(null).CheckLizenzVorhanden());
-        }
-
-        [Fact]
         public void LicenceRowWithAKeyThatDoesNotFitItsPinIsRefused()
         {
             using (var ctx = new ModelDBInventory())

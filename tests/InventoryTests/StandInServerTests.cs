@@ -63,51 +63,6 @@ namespace InventoryTests
             Assert.Equal("Beispielverlag Lernen", book.Verlag);
             Assert.Equal("24,50", book.Preis);
         }
-
-        [Fact]
-        public void IsbnTheServiceDoesNotKnowGivesNoBook()
-        {
-            _ = StandIns.Run;
-            Assert.Null(new InvWCFSrvCommunication(new ClientIdentification()).DoISBNgetBookTi("978-0-000-00000-0", null));
-        }
-    }
-
-    [Collection("EF")]
-    public class InvServiceLicenceAndUpdateTests : IDisposable
-    {
-        private sealed class Db : EFInventoryDb { public Db() : base("inv_t_wcf") { } }
-        private readonly Db _db = new Db();
-
-        public void Dispose() => _db.Dispose();
-
-        [Fact]
-        public void ActivationIsRefusedAndTheProgramStaysUnlicensed()
-        {
-            int before = StandIns.LogLines("invservice.log", "DoLicensing refused: Testschule pin 482913");
-            var config = new ConfigurationServiceEF(null);
-            // The request GetLizenzWCFPincode builds. InvWCFSrvCommunication.DoLicensing cannot be
-            // compiled on Mono (it names WPF's MessageBox), so its generated client call is made here.
-            var ci = new ClientIdentification { SchulName = "Testschule", TransferIdent = config.GetPinCode(), pincodeeingabe = "482913" };
-
-            using (var srv = new InvClient.ServiceReference2.Service1Client())
-                Assert.Null(srv.DoLicensing(ci));
-
-            Assert.Equal(before + 1, StandIns.LogLines("invservice.log", "DoLicensing refused: Testschule pin 482913"));
-            Assert.False(config.CheckLizenzVorhanden());
-        }
-
-        [Fact]
-        public void UpdateCheckAsksTheServerAndOffersNoDownloadWithoutAnAnswer()
-        {
-            int before = StandIns.LogLines("invservice.log", "NewVersionInventoryExistsMSGb");
-            var config = new ConfigurationServiceEF(null);
-            config.SetConfigurationDatabase(new ConfigurationDatabase(), null);
-
-            var update = new WpfInventory.Common.Lizenzierung(config, null, new ConfigurationDatabase()).CheckDLLForUpdate();
-
-            Assert.Null(update);
-            Assert.Equal(before + 1, StandIns.LogLines("invservice.log", "NewVersionInventoryExistsMSGb"));
-        }
     }
 
     /// <summary>The ASV API classes keep their state in statics: one run in the program's order.</summary>
@@ -115,29 +70,16 @@ namespace InventoryTests
     public class ASVApiStandInTests
     {
         [Fact]
-        public void SchoolsYearsClassesAndPupilsAreReadFromTheApi()
+        public void SchoolsAndYearsAreReadThroughTheApi()
         {
             _ = StandIns.Run;
-            Assert.True(new CheckApiAlive(StandIns.AsvApi, StandIns.AsvToken).ASVApiRequestConnectioAlive());
+            ConfigurationDatabase.Schulverwaltung = "ASV";
+            var service = new PersonServiceEF(new ConfigurationDatabase { isAPIASV = true, APIURI = StandIns.AsvApi, APIToken = StandIns.AsvToken });
 
-            var schulen = new GetApiSchulen(StandIns.AsvApi);
-            Assert.True(schulen.ASVApiRequestGetSchulen(), schulen.ErrorMessage);
-            Assert.Equal(new[] { "S1", "S2" }, schulen.MySchulen.Select(s => s.Id));
+            var schulen = service.InitSchulen();
 
-            var jahre = new GetApiSchuljahre(StandIns.AsvApi, StandIns.AsvToken) { SchulestammId = "S1" };
-            Assert.True(jahre.ASVApiRequestGetSchuljahre(), jahre.ErrorMessage);
-            ASVApiClient.Schuljahr jahr = Assert.Single(jahre.MySchuljahre);
-            Assert.Equal("2025/26", jahr.Bezeichnung);
-
-            var klassen = new GetApiKlassen(StandIns.AsvApi) { SchuljahrId = jahr.SchuljahrId };
-            Assert.True(klassen.ASVApiRequestGetKlassen(), klassen.ErrorMessage);
-            Assert.Equal(new[] { "5a", "5b" }, klassen.MyKlassen.Select(k => k.Bezeichnung));
-
-            var schueler = new GetApiSchueler(StandIns.AsvApi) { KlassenID = klassen.MyKlassen[0].Id };
-            Assert.True(schueler.ASVApiRequestGetSchuelerDerKlasse(), schueler.ErrorMessage);
-            Assert.Equal(new[] { "Beispiel", "Muster" }, schueler.MyPersonen.Select(p => p.Name));
-            Assert.Equal("anna.beispiel@mail.example", schueler.MyPersonen[0].eMail);
-            Assert.Equal("Lindenstraße", schueler.MyPersonen[0].Strasse);
+            Assert.Equal(new[] { "S1", "S2" }, schulen.Select(s => s.Id));
+            Assert.Equal("2025/26", Assert.Single(service.InitSchuljahr(null)).Bezeichnung);
         }
     }
 

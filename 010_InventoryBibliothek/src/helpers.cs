@@ -150,11 +150,14 @@ namespace InventoryBibliothek
         #endregion
 
         /// <summary>
-        /// "12,50 €", "12,50" and "12.50" give 12.5; anything else throws FormatException.
+        /// "12,50 €", "12,50" and "12.50" give 12.5; no price (null or empty) gives 0; anything
+        /// else throws FormatException.
         /// </summary>
         public static double convertPreisToDouble(string preis)
         {
             string p = (preis ?? string.Empty).Replace("€", "").Trim();
+            if (p.Length == 0)
+                return 0;
             if (p.Contains(".") && !p.Contains(","))
                 return double.Parse(p, CultureInfo.InvariantCulture);
             return double.Parse(p, NumberStyles.Number, deDE);

@@ -867,8 +867,22 @@ namespace EFDBConnection.GetData
         {
             var rs = CreatePrintExecutor();
             var Liste = new DrucklistenVorschau((int)DruckListenNamen.LernmittelsListe);
-            Liste.RelativPath = "Listen\\LabelLernmittel.lbl";
+            Liste.RelativPath = "Listen\\Lernmittel.lst";
+            Liste.FileName = "Lernmittel.lst";
             Liste.printWithDesigner = false;
+
+            var ds = CreatePrintTableSubUeap();
+            foreach (var lm in dt)
+            {
+                var row = ds.Tables["UEAP"].NewRow();
+                MapPrintDataLM(ref row, lm);
+                ds.Tables["UEAP"].Rows.Add(row);
+            }
+
+            if (ds.Tables["UEAP"].Rows.Count > 0)
+                ds.Tables["UEAP"].Rows.RemoveAt(0);
+
+            rs.StartDataList(GetDrucklisteFromDB(Liste), ds, Liste, "SubjDaten");
         }
 
         /// <summary>

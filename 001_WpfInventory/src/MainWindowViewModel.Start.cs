@@ -350,6 +350,7 @@ namespace WpfInventory
             suchenVM.ExemplarSelected += eventPersonProperties_ExemplarSelected;
 
             _container.Resolve<BestandVM>().eveNeueExemplare += ShowViewNeueExemplare;
+            _container.Resolve<BestandVM>().eveExemplareVerkauft += ShowViewExemplareVerkauft;
             _container.Resolve<VorgangBuchenVM>("VorgBvm").eveScannerInput += vm_eveScannerInput;
         }
 
@@ -406,6 +407,7 @@ namespace WpfInventory
             suchenVM.ExemplarSelected -= eventPersonProperties_ExemplarSelected;
 
             _container.Resolve<BestandVM>().eveNeueExemplare -= ShowViewNeueExemplare;
+            _container.Resolve<BestandVM>().eveExemplareVerkauft -= ShowViewExemplareVerkauft;
             _container.Resolve<VorgangBuchenVM>("VorgBvm").eveScannerInput -= vm_eveScannerInput;
             _container.Resolve<DrucklistenVM>().eveStartDrucklistenManager -= ShowDrucklistenManager;
         }

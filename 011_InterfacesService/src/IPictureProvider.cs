@@ -10,6 +10,7 @@ namespace InterfacesService
         BitmapImage LoadBU_MOBILVorgangPicture(int nummer);
         bool CopyImageLernmittel(string filePathname);
         BitmapImage GetImageSchuler(Entities.Person schueler);
+        BitmapImage GetImageLernmittel(string isbn);
         bool SaveImageLernmittelToDB(BitmapImage img, string filename, string beschreibung);
         bool SaveImageLernmittelToDBsingleton(string myFile);
         bool CopyBU_MOBILAllLMPictures(string pathDestination);

@@ -58,6 +58,10 @@ namespace WpfInventory.Views
         /// Opens the dialog for new copies (ExemplareListEventArgs with the title and its copies).
         /// </summary>
         public event EventHandler eveNeueExemplare;
+        /// <summary>
+        /// Opens the sold copies for a date range (LernmittelListEventArgs).
+        /// </summary>
+        public event EventHandler eveExemplareVerkauft;
         #endregion
 
         #region Konstruktor
@@ -71,6 +75,7 @@ namespace WpfInventory.Views
             _printService = _container.Resolve<IPrintService>();
             _dialogService = _container.Resolve<IDialogService>();
             _InfoMsgRepo = _container.Resolve<IInfoMsgRepository>();
+            RefreshListLernmittel();
         }
         #endregion
 
@@ -89,6 +94,7 @@ namespace WpfInventory.Views
             _commands.InitButton7(ExecBestandDrucken, canExecBestandDrucken, "Bestand drucken", "Die Lernmittel in der angezeigten Reihenfolge drucken", false);
             _commands.InitButton8(ExecInetLookup, canExecIsbn, "ISBN-Suche", "Die Buchdaten des Lernmittels über die ISBN suchen", false);
             _commands.InitButton9(ExecBuchcover, canExecIsbn, "Buchcover", "Falsches Cover oder falsche Buchdaten melden, eigenes Bild verwenden", false);
+            _commands.InitButton10(ExecExemplareVerkauft, null, "Verkaufte Exemplare", "Die verkauften Exemplare eines Zeitraums anzeigen", false);
         }
 
         #region Properties
@@ -175,7 +181,7 @@ namespace WpfInventory.Views
         }
 
         /// <summary>
-        /// Loads the copies of the selected title (and the titles on first use).
+        /// Loads the copies and the cover of the selected title (and the titles on first use).
         /// </summary>
         public void ExemplareGetAndMap()
         {
@@ -191,6 +197,7 @@ namespace WpfInventory.Views
             }
             List<Exemplar> exemplare = _lmService.GetExemplareDesLernmittels(AktuellesLernmittel.Id);
             AktuellesLernmittel.Exemplare = exemplare;
+            AktuellesLernmittel.CoverLernmittel = _pictureProvider.GetImageLernmittel(AktuellesLernmittel.ISBN);
             ListExemplare = new ObservableCollection<Exemplar>(exemplare);
         }
 
@@ -320,6 +327,7 @@ namespace WpfInventory.Views
                 _InfoMsgRepo.SetInfoMessage(new InfoMsg($"Keine Buchdaten zur ISBN {lm.ISBN} gefunden ({ergebnis}).", enumErrorIcons.Warn));
                 return;
             }
+            lm.CoverLernmittel = gefunden.CoverLernmittel = _pictureProvider.GetImageLernmittel(lm.ISBN);
             INetLookupFinalize dlg = new INetLookupFinalize();
             INetLookupFinalizeVM vm = (INetLookupFinalizeVM)dlg.DataContext;
             if (!vm.SetInitValues(gefunden) || dlg.ShowDialog() != true)
@@ -428,6 +436,11 @@ namespace WpfInventory.Views
         private void ExecEtikettenDrucken()
         {
             _printService.PrintExmplarLabelList(ListExemplareSelected.OfType<Exemplar>().ToList());
+        }
+
+        private void ExecExemplareVerkauft()
+        {
+            eveExemplareVerkauft?.Invoke(this, new LernmittelListEventArgs(null));
         }
         #endregion
     }

@@ -68,18 +68,19 @@ namespace InventoryTests
         }
     }
 
-    /// <summary>Records the calls made on an interface the code under test is handed; each answers true.</summary>
+    /// <summary>Records the calls made on an interface the code under test is handed; each answers what answer gives, else true.</summary>
     public sealed class CallRecorder<T> : RealProxy
     {
         public readonly List<string> Calls = new List<string>();
-        public CallRecorder() : base(typeof(T)) { }
+        private readonly Func<IMethodCallMessage, object> _answer;
+        public CallRecorder(Func<IMethodCallMessage, object> answer = null) : base(typeof(T)) { _answer = answer; }
         public T Object => (T)GetTransparentProxy();
 
         public override IMessage Invoke(IMessage msg)
         {
             var call = (IMethodCallMessage)msg;
             Calls.Add(call.MethodName);
-            return new ReturnMessage(true, null, 0, call.LogicalCallContext, call);
+            return new ReturnMessage(_answer?.Invoke(call) ?? true, null, 0, call.LogicalCallContext, call);
         }
     }
 
@@ -383,6 +384,21 @@ namespace InventoryTests
 
             using (var ctx = new ModelDBInventory())
                 Assert.Equal(new[] { "jpg S1", "pdf S2" }, ctx.BU_Dokumente.ToList().Select(d => d.fileending + " " + d.personid).OrderBy(x => x));
+        }
+
+        [Fact]
+        public void ClosingACaseBecauseTheCopyIsBackInStockReturnsTheCopy()
+        {
+            var copy = new Entities.Exemplar { IdExemplar = "E1", IdLeihnehmer = "S1", ausgeliehen = true };
+            // the EF copy service builds an InfoMsg, which Mono cannot load: its calls are recorded
+            var lernmittel = new CallRecorder<ILernmittelService>(call => call.MethodName == "GetExemplarById" ? copy : null);
+
+            new MahnServiceEF(lernmittel.Object, new CallRecorder<ILogbuchService>().Object, null).CloseVorgang(
+                new List<Entities.MahnwesenObj> { new Entities.MahnwesenObj { ExemplarId = "E1" } }, enumMahnwesenStatusFinishVorgang.ZurückInsLager);
+
+            Assert.Equal(new[] { "GetExemplarById", "UpdateExemplar" }, lernmittel.Calls);
+            Assert.Null(copy.IdLeihnehmer);
+            Assert.Equal(enumLernmittelStatus.inBesta, copy.Status);
         }
 
         private static long CountPackageRows()

@@ -356,6 +356,7 @@ namespace WpfInventory
             suchenVM.ExemplarSelected += eventPersonProperties_ExemplarSelected;
 
             _container.Resolve<BestandVM>().eveNeueExemplare += ShowViewNeueExemplare;
+            _container.Resolve<BestandVM>().eveExemplareVerkauft += ShowViewExemplareVerkauft;
             _container.Resolve<VorgangBuchenVM>("VorgBvm").eveScannerInput += vm_eveScannerInput;
         }
 
@@ -412,6 +413,7 @@ namespace WpfInventory
             suchenVM.ExemplarSelected -= eventPersonProperties_ExemplarSelected;
 
             _container.Resolve<BestandVM>().eveNeueExemplare -= ShowViewNeueExemplare;
+            _container.Resolve<BestandVM>().eveExemplareVerkauft -= ShowViewExemplareVerkauft;
             _container.Resolve<VorgangBuchenVM>("VorgBvm").eveScannerInput -= vm_eveScannerInput;
             _container.Resolve<DrucklistenVM>().eveStartDrucklistenManager -= ShowDrucklistenManager;
         }

@@ -79,10 +79,7 @@ namespace WpfInventory
 
 
                 objFilterNavigator MyFilter = new objFilterNavigator();
-                // The cast unboxes a bool? and throws if DialogResult is null. ShowDialog normally
-                // leaves it true or false, but a dialog closed without either would make this line
-                // fail.
-                if ((bool)window.DialogResult)
+                if (window.DialogResult == true)
                 {
                     FilterActive = true;
                     // Reloads without a full refresh before applying the filter, so

@@ -93,10 +93,13 @@ namespace WpfInventory.Views
         #region Buttons
         /// <summary>
         /// A null action clears the button. The button stays enabled while canExec answers true
-        /// (or when no canExec is given).
+        /// (or when no canExec is given). Every view that takes the toolbar sets button 1 first,
+        /// so button 1 clears the buttons 2 to 10 of the view before.
         /// </summary>
         private void InitButton(int nr, Action exec, Func<bool> canExec, string text, string toolTip, bool contextMenue)
         {
+            if (nr == 1)
+                for (int i = 2; i <= 10; i++) InitButton(i, null, null, null, "", false);
             ToolbarButton button = Buttons[nr - 1];
             button.Command = exec == null ? null : new RelayCommand(o => exec(), o => canExec == null || canExec());
             button.Text = text;

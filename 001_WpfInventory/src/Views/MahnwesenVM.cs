@@ -121,9 +121,6 @@ namespace WpfInventory.Views
             this._InfoMsgRepo = u_InfoMsgRepo;
             _PrintService = ps;
         }
-        /// <summary>
-        /// Button 9 is not set here, so whatever the previous view left on it stays.
-        /// </summary>
         public override void AnmeldenAnCommands()
         {
             

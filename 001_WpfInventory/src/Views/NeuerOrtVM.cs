@@ -63,10 +63,8 @@ namespace WpfInventory.Views
 			this.Bezeichnung = aktuellerO.Bezeichnung;
 			this.Bemerkung = string.IsNullOrEmpty(aktuellerO.Bemerkung) ? string.Empty : aktuellerO.Bemerkung;
 			
-			// LagerArt is set before aktuelleLagerArt, so its setter can add the name to ListArt
-			// if it is missing.
+			// LagerArt selects the entry of ListArt with this name, adding it if it is missing.
 			this.LagerArt = aktuellerO.LagerArt.Bezeichnung;
-			this.aktuelleLagerArt = aktuellerO.LagerArt;
 
 			this.flagModifyOrNew = false;
 
@@ -120,7 +118,7 @@ namespace WpfInventory.Views
 						.ToList();
 
 					// An unknown name becomes a new Ort_Art in the list only; it is not saved
-					// here, and aktuelleLagerArt is not switched to it.
+					// here. Either way aktuelleLagerArt is switched to the entry of that name.
 					if (vorhandeneLagerArt.Count == 0)
 					{
 						var newEintragLagerArt = new Ort_Art();
@@ -129,6 +127,7 @@ namespace WpfInventory.Views
 					}
 
 					_LagerArt = value;
+					aktuelleLagerArt = ListArt.First(s => s.Bezeichnung == value);
                     RaisePropertyChanged("LagerArt");
 				}
 			}
@@ -196,8 +195,7 @@ namespace WpfInventory.Views
 				new RelayCommand(Ok, canOk);
 
 		/// <summary>
-		/// OK stays disabled until a storage type object is chosen; typed text alone does not
-		/// enable it.
+		/// OK stays disabled until a storage type is chosen or typed.
 		/// </summary>
 		private bool canOk(object obj) => aktuelleLagerArt != null;
 

@@ -47,10 +47,10 @@ namespace WpfInventory.Helpers
             if (dg.SelectedIndex >= 0)
             {
                 ((InvBase)dg.Items[dg.SelectedIndex]).isSelected = !((InvBase)dg.Items[dg.SelectedIndex]).isSelected;
-                // Refresh redraws rows so the check icon follows isSelected, which raises no
-                // change notice of its own.
-                dg.Items.Refresh();
                 (dg.GetValue(SelctionAuswahlCheckProperty) as ICommand).Execute(dg.SelectedItem);
+                // Refresh redraws rows so the check follows isSelected and what the command
+                // changed, neither of which raises a change notice of its own.
+                dg.Items.Refresh();
             }
         }
 

@@ -1,5 +1,6 @@
 using InventoryBibliothek;
 using Unity;
+using WpfInventory.Common.Services;
 using WpfInventory.Views;
 using Xunit;
 
@@ -22,6 +23,24 @@ namespace InventoryTests
             Assert.Equal("Dokument löschen", commands.Buttons[0].Text);
             for (int i = 4; i < 10; i++)
                 Assert.Null(commands.Buttons[i].Command);
+        }
+    }
+
+    [Collection("CommonServices")]
+    public class NeuerOrtVMTests
+    {
+        readonly CommonServicesDb _db;
+        public NeuerOrtVMTests(CommonServicesDb db) { _db = db; }
+
+        // On a database without the type, the type typed into the dialog must enable OK.
+        [Fact]
+        public void ATypedNewLocationTypeEnablesOk()
+        {
+            var vm = new NeuerOrtVM(new OrteService(_db.Base));
+
+            vm.LagerArt = "Schrank im Flur";
+
+            Assert.True(vm.OkCommand.CanExecute(null));
         }
     }
 }

@@ -959,16 +959,13 @@ namespace EFDBConnection.GetData
                     }
 
                 }
-                // The result of the restore is not passed on; true is returned once it has run
-                // without throwing.
-                BestandsdatenRuecksicherungASV(_allUserPath, setProgressBarValue, setProgressBarMaxValue);
+                return BestandsdatenRuecksicherungASV(_allUserPath, setProgressBarValue, setProgressBarMaxValue);
             }
             catch (Exception ex)
             {
                 log.Error(ex);
                 return false;
             }
-            return true;
         }
 
 

@@ -2583,13 +2583,15 @@ namespace EFDBConnection.GetData
                                     }
                                 }
                             }
-                            string fachid = drGruppe["fach_id"].ToString()?.Trim();
+                            // A column that is null in every row is missing from the backup file
+                            // (WriteXml leaves it out): the value then stays null.
+                            string fachid = m_dsBU_GRUPPE.Tables[0].Columns.Contains("fach_id") ? drGruppe["fach_id"].ToString()?.Trim() : null;
 
                             // Unlike CheckFach in the older import, a subject that cannot be
                             // resolved leaves the group without a subject.
                             gruppe.fach = CheckFachASV(fachid, context);
 
-                            gruppe.schulart = drGruppe["schulart"].ToString().Trim();
+                            if (m_dsBU_GRUPPE.Tables[0].Columns.Contains("schulart")) gruppe.schulart = (drGruppe["schulart"] as string)?.Trim();
                             if (dsBU_GRUPPE_Person.Tables.Count > 0)
                             {
                                 DataRowCollection drColGruppePerson;
@@ -2677,9 +2679,11 @@ namespace EFDBConnection.GetData
                             est_Paket paket = new est_Paket();
                             paket.bezeichnung = drPaket["bezeichnung"].ToString()?.Trim();
 
-                            paket.schulart = drPaket["schulart"].ToString().Trim();
+                            // A column that is null in every row is missing from the backup file
+                            // (WriteXml leaves it out): the value then stays null.
+                            if (m_dsBU_PAKET.Tables[0].Columns.Contains("schulart")) paket.schulart = (drPaket["schulart"] as string)?.Trim();
 
-                            string fachbez = drPaket["fach_id"].ToString()?.Trim();
+                            string fachbez = m_dsBU_PAKET.Tables[0].Columns.Contains("fach_id") ? drPaket["fach_id"].ToString()?.Trim() : null;
 
                             if (!string.IsNullOrEmpty(fachbez))
                             {
@@ -2692,7 +2696,7 @@ namespace EFDBConnection.GetData
                             // package is skipped.
                             paket.sort = int.Parse(drPaket["sort"].ToString());
 
-                            string id = drPaket["jahrgang_id"].ToString()?.Trim();
+                            string id = m_dsBU_PAKET.Tables[0].Columns.Contains("jahrgang_id") ? drPaket["jahrgang_id"].ToString()?.Trim() : null;
 
                             if (!string.IsNullOrEmpty(id) && m_dsJahrgang.Tables.Count > 0)
                             {

@@ -11,9 +11,10 @@ Public Module helper
 		Synchronisation
 		BasisImport
 		MigrationSVP
-		importASV
-		importASVSax
 		Synchronize = Synchronisation
+		' the menu's ASV XML sync and base import (InventoryMenuVM AssSync, AssBasis)
+		importASV = Synchronisation
+		importASVSax = BasisImport
 	End Enum
 
 	Public Const hlpMinPraktikantenId As Double = 900000000

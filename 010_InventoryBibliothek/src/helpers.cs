@@ -73,7 +73,6 @@ namespace InventoryBibliothek
             SchuCloud,
             StudiPlaner,
             ASV_IQES_Mvp3,
-            LokalASV,
             LocalSAXDBASV,
             LocalSAXDBASVInventar,
             SAXDB,
@@ -96,6 +95,8 @@ namespace InventoryBibliothek
             SchILD = Schild, schild = Schild,
             standAlone = Standalone,
             SAxSVS = SaxSVS, SAX = SaxSVS,
+            // the local SaxSVS database (DataServiceSax, PersonServiceSax) that the import menu serves
+            LokalASV = SaxSVS,
         }
 
         #region condition letters (N neu, G gut, M mittel, S schlecht, U unbekannt, Z unzureichend)

@@ -562,6 +562,7 @@ namespace WpfInventory.Views
                     DataSet datas = GetDatasetOutofExcel("Schulkartei - SKBuch.xls angeben!");
                     if (datas != null)
                     {
+                        helpers.ReplaceColumnFirstRowProblem(ref datas);
                         if (CheckValidExcelSchuelerSKBuch(datas))
                         {
                             IPersonenService dbIP = _container.Resolve<IPersonenService>();
@@ -573,9 +574,10 @@ namespace WpfInventory.Views
                             {
                                 try
                                 {
-                                    // A cancel here yields null, the validator then throws, and
+                                    // A cancel here yields null, the header step then throws, and
                                     // the catch only logs it. The pupils already imported stay.
                                     DataSet datas1 = GetDatasetOutofExcel("Schulkartei BUECHER.xls angeben!");
+                                    helpers.ReplaceColumnFirstRowProblem(ref datas1);
                                     if (CheckValidExcelBestandSchulkartei(datas1))
                                     {
                                         RenameDataColumnsAtlantisBestand(datas1);
@@ -1042,6 +1044,7 @@ namespace WpfInventory.Views
                 DataSet datas = GetDatasetOutofExcel("Bestandsdaten angeben!");
                 if (datas != null)
                 {
+                    helpers.ReplaceColumnFirstRowProblem(ref datas);
                     if (CheckValidExcelBestandAtlantis(datas))
                     {
                         IPersonenService dbIP = _container.Resolve<IPersonenService>();
@@ -1094,6 +1097,7 @@ namespace WpfInventory.Views
                     DataSet datas1 = GetDatasetOutofExcel("Schülerdaten angeben!");
                     if (datas1 != null)
                     {
+                        helpers.ReplaceColumnFirstRowProblem(ref datas1);
                         if (CheckValidExcelAtlantisKlasseSchueler(datas1))
                         {
                             RenameDataColumnsAtlantisExemplar(datas1);

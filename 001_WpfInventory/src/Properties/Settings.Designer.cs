@@ -418,7 +418,7 @@ namespace WpfInventory.Properties {
         
         [global::System.Configuration.UserScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("")]
+        [global::System.Configuration.DefaultSettingValueAttribute("bibliothek@schule.example")]
         public string mwMailadresse {
             get {
                 return ((string)(this["mwMailadresse"]));
@@ -430,7 +430,7 @@ namespace WpfInventory.Properties {
         
         [global::System.Configuration.UserScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("")]
+        [global::System.Configuration.DefaultSettingValueAttribute("geheim")]
         public string mwPasswort {
             get {
                 return ((string)(this["mwPasswort"]));
@@ -442,7 +442,7 @@ namespace WpfInventory.Properties {
         
         [global::System.Configuration.UserScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("")]
+        [global::System.Configuration.DefaultSettingValueAttribute("2525")]
         public string mwPort {
             get {
                 return ((string)(this["mwPort"]));
@@ -574,7 +574,7 @@ namespace WpfInventory.Properties {
         
         [global::System.Configuration.UserScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("")]
+        [global::System.Configuration.DefaultSettingValueAttribute("127.0.0.1")]
         public string mwadPostausgangsserver {
             get {
                 return ((string)(this["mwadPostausgangsserver"]));

@@ -396,14 +396,13 @@ namespace EFDBConnection.GetData
                 // _optionen is only set by SetOptionen, so that method must be called before any
                 // mail is sent.
                 EMailSender emailsender = new EMailSender(this, _optionen);
-                emailsender.ExecEmailQueueSend(listExemplare, pers);
+                return emailsender.ExecEmailQueueSend(listExemplare, pers);
             }
             catch (Exception e)
             {
                 log.Error(e);
                 return false;
             }
-            return true;
         }
 
         bool IMahnService.SendMail(List<MahnwesenObj> JobList, Person pers)

@@ -24,14 +24,16 @@ namespace EFDBConnection.Import
 		/// With an invalid address, only the person's status is set to UngueltigeMailAdresse and
 		/// nothing is sent. Otherwise the body is the salutation, then the item list, then
 		/// mwEMailtext2. The person is held in a field, so one instance serves one call at a time.
+		/// True when the mail went out (the mail client answered with no message).
 		/// </summary>
-		public void ExecEmailQueueSend(List<Exemplar> u_JobList, Person person)
+		public bool ExecEmailQueueSend(List<Exemplar> u_JobList, Person person)
 		{
 			_pers = person;
 
 			if (!helpers.isEMailValid(_pers.eMail))
 			{
 				mahnService.UpdatePersonStatus(_pers.Id, helpers.enuStatusMahnwesen.UngueltigeMailAdresse);
+				return false;
 			}
 			else
 			{
@@ -41,7 +43,7 @@ namespace EFDBConnection.Import
 				emailBody = emailBody + "\r\n\r\n" + _optionen.mwEMailtext2;
 
 				myMailClient myMC = new myMailClient(_optionen);
-				myMC.GetOrCreateEmailClient(emailBody, _optionen.Schulname, _pers.eMail);
+				return string.IsNullOrEmpty(myMC.GetOrCreateEmailClient(emailBody, _optionen.Schulname, _pers.eMail));
 			}
 		}
 

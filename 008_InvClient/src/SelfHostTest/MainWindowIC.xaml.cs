@@ -44,8 +44,8 @@ namespace SelfHostTest
         /// </summary>
         const int _blocksize = 50000;
         /// <summary>
-        /// Holds the whole file being uploaded, with its hash. It is filled only once, so later
-        /// calls to SetFileContainer reuse the bytes and hash read the first time.
+        /// Holds the whole file being uploaded, with its hash. SetFileContainer fills it when it is
+        /// null; the upload button empties it before each file.
         /// </summary>
         private FileContainer _merkerFileUL = null;
 
@@ -99,8 +99,19 @@ namespace SelfHostTest
         {
         }
 
+        /// <summary>
+        /// Sends the chosen file to the service (SetFileContainer). A new file is read each time.
+        /// </summary>
         private void Button_Click_UploadToServer(object sender, RoutedEventArgs e)
         {
+            using (var ofd = new System.Windows.Forms.OpenFileDialog())
+            {
+                if (ofd.ShowDialog() == System.Windows.Forms.DialogResult.OK)
+                {
+                    _merkerFileUL = null;
+                    SetFileContainer(Path.GetDirectoryName(ofd.FileName), Path.GetFileName(ofd.FileName));
+                }
+            }
         }
 
         /// <summary>

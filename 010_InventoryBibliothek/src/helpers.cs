@@ -295,8 +295,8 @@ namespace InventoryBibliothek
         }
 
         /// <summary>
-        /// Protects a message for this machine (DPAPI, LocalMachine); the loopback service reads it
-        /// with decryptArray.
+        /// Protects a message for this machine (DPAPI, LocalMachine). The service stand-in keeps the
+        /// requests unread; decryptArray reads its answers, which it protects the same way.
         /// </summary>
         public static byte[] encryptArray(byte[] data)
         {

@@ -2,9 +2,12 @@
 // http://tempuri.org/IService1/*) that 008_InvClient's ServiceReference2.Service1Client calls.
 // Usage: mono InvServiceServer.exe [baseAddress] [version] [dataFolder]
 //   baseAddress default http://127.0.0.1:18733/InvService ; version: the newest program version this
-//   stand-in knows (default 4084) ; dataFolder default ./data beside the exe (covers/, uploads/).
+//   stand-in knows (default 4084) ; dataFolder default ./data beside the exe (covers/, uploads/,
+//   reports/, versions/).
 // Book data comes from books.json beside the exe. Licence activation is always refused (null answer).
 // Encrypted arguments (InfoSRVUni, NewVersionInventoryExistsMSGb) are kept as they are, not decoded.
+// Update check: a file placed in versions/ whose name is a number above the version argument
+// (e.g. versions/4085.exe) is answered as a newer version, as the client's helpers.decryptArray reads it.
 // Stops on Ctrl+C / kill.
 using ServerEntities;
 using System;
@@ -24,17 +27,14 @@ namespace InvServiceServer
         [OperationContract] BookContainer GetBookWithISBN(ClientIdentification ident, string isbn);
         [OperationContract] BookContainer GetBookWithISBNTi(ClientIdentification ident, string isbn, string Title1);
         [OperationContract] byte[] InfoSRVUni(byte[] ba);
-        [OperationContract] void GetBookDeleteImage(BookContainer bc);
         [OperationContract] bool SetUploadFile(ClientIdentification ident, FileContainer fc);
-        [OperationContract] bool NewVersionInventoryExists(int myVersion, ClientIdentification ident);
-        [OperationContract] string[] NewVersionInventoryExistsMSG(int myVersion, ClientIdentification ident);
         [OperationContract] byte[] NewVersionInventoryExistsMSGb(byte[] ba);
     }
 
     public class Service1 : IService1
     {
         internal static int Version;
-        internal static string Covers, Uploads;
+        internal static string Covers, Uploads, Reports, Versions;
         internal static List<BookContainer> Books;
         static readonly object _lock = new object();
 
@@ -59,19 +59,14 @@ namespace InvServiceServer
 
         public BookContainer GetBookWithISBNTi(ClientIdentification ident, string isbn, string Title1) => GetBookWithISBN(ident, isbn);
 
-        // The cover upload comes encrypted: it is kept as received, under its SHA-1, without an answer.
+        // The report of a wrong cover (the title's ISBN and cover) comes encrypted: it is recorded as
+        // received in reports/, under its SHA-1, without an answer; the covers stay as they are.
         public byte[] InfoSRVUni(byte[] ba)
         {
-            string name = Path.Combine(Covers, "upload-" + Hex(ba) + ".bin");
+            string name = Path.Combine(Reports, "wrong-cover-" + Hex(ba) + ".bin");
             File.WriteAllBytes(name, ba ?? new byte[0]);
-            Log("InfoSRVUni kept " + name);
+            Log("InfoSRVUni wrong-cover report " + name);
             return null;
-        }
-
-        public void GetBookDeleteImage(BookContainer bc)
-        {
-            foreach (var f in CoverFiles(bc?.ISBN ?? "").ToList()) File.Delete(f);
-            Log("GetBookDeleteImage " + bc?.ISBN);
         }
 
         // Fragments come in order (PaketCounter 0..PaketCounterMax-1); the last one checks the SHA-1
@@ -92,20 +87,20 @@ namespace InvServiceServer
             }
         }
 
-        public bool NewVersionInventoryExists(int myVersion, ClientIdentification ident)
-        {
-            Log("NewVersionInventoryExists " + myVersion + " (known " + Version + ")");
-            return myVersion < Version;
-        }
-
-        public string[] NewVersionInventoryExistsMSG(int myVersion, ClientIdentification ident) =>
-            NewVersionInventoryExists(myVersion, ident) ? new[] { "Version " + Version + " ist verfügbar (installiert: " + myVersion + ")." } : null;
-
-        // The version travels encrypted here; without reading it there is nothing to report.
+        // The request (with the client's version) stays unread: the answer names the newest version
+        // held in versions/ when it is above the version argument, else null (no update).
         public byte[] NewVersionInventoryExistsMSGb(byte[] ba)
         {
-            Log("NewVersionInventoryExistsMSGb " + (ba?.Length ?? 0) + " bytes, not readable: no answer");
-            return null;
+            int newest = Directory.GetFiles(Versions).Select(f => int.TryParse(Path.GetFileNameWithoutExtension(f), out int v) ? v : 0)
+                .DefaultIfEmpty(0).Max();
+            Log("NewVersionInventoryExistsMSGb " + (ba?.Length ?? 0) + " bytes, newest held " + newest + " (known " + Version + ")");
+            if (newest <= Version) return null;
+            var ic = new InfoContainer { msg = new List<string> { "Version " + newest + " ist verfügbar (bisher " + Version + ")." } };
+            using (var ms = new MemoryStream())
+            {
+                new System.Runtime.Serialization.DataContractSerializer(typeof(InfoContainer)).WriteObject(ms, ic);
+                return ProtectedData.Protect(ms.ToArray(), null, DataProtectionScope.LocalMachine);
+            }
         }
 
         static IEnumerable<string> CoverFiles(string isbn) =>
@@ -135,6 +130,8 @@ namespace InvServiceServer
             string data = args.Length > 2 ? args[2] : Path.Combine(exeDir, "data");
             Service1.Covers = Directory.CreateDirectory(Path.Combine(data, "covers")).FullName;
             Service1.Uploads = Directory.CreateDirectory(Path.Combine(data, "uploads")).FullName;
+            Service1.Reports = Directory.CreateDirectory(Path.Combine(data, "reports")).FullName;
+            Service1.Versions = Directory.CreateDirectory(Path.Combine(data, "versions")).FullName;
             using (var fs = File.OpenRead(Path.Combine(exeDir, "books.json")))
                 Service1.Books = ((BookFile)new DataContractJsonSerializer(typeof(BookFile)).ReadObject(fs)).books;
 

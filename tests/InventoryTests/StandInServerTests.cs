@@ -108,6 +108,23 @@ namespace InventoryTests
             Assert.Null(update);
             Assert.Equal(before + 1, StandIns.LogLines("invservice.log", "NewVersionInventoryExistsMSGb"));
         }
+
+        [Fact]
+        public void UpdateCheckOffersTheNewerVersionTheServerHolds()
+        {
+            string placed = Path.Combine(StandIns.Run, "invservice", "versions", "4085.exe");
+            File.WriteAllBytes(placed, new byte[] { 1 });
+            try
+            {
+                var config = new ConfigurationServiceEF(null);
+                config.SetConfigurationDatabase(new ConfigurationDatabase(), null);
+
+                var update = new WpfInventory.Common.Lizenzierung(config, null, new ConfigurationDatabase()).CheckDLLForUpdate();
+
+                Assert.Contains("Version 4085", Assert.Single(update));
+            }
+            finally { File.Delete(placed); }
+        }
     }
 
     /// <summary>The ASV API classes keep their state in statics: one run in the program's order.</summary>

@@ -73,7 +73,6 @@ namespace InventoryBibliothek
             SchuCloud,
             StudiPlaner,
             ASV_IQES_Mvp3,
-            LokalASV,
             LocalSAXDBASV,
             LocalSAXDBASVInventar,
             SAXDB,
@@ -96,6 +95,8 @@ namespace InventoryBibliothek
             SchILD = Schild, schild = Schild,
             standAlone = Standalone,
             SAxSVS = SaxSVS, SAX = SaxSVS,
+            // the local SaxSVS database (DataServiceSax, PersonServiceSax) that the import menu serves
+            LokalASV = SaxSVS,
         }
 
         #region condition letters (N neu, G gut, M mittel, S schlecht, U unbekannt, Z unzureichend)
@@ -297,8 +298,8 @@ namespace InventoryBibliothek
         }
 
         /// <summary>
-        /// Protects a message for this machine (DPAPI, LocalMachine); the loopback service reads it
-        /// with decryptArray.
+        /// Protects a message for this machine (DPAPI, LocalMachine). The service stand-in keeps the
+        /// requests unread; decryptArray reads its answers, which it protects the same way.
         /// </summary>
         public static byte[] encryptArray(byte[] data)
         {

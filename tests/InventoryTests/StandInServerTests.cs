@@ -65,6 +65,26 @@ namespace InventoryTests
         }
     }
 
+    public class InvServiceUpdateTests
+    {
+        [Fact]
+        public void UpdateCheckOffersTheNewerVersionTheServerHolds()
+        {
+            string placed = Path.Combine(StandIns.Run, "invservice", "versions", "4085.exe");
+            File.WriteAllBytes(placed, new byte[] { 1 });
+            try
+            {
+                var config = new ConfigurationServiceEF(null);
+                config.SetConfigurationDatabase(new ConfigurationDatabase(), null);
+
+                var update = new WpfInventory.Common.Lizenzierung(config, null, new ConfigurationDatabase()).CheckDLLForUpdate();
+
+                Assert.Contains("Version 4085", Assert.Single(update));
+            }
+            finally { File.Delete(placed); }
+        }
+    }
+
     /// <summary>The ASV API classes keep their state in statics: one run in the program's order.</summary>
     [Collection("ASV API")]
     public class ASVApiStandInTests

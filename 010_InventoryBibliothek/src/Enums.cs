@@ -199,14 +199,15 @@ namespace InventoryBibliothek
         Verkauf,
         Verschwunden,
         Ausmustern,
+        Umgebucht,
+        ZurückInsLager,
+        SonstigenGrund,
         loeschen,
+        vernichtet,
         NurVorgangLMDeleteAktiv,
         BuchVerkauft_CloseVorgangDelete,
         BuchVerloren_CloseVorgangLostBook,
         WennNichtZurueckggegeben_CloseVorgang,
-
-        // the reasons of the close dialog, each the change of the copy that its text names
-        ZurückInsLager = Rueckgabe, Umgebucht = Verkauf, SonstigenGrund = Verschwunden, vernichtet = Ausmustern,
     }
 
     public enum enumLernmittelStatus

@@ -21,7 +21,8 @@ namespace InventoryBibliothek
         }
 
         /// <summary>
-        /// Any failure (not Base64, another user, plain text) gives the empty string.
+        /// A value that is not protected for this user (a setting shipped as plain text, such as the
+        /// mail settings' password) is taken as it stands; null gives the empty string.
         /// </summary>
         public static string secDecryptString(string encryptedData)
         {
@@ -31,7 +32,7 @@ namespace InventoryBibliothek
             }
             catch (Exception)
             {
-                return "";
+                return encryptedData ?? "";
             }
         }
     }

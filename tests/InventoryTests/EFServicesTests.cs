@@ -4,7 +4,6 @@ using System.Data.Entity.Migrations;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Xml.Linq;
 using System.Runtime.Remoting.Messaging;
 using System.Runtime.Remoting.Proxies;
 using EFDBConnection;
@@ -172,10 +171,7 @@ namespace InventoryTests
         public void ShippedSettingsReachTheASVDatabaseTheInventoryDatabaseAndTheSchools()
         {
             _ = StandIns.Run; // database asv is made by the stand-ins' script
-            string root = AppDomain.CurrentDomain.BaseDirectory;
-            while (!File.Exists(Path.Combine(root, "WpfInventory.sln"))) root = Path.GetDirectoryName(root.TrimEnd('/'));
-            var settings = XDocument.Load(Path.Combine(root, "001_WpfInventory", "src", "App.config")).Descendants("setting")
-                .ToDictionary(s => (string)s.Attribute("name"), s => (string)s.Element("value"));
+            var settings = StandIns.ShippedSettings();
             ConfigurationDatabase.Schulverwaltung = settings["conSchulverwaltung"];
             // the password is entered in the DB configuration; the strings as GetConfigurationFromStringsDual builds them
             var config = new ConfigurationDatabase { Server = settings["conHost"], Port = int.Parse(settings["conPort"]), Datenbank = settings["conDB"], Benutzer = settings["conUser"], Passwort = "inventory" };

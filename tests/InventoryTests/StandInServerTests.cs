@@ -42,6 +42,15 @@ namespace InventoryTests
             }
         }
 
+        /// <summary>The user settings the program ships (001's App.config), by name.</summary>
+        public static System.Collections.Generic.Dictionary<string, string> ShippedSettings()
+        {
+            string root = AppDomain.CurrentDomain.BaseDirectory;
+            while (!File.Exists(Path.Combine(root, "WpfInventory.sln"))) root = Path.GetDirectoryName(root.TrimEnd('/'));
+            return System.Xml.Linq.XDocument.Load(Path.Combine(root, "001_WpfInventory", "src", "App.config")).Descendants("setting")
+                .ToDictionary(s => (string)s.Attribute("name"), s => (string)s.Element("value"));
+        }
+
         public static int LogLines(string log, string text)
             => File.ReadAllLines(Path.Combine(Run, "logs", log)).Count(l => l.Contains(text));
     }
@@ -109,8 +118,10 @@ namespace InventoryTests
         public void DunningMailArrivesWithThePersonsAddressAndText()
         {
             string mailDir = Path.Combine(StandIns.Run, "mail");
-            var optionen = new OptionenObj { Schulname = "Testschule", mwadPostausgangsserver = "localhost", mwPort = "2525",
-                mwMailadresse = "bibliothek@schule.example", mwPasswort = "geheim" };
+            // the mail options as InitOptionen takes them from the shipped settings
+            var settings = StandIns.ShippedSettings();
+            var optionen = new OptionenObj { Schulname = "Testschule", mwadPostausgangsserver = settings["mwadPostausgangsserver"], mwPort = settings["mwPort"],
+                mwMailadresse = settings["mwMailadresse"], mwPasswort = InvEncryption.secDecryptString(settings["mwPasswort"]) };
             string text = "Liebe Anna Beispiel,\nbitte gib zurück:\n- Rechnen mit Freude 5";
             int before = Directory.GetFiles(mailDir, "*.eml").Length;
             // The client MahnServiceEF.SendMail hands its text to (internal to EFDBConnection); SendMail

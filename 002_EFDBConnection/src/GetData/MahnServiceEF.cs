@@ -62,6 +62,7 @@ namespace EFDBConnection.GetData
                         switch (Vorgangart)
                         {
                             case enumMahnwesenStatusFinishVorgang.Rueckgabe:
+                            case enumMahnwesenStatusFinishVorgang.ZurückInsLager: // the close dialog's reason for this change
                                 {
                                     // logging 
                                     _serviceLogging.WriteLogMessage(Mapping.MapExemplar(exemplarObj), VorgangVergabe.Rueckgabe, exemplarObj.Zustand);
@@ -82,6 +83,7 @@ namespace EFDBConnection.GetData
                                     break;
                                 }
                             case enumMahnwesenStatusFinishVorgang.Verkauf:
+                            case enumMahnwesenStatusFinishVorgang.Umgebucht: // the close dialog's reason for this change
                                 {
                                     // behebung des Exemplars
                                     exemplarObj.ausgeliehen = false;
@@ -94,6 +96,7 @@ namespace EFDBConnection.GetData
                                     break;
                                 }
                             case enumMahnwesenStatusFinishVorgang.Verschwunden:
+                            case enumMahnwesenStatusFinishVorgang.SonstigenGrund: // the close dialog's reason for this change
                                 {
                                     // logging 
                                     _serviceLogging.WriteLogMessage(Mapping.MapExemplar(exemplarObj), VorgangVergabe.Verschwendet, enumLernmittelZustand.bt_1_verschwunden);
@@ -111,6 +114,7 @@ namespace EFDBConnection.GetData
                                     break;
                                 }
                             case enumMahnwesenStatusFinishVorgang.Ausmustern:
+                            case enumMahnwesenStatusFinishVorgang.vernichtet: // the close dialog's reason for this change
                                 {
                                     // A retired exemplar's case is deleted rather than kept as
                                     // closed, so it won't show up among the inactive cases either.

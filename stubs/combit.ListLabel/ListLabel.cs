@@ -1,11 +1,11 @@
 // Stand-in for combit List & Label (assembly combit.ListLabel28, namespace combit.Reporting), the
-// commercial report renderer. It renders nothing and opens no designer and no printer: it keeps what
-// it is given (data source, project file, export file) and turns a print or export into a plain text
-// listing of the bound data (Output); Export writes that listing to the requested file (a text file,
-// also when a .pdf name is asked for). The last job is kept in ListLabel.LastJob for tests.
-// Only the members the callers use are present.
+// commercial report renderer. It opens no designer and no printer. A layout (project file) here is
+// plain text, one line per table: "Table: Field Field ..."; a print or export renders, for each line,
+// every row of that table of the bound DataSet as the listed fields' values (tab-separated). A table
+// the data lacks prints nothing; a field the table lacks is an error, as in a real layout. Print sends
+// the text to standard output (the printer here); Export writes it to the requested file (a text
+// file, also when a .pdf name is asked for). Only the members the callers use are present.
 using System;
-using System.Collections;
 using System.Data;
 using System.IO;
 using System.Linq;
@@ -29,21 +29,16 @@ namespace combit.Reporting
     {
         public ExportConfiguration(LlExportTarget target, string exportFile, string projectFile)
         {
-            Target = target;
             ExportFile = exportFile;
             ProjectFile = projectFile;
         }
 
-        public LlExportTarget Target { get; }
         public string ExportFile { get; }
         public string ProjectFile { get; }
     }
 
     public class ListLabel
     {
-        /// <summary>The instance that ran the latest Design, Print or Export.</summary>
-        public static ListLabel LastJob { get; private set; }
-
         public string LicensingInfo { get; set; }
         public bool CompressStorage { get; set; }
         public string DebugLogFilePath { get; set; }
@@ -54,31 +49,24 @@ namespace combit.Reporting
         public LlDebug Debug { get; set; }
         public LlAutoMasterMode AutoMasterMode { get; set; }
 
-        public object DataSource { get; private set; }
-        public string DataMember { get; private set; }
-        public LlProject Project { get; private set; }
-        public string ProjectFile { get; private set; }
-        public string ExportFile { get; private set; }
-        /// <summary>Text listing of the bound data made by the latest Print or Export.</summary>
-        public string Output { get; private set; }
+        private DataSet _data;
 
         public void SetDataBinding(object dataSource, string dataMember)
         {
-            DataSource = dataSource;
-            DataMember = dataMember;
+            _data = dataSource as DataSet;
         }
 
         /// <summary>No designer here: the layout file is left as it is. A missing one is an error
         /// unless AutoFileAlsoNew allows a new project.</summary>
         public void Design(LlProject project, string file)
         {
-            Start(project, file, AutoFileAlsoNew);
+            if (!AutoFileAlsoNew && !File.Exists(file))
+                throw new ListLabelException("Project file not found: " + file);
         }
 
         public void Print(LlProject project, string file, bool showFileSelect)
         {
-            Start(project, file, false);
-            Output = Listing();
+            Console.Out.Write(Render(file));
         }
 
         public void Print(LlProject project, string file, bool showFileSelect, LlPrintMode printMode)
@@ -94,45 +82,29 @@ namespace combit.Reporting
 
         public void Export(ExportConfiguration config)
         {
-            Start(LlProject.List, config.ProjectFile, false);
-            ExportFile = config.ExportFile;
-            Output = Listing();
-            File.WriteAllText(ExportFile, Output, Encoding.UTF8);
+            File.WriteAllText(config.ExportFile, Render(config.ProjectFile), Encoding.UTF8);
         }
 
-        private void Start(LlProject project, string file, bool mayBeNew)
+        /// <summary>The layout's lines in turn: each row of the named table as its listed fields.</summary>
+        private string Render(string file)
         {
-            Project = project;
-            ProjectFile = file;
-            LastJob = this;
-            if (!mayBeNew && !File.Exists(file))
+            if (!File.Exists(file))
                 throw new ListLabelException("Project file not found: " + file);
-        }
-
-        /// <summary>The data member's table first, then the other tables: name, column names and
-        /// one tab-separated line per row.</summary>
-        private string Listing()
-        {
             var sb = new StringBuilder();
-            sb.AppendLine(Project + " " + ProjectFile);
-            if (DataSource is DataSet ds)
+            foreach (var line in File.ReadAllLines(file).Where(l => l.Trim() != ""))
             {
-                foreach (DataTable t in ds.Tables.Cast<DataTable>().OrderBy(t => t.TableName == DataMember ? 0 : 1))
-                    AppendTable(sb, t);
+                int colon = line.IndexOf(':');
+                if (colon < 0)
+                    throw new ListLabelException("Layout line without a table: " + line);
+                var table = _data?.Tables[line.Substring(0, colon).Trim()];
+                if (table == null) continue;
+                var fields = line.Substring(colon + 1).Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
+                foreach (var f in fields.Where(f => !table.Columns.Contains(f)))
+                    throw new ListLabelException("Unknown field " + table.TableName + "." + f);
+                foreach (DataRow r in table.Rows)
+                    sb.AppendLine(string.Join("\t", fields.Select(f => Convert.ToString(r[f]))));
             }
-            else if (DataSource is DataTable dt)
-                AppendTable(sb, dt);
-            else if (DataSource is IEnumerable items)
-                foreach (var item in items) sb.AppendLine(Convert.ToString(item));
             return sb.ToString();
-        }
-
-        private static void AppendTable(StringBuilder sb, DataTable t)
-        {
-            sb.AppendLine("[" + t.TableName + "] " + t.Rows.Count);
-            sb.AppendLine(string.Join("\t", t.Columns.Cast<DataColumn>().Select(c => c.ColumnName)));
-            foreach (DataRow r in t.Rows)
-                sb.AppendLine(string.Join("\t", r.ItemArray.Select(v => Convert.ToString(v))));
         }
     }
 }

@@ -3,7 +3,8 @@ Imports InventoryDBLib
 ''' <summary>
 ''' Barcode labels of the copies not yet printed (APT_LLPrintExec.CheckExemplare): the copies are
 ''' picked in dlgDruckAnzExemplare, printed through List &amp; Label (stand-in) and, when the user
-''' confirms, marked as printed.
+''' confirms, marked as printed. With "PDF on print" set, the print is also exported to Docs, which the
+''' test reads.
 ''' </summary>
 <Collection("VB-Bibliothek")>
 Public Class EtikettenTests
@@ -24,7 +25,8 @@ Public Class EtikettenTests
         IO.Directory.CreateDirectory(IO.Path.Combine(ordner, "Listen"))
         ' The school's own label layout (Druckliste 1) is used instead of the shipped one.
         p.m_DListe1 = IO.Path.Combine(ordner, "Listen", "LabelLernmittel.lbl")
-        IO.File.WriteAllText(p.m_DListe1, "Etikett")
+        IO.File.WriteAllText(p.m_DListe1, "UEAP: Barcode")
+        p._optionen.optCreatePrintPDF = True
         U.Meldungen()
 
         U.Antworten("Haben Sie die angezeigten Labels ausgedruckt?") = "Yes"
@@ -45,9 +47,7 @@ Public Class EtikettenTests
             U.Antworten.Clear()
         End Try
 
-        Dim etiketten = CType(combit.Reporting.ListLabel.LastJob.DataSource, DataSet).Tables("UEAP").Rows
-        Assert.Equal(1, etiketten.Count)
-        Assert.Equal("B" & erstes, etiketten(0)("Barcode"))
+        Assert.Equal({"B" & erstes}, IO.File.ReadAllLines(IO.Directory.GetFiles(IO.Path.Combine(ordner, "Docs")).Single()))
         Assert.Equal("J", U.Tabelle("select bcdruckjn from bu_indi where id = '" & erstes & "'").Rows(0)(0).ToString())
         Assert.Equal("N", U.Tabelle("select bcdruckjn from bu_indi where id = '" & zweites & "'").Rows(0)(0).ToString())
         Assert.Equal({"Haben Sie"}, U.Meldungen().Select(Function(m) m.Substring(0, 9)))

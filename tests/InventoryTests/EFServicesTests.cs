@@ -120,7 +120,7 @@ namespace InventoryTests
         }
 
         [Fact]
-        public void FirstStartSeedsUsersAndRightsAndRunsEveryUpdateOnce()
+        public void FirstStartSeedsUsersRightsAndPrintListsAndRunsEveryUpdateOnce()
         {
             var import = new CallRecorder<IImportService>();
             StartServices(import).InsertDefaultDataToDB();
@@ -137,6 +137,10 @@ namespace InventoryTests
                 var updates = ctx.BU_Update.ToList();
                 Assert.Equal(6, updates.Count);
                 Assert.All(updates, u => Assert.True(u.ausgeführt));
+
+                // every shipped template of the Listen folder as its first version
+                Assert.Equal(System.IO.Directory.GetFiles(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Listen")).Length,
+                    ctx.BU_Druckliste.Count(d => d.beschreibung == "ListnLabel" && d.version == 1));
             }
             // the relation update saves the stock first
             Assert.Equal(new[] { "BestandsdatenSicherung" }, import.Calls);

@@ -10,5 +10,6 @@ namespace InterfacesService
         bool ExportAllDokuments(string exportpath, string dokart);
         List<Entities.Dokument> GetAllgemeineDokumente(string key);
         List<Entities.Dokument> GetDokumentePerson(Entities.Person p);
+        bool SaveDokumentPerson(Entities.Dokument neuesDokument);
     }
 }

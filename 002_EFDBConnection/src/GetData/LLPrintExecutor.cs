@@ -1,6 +1,7 @@
 // LLPrintExecutor of the in-house library (not in the repository), written from its callers in
 // PrintServiceEF and the VB sibling APT_LLPrintExec: it hands a List & Label template kept in the
-// database (byte[]) and the print data to List & Label, for printing or for the designer.
+// database (byte[]) and the print data to List & Label, for printing or for the designer. With the
+// option "PDF on print" a print for a person is also exported and saved as that person's document.
 // It lives here because it needs the service interfaces (011), which sit above InventoryBibliothek.
 using combit.Reporting;
 using Entities;
@@ -16,6 +17,7 @@ namespace Business
     {
         public ListLabel _listLabel;
         public Person _aktuellePerson;
+        public OptionenObj _optionen;
         /// <summary>Raised after the designer ran: sender is the DrucklistenVorschau holding the edited template, e the file.</summary>
         public event EventHandler<string> SaveEditedPrintVorlage;
 
@@ -73,12 +75,35 @@ namespace Business
                     }
                 }
                 else
+                {
+                    if (_optionen?.optCreatePrintPDF == true && _aktuellePerson != null)
+                        SavePrintAsDokument(file, dl);
                     _listLabel.Print(project, file, false);
+                }
             }
             catch (ListLabelException ex)
             {
                 _serviceMSGRepo.SetInfoMessage(new InfoMsg("Druckliste " + dl.FileName + ": " + ex.Message, DateTime.Now, enumErrorIcons.Warning));
             }
+        }
+
+        /// <summary>The PDF copy is exported with the same layout before printing and stored with the person.</summary>
+        private void SavePrintAsDokument(string file, DrucklistenVorschau dl)
+        {
+            string pdf = Path.ChangeExtension(file, ".pdf");
+            _listLabel.Export(new ExportConfiguration(LlExportTarget.Pdf, pdf, file));
+            _serviceDokumente.SaveDokumentPerson(new Dokument
+            {
+                dokument = File.ReadAllBytes(pdf),
+                personid = _aktuellePerson.Id,
+                personart = _aktuellePerson.personArt,
+                beschreibung = dl.Description ?? dl.FileName,
+                dokart = "Ausdruck",
+                filename = Path.GetFileName(pdf),
+                fileending = "pdf",
+                datumanlage = DateTime.Now
+            });
+            File.Delete(pdf);
         }
     }
 }

@@ -60,8 +60,8 @@ namespace EFDBConnection.GetData
 
         /// <summary>
         /// Reuses one executor per service instance, so the SaveEditedPrintVorlage handler is
-        /// attached only once. Each call still copies the current _aktuellePerson onto it, because
-        /// the person can change between calls.
+        /// attached only once. Each call still copies the current _aktuellePerson and options onto
+        /// it, because they can change between calls.
         /// </summary>
         private LLPrintExecutor CreatePrintExecutor()
         {
@@ -70,10 +70,12 @@ namespace EFDBConnection.GetData
                 // Reuse must refresh the person. Otherwise a second print for another student
                 // would still show the first one.
                 aktuellerPrintExecutor._aktuellePerson = _aktuellePerson;
+                aktuellerPrintExecutor._optionen = _optionen;
                 return aktuellerPrintExecutor;
             }
             _aktuellerPrintExecutor = new LLPrintExecutor(_serviceMSGRepo, _serviceConfig, this._serviceDokumente);
             aktuellerPrintExecutor._aktuellePerson = _aktuellePerson;
+            aktuellerPrintExecutor._optionen = _optionen;
             aktuellerPrintExecutor.SaveEditedPrintVorlage += eveSaveEditedPrintVorlage;
 
             return aktuellerPrintExecutor;

@@ -574,7 +574,7 @@ namespace WpfInventory.Properties {
         
         [global::System.Configuration.UserScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("127.0.0.1")]
+        [global::System.Configuration.DefaultSettingValueAttribute("localhost")]
         public string mwadPostausgangsserver {
             get {
                 return ((string)(this["mwadPostausgangsserver"]));

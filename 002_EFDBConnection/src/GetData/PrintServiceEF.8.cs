@@ -867,8 +867,8 @@ namespace EFDBConnection.GetData
         {
             var rs = CreatePrintExecutor();
             var Liste = new DrucklistenVorschau((int)DruckListenNamen.LernmittelsListe);
-            Liste.RelativPath = "Listen\\Lernmittel.lst";
-            Liste.FileName = "Lernmittel.lst";
+            Liste.RelativPath = "Listen\\LabelLernmittel.lbl";
+            Liste.FileName = "LabelLernmittel.lbl";
             Liste.printWithDesigner = false;
 
             var ds = CreatePrintTableSubUeap();

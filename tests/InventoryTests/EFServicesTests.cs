@@ -15,6 +15,10 @@ using Npgsql;
 using Unity;
 using Xunit;
 
+// The program keeps its configuration in statics (ConfigurationDatabase.Schulverwaltung, the
+// contexts' connections), which the tests set as the program does: one test at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace InventoryTests
 {
     /// <summary>

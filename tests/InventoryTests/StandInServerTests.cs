@@ -74,8 +74,15 @@ namespace InventoryTests
         }
     }
 
-    public class InvServiceUpdateTests
+    [Collection("EF")]
+    public class InvServiceUpdateTests : IDisposable
     {
+        // the update check sends the pin code, which is read from the inventory database
+        private sealed class Db : EFInventoryDb { public Db() : base("inv_t_wcf") { } }
+        private readonly Db _db = new Db();
+
+        public void Dispose() => _db.Dispose();
+
         [Fact]
         public void UpdateCheckOffersTheNewerVersionTheServerHolds()
         {

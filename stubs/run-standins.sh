@@ -31,8 +31,8 @@ _standins_start() {
   done
 
   # the ASV-like database (asv.sql drops and re-makes schema asv)
-  if [ "$(PGPASSWORD=inventory psql -h 127.0.0.1 -U inventory -d inventory -qtAc "SELECT 1 FROM pg_database WHERE datname='asv'")" != 1 ]; then
-    PGPASSWORD=inventory psql -h 127.0.0.1 -U inventory -d inventory -qc "CREATE DATABASE asv" || return 1
+  if [ "$(PGPASSWORD=inventory psql -h 127.0.0.1 -U inventory -d postgres -qtAc "SELECT 1 FROM pg_database WHERE datname='asv'")" != 1 ]; then
+    PGPASSWORD=inventory psql -h 127.0.0.1 -U inventory -d postgres -qc "CREATE DATABASE asv" || return 1
   fi
   PGPASSWORD=inventory psql -h 127.0.0.1 -U inventory -d asv -q -v ON_ERROR_STOP=1 \
     -f "$root/stubs/ASVApiServer/asv.sql" >"$run/logs/asv-sql.log" 2>&1 || { cat "$run/logs/asv-sql.log" >&2; return 1; }

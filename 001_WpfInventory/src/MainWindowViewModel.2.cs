@@ -339,6 +339,8 @@ namespace WpfInventory
             //API
             Settings.Default.isAPIASV = configurationDatabase.isAPIASV;
             Settings.Default.isAPIASVEnc = configurationDatabase.isAPIASVEnc;
+            Settings.Default.APIURI = configurationDatabase.APIURI;
+            Settings.Default.APIToken = configurationDatabase.APIToken;
             Settings.Default.conInventoryDBPath = configurationDatabase.Netzwerkpfad;
 
             Settings.Default.conSchulverwaltung = ConfigurationDatabase.Schulverwaltung;
@@ -386,6 +388,8 @@ namespace WpfInventory
             
             _configurationDatabase.isAPIASV = configurationDatabase.isAPIASV;
             _configurationDatabase.isAPIASVEnc = configurationDatabase.isAPIASVEnc;
+            _configurationDatabase.APIURI = configurationDatabase.APIURI;
+            _configurationDatabase.APIToken = configurationDatabase.APIToken;
 
             _configurationDatabase.Schema = configurationDatabase.Schema;
             _configurationDatabase.Multiserver = configurationDatabase.Multiserver;
@@ -429,17 +433,8 @@ namespace WpfInventory
             }
             else
             {
-            // Here the strings are always built in the single-server form, with the inventory
-            // database on the school administration server.
-            _configurationDatabase.ConnectionStrInventory =  "Port=" + db.Port.ToString() +
-                                                    ";Database=" + db.conASVInventoryDBName +
-                                                    ";Server=" + db.Server +
-                                                    ";User Id=" + db.Benutzer +
-                                                    ";Password=" + db.Passwort;
-            _configurationDatabase.ConnectionStrASV = "Port=" + db.Port.ToString() + ";Database=" + db.Datenbank +
-                                               ";Server=" + db.Server +
-                                               ";User Id=" + db.Benutzer +
-                                               ";Password=" + db.Passwort;
+            // The strings are built from the saved fields as at the start, and the models take them.
+            GetConfigurationFromStrings();
             }
 
         }

@@ -333,7 +333,8 @@ namespace WpfInventory
 
 
                     GetConfigurationFromStrings();
-                    WriteOptionenToProperties();
+                    // Opened without a database the options were never loaded: the saved ones stay.
+                    if (_container.IsRegistered<OptionenObj>("optio")) WriteOptionenToProperties();
 
                     SaveConfig(vm.config);
                     SetMainWindowHeaderText();

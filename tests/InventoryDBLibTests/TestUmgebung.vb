@@ -4,7 +4,7 @@ Imports Npgsql
 
 ''' <summary>
 ''' Shared set-up of the VB library tests: a database of their own on the local PostgreSQL (from
-''' INVENTORY_PG, database name with suffix _vblib, DateStyle DMY as on a German server), an X
+''' INVENTORY_PG, database inventory_vblib, DateStyle DMY as on a German server), an X
 ''' display (Xvfb when DISPLAY is unset) for the library's message boxes and forms, and a watcher
 ''' that records and closes every message box the library shows.
 ''' </summary>
@@ -23,8 +23,8 @@ Public Class TestUmgebung
     Public Sub New()
         Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("de-DE")
         Dim basis As New NpgsqlConnectionStringBuilder(If(Environment.GetEnvironmentVariable("INVENTORY_PG"),
-            "Server=127.0.0.1;Port=5432;Database=inventory;User Id=inventory;Password=inventory"))
-        Dim ziel As New NpgsqlConnectionStringBuilder(basis.ConnectionString) With {.Database = basis.Database & "_vblib", .Pooling = False}
+            "Server=127.0.0.1;Port=5432;Database=postgres;User Id=inventory;Password=inventory"))
+        Dim ziel As New NpgsqlConnectionStringBuilder(basis.ConnectionString) With {.Database = "inventory_vblib", .Pooling = False}
         Using con As New NpgsqlConnection(basis.ConnectionString)
             con.Open()
             For Each befehl In {"DROP DATABASE IF EXISTS """ & ziel.Database & """ WITH (FORCE)",

@@ -15,7 +15,7 @@ namespace InventoryTests
     /// its adapter and Plausibilitaet, whose own DDL makes the bu_* tables. The program runs them for
     /// STANDALONE, SPLAN and SCHILD on Access files (not to be had here); with Schulverwaltung "SVP"
     /// BaseDBData.GetAdapter gives them its PostgreSQL adapter, which is what runs here. The
-    /// tables live in a database of their own (the INVENTORY_PG database's name + "_services"),
+    /// tables live in a database of their own (inventory_services, on the INVENTORY_PG server),
     /// because CreateDBTables drops and remakes them.
     /// </summary>
     public sealed class CommonServicesDb
@@ -26,8 +26,8 @@ namespace InventoryTests
         public CommonServicesDb()
         {
             var csb = new NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("INVENTORY_PG")
-                ?? "Server=127.0.0.1;Port=5432;Database=inventory;User Id=inventory;Password=inventory");
-            string db = csb.Database + "_services";
+                ?? "Server=127.0.0.1;Port=5432;Database=postgres;User Id=inventory;Password=inventory");
+            string db = "inventory_services";
             using (var con = new NpgsqlConnection(csb.ConnectionString))
             {
                 con.Open();

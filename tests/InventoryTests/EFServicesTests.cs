@@ -33,7 +33,7 @@ namespace InventoryTests
 
         public static readonly NpgsqlConnectionStringBuilder Pg = new NpgsqlConnectionStringBuilder(
             Environment.GetEnvironmentVariable("INVENTORY_PG")
-            ?? "Server=127.0.0.1;Port=5432;Database=inventory;User Id=inventory;Password=inventory");
+            ?? "Server=127.0.0.1;Port=5432;Database=postgres;User Id=inventory;Password=inventory");
 
         public static string ConnectionFor(string db)
             => new NpgsqlConnectionStringBuilder(Pg.ConnectionString) { Database = db }.ConnectionString;

@@ -261,7 +261,8 @@ namespace WpfInventory
             vm.eveMobilPhoneExport += new EventHandler(eveMobilPhoneExport);
             vm.eveMobilPhoneImport += new EventHandler(eveMobilPhoneImport);
             vm.eveSVPLernmittelImportieren += new EventHandler(eveSVPLernmittelImportieren);
-            vm.eveStartDrucklistenManager += new EventHandler(ShowDrucklistenManager);
+            // the menu's sender names the menu, not a list: from the menu the manager lists every template
+            vm.eveStartDrucklistenManager += (s, e) => ShowDrucklistenManager(string.Empty, e);
             vm.evePersonAufPerson += new EventHandler(evePersonAufPerson);
             _myBase.FrameMenu.Navigate(menu);
             _menuInitialised = true;

@@ -7,6 +7,7 @@ namespace InterfacesService
     {
         void SetConfigurationDatabase(InventoryBibliothek.ConfigurationDatabase config, Unity.IUnityContainer u_container);
         bool GenerateDrucklistenThumbnail(string drListFilename, int drListVersion, Entities.MetaKlasse AktuelleKlasse, Entities.Person AktuellePerson);
+        bool CreateDrucklistenThumbnail(Entities.DrucklistenVorschau dlv, byte[] arrayByte);
         void CreateDrucklistenData(Entities.DrucklistenVorschau dlv);
         void SetConfigurationOptionen(InventoryBibliothek.OptionenObj optio);
         string GetPinCode();

@@ -4,9 +4,12 @@
 // every row of that table of the bound DataSet as the listed fields' values (tab-separated). A table
 // the data lacks prints nothing; a field the table lacks is an error, as in a real layout. Print sends
 // the text to standard output (the printer here); Export writes it to the requested file (a text
-// file, also when a .pdf name is asked for). Only the members the callers use are present.
+// file, also when a .pdf name is asked for; the picture export Png draws the text into a PNG page
+// through System.Drawing). Only the members the callers use are present.
 using System;
 using System.Data;
+using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
 using System.Text;
@@ -16,7 +19,7 @@ namespace combit.Reporting
     public enum LlProject { List = 1, Label = 2 }
     public enum LlPrintMode { UseDefaultPrinter = 1 }
     public enum LlDebug { Enabled = 1 }
-    public enum LlExportTarget { Pdf = 1 }
+    public enum LlExportTarget { Pdf = 1, Png = 2 }
     public enum LlAutoMasterMode { AsFields = 1 }
     public enum LlBoxType { BridgeMeter = 1 }
 
@@ -29,10 +32,12 @@ namespace combit.Reporting
     {
         public ExportConfiguration(LlExportTarget target, string exportFile, string projectFile)
         {
+            Target = target;
             ExportFile = exportFile;
             ProjectFile = projectFile;
         }
 
+        public LlExportTarget Target { get; }
         public string ExportFile { get; }
         public string ProjectFile { get; }
     }
@@ -82,7 +87,20 @@ namespace combit.Reporting
 
         public void Export(ExportConfiguration config)
         {
-            File.WriteAllText(config.ExportFile, Render(config.ProjectFile), Encoding.UTF8);
+            if (config.Target != LlExportTarget.Png)
+            {
+                File.WriteAllText(config.ExportFile, Render(config.ProjectFile), Encoding.UTF8);
+                return;
+            }
+            // one A4-shaped page of 210 x 297 pixels; text beyond it is cut off
+            using (var page = new Bitmap(210, 297))
+            using (var g = Graphics.FromImage(page))
+            using (var font = new Font(FontFamily.GenericMonospace, 7))
+            {
+                g.Clear(Color.White);
+                g.DrawString(Render(config.ProjectFile), font, Brushes.Black, 4, 4);
+                page.Save(config.ExportFile, ImageFormat.Png);
+            }
         }
 
         /// <summary>The layout's lines in turn: each row of the named table as its listed fields.</summary>

@@ -351,6 +351,23 @@ namespace InventoryTests
             }
         }
 
+        /// <summary>The lending desk's Leihnehmer column shows the names LendingServiceEF writes on the copy
+        /// (the scan's GetExemplarById builds an InfoMsg, which Mono cannot load; the pupil's copies map alike).</summary>
+        [Fact]
+        public void ACopyLentToAPupilCarriesTheBorrowersNames()
+        {
+            Seed(("E1", "S1", false));
+            using (var ctx = new ModelDBInventory())
+            {
+                var row = ctx.BU_Indi.Single();
+                row.personname = "Berg";
+                row.personnamev = "Anna";
+                ctx.SaveChanges();
+            }
+            var copy = Assert.Single(new LernmittelServiceEF(new ConfigurationDatabase(), null, new InfoMsgRepository(), null, null).GetExemplareSchueler("S1"));
+            Assert.Equal("Anna Berg", copy.personnamev + " " + copy.personname);
+        }
+
         [Fact]
         public void OptionsAreSavedOnlyAfterTheyWereReadAndReplaceTheStoredOnes()
         {

@@ -1988,8 +1988,8 @@ namespace WpfInventory.Views
         }
 
         /// <summary>
-        /// The sender is a fixed string naming this view model, so the list manager can tell where
-        /// it was opened from.
+        /// The sender is a fixed string naming this view model; InitMenu's join opens the list
+        /// manager with every template.
         /// </summary>
         private void ExecDrucklisteExport(object obj)
         {

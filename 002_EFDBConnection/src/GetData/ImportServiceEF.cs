@@ -297,7 +297,8 @@ namespace EFDBConnection.GetData
                 // Returns null, not an empty list, when the file cannot be read or split.
                 return null;
             }
-
+            // then the phone's title edits and pictures, as the ADO ImportService does here
+            ImportLMDataFromFile(PathToDirectoryRoot);
             return lst;
         }
 

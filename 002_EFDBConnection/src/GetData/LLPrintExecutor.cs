@@ -2,6 +2,7 @@
 // PrintServiceEF and the VB sibling APT_LLPrintExec: it hands a List & Label template kept in the
 // database (byte[]) and the print data to List & Label, for printing or for the designer. With the
 // option "PDF on print" a print for a person is also exported and saved as that person's document.
+// A thumbnail run (printThumbnail) exports the layout as a picture and stores it with the template.
 // It lives here because it needs the service interfaces (011), which sit above InventoryBibliothek.
 using combit.Reporting;
 using Entities;
@@ -73,6 +74,13 @@ namespace Business
                         dl.Druckliste = File.ReadAllBytes(file);
                         SaveEditedPrintVorlage?.Invoke(dl, file);
                     }
+                }
+                else if (dl.printThumbnail)
+                {
+                    string png = Path.ChangeExtension(file, ".png");
+                    _listLabel.Export(new ExportConfiguration(LlExportTarget.Png, png, file));
+                    _serviceConfig.CreateDrucklistenThumbnail(dl, File.ReadAllBytes(png));
+                    File.Delete(png);
                 }
                 else
                 {

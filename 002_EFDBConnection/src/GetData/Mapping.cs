@@ -43,6 +43,8 @@ namespace EFDBConnection.GetData
             exemplar.Id = item.buchid;
             exemplar.IdLernmittel = item.buchid;
             exemplar.IdLeihnehmer = item.personid;
+            exemplar.personname = item.personname;
+            exemplar.personnamev = item.personnamev;
             // Only the two pupil person types count as a pupil loan. Every other personart,
             // including null, gives false.
             exemplar.isLeiheSchueler = item.personart == EFEntities.PersonArt.Schueler || item.personart == EFEntities.PersonArt.SchuelerVG ? true : false;

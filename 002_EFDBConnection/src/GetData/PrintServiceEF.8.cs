@@ -882,7 +882,7 @@ namespace EFDBConnection.GetData
             if (ds.Tables["UEAP"].Rows.Count > 0)
                 ds.Tables["UEAP"].Rows.RemoveAt(0);
 
-            rs.StartDataList(GetDrucklisteFromDB(Liste), ds, Liste, "SubjDaten");
+            rs.StartDataLabel(GetDrucklisteFromDB(Liste), ds, Liste, "UEAP");
         }
 
         /// <summary>

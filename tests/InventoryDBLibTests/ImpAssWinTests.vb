@@ -30,12 +30,11 @@ Public Class ImpAssWinTests
         Dim ordner = TestUmgebung.NeuerOrdner()
         Dim p = U.NeuePlausi(ordner)
         ConfigurationDatabase.Schulverwaltung = "SAXSVS"
+        ' Only the Tabellen folder the program ships lies beside it.
         IO.Directory.CreateDirectory(IO.Path.Combine(ordner, "Tabellen"))
-        ' The program ships Tabellen\Lehrer.xml as the template of the teacher fields.
-        Dim vorlage As New DataSet
-        vorlage.Tables.Add("Lehrer").Columns.AddRange({"id", "geschlecht", "name", "vorname", "gebdat", "telefon", "ort", "strasse"}.Select(Function(n) New DataColumn(n)).ToArray())
-        vorlage.WriteXml(IO.Path.Combine(ordner, "Tabellen", "Lehrer.xml"), XmlWriteMode.WriteSchema)
-        helper.hlpDictionaryIntIntSet(IO.Path.Combine(ordner, "Tabellen", "AssLehrer.inv"), New Dictionary(Of Integer, Integer) From {{1, 1}})
+        For Each datei In IO.Directory.GetFiles(IO.Path.GetDirectoryName(TestUmgebung.RepoDatei("001_WpfInventory/Tabellen/Lehrer.xml")))
+            IO.File.Copy(datei, IO.Path.Combine(ordner, "Tabellen", IO.Path.GetFileName(datei)))
+        Next
 
         Dim xlsx = IO.Path.Combine(ordner, "lehrer.xlsx")
         Using paket As New ExcelPackage(New IO.FileInfo(xlsx))

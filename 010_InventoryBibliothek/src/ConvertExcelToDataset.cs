@@ -1,12 +1,12 @@
+using System;
 using System.Data;
 using System.IO;
-using System.Linq;
-using OfficeOpenXml;
+using ExcelDataReader;
 
 namespace InventoryBibliothek
 {
     /// <summary>
-    /// Reads an .xlsx workbook into a DataSet: one table per sheet, columns F1..Fn, every used
+    /// Reads an .xls or .xlsx workbook into a DataSet: one table per sheet, columns F1..Fn, every used
     /// row including the header line (see helpers.ReplaceColumnFirstRowProblem), cells as text.
     /// </summary>
     public static class ConvertExcelToDataset
@@ -27,22 +27,23 @@ namespace InventoryBibliothek
         private static DataSet Read(string filePath, string sheetName)
         {
             var ds = new DataSet();
-            using (var package = new ExcelPackage(new FileInfo(filePath)))
+            using (var stream = File.Open(filePath, FileMode.Open, FileAccess.Read))
+            using (var reader = ExcelReaderFactory.CreateReader(stream))
             {
-                foreach (ExcelWorksheet ws in package.Workbook.Worksheets.Where(w => sheetName == null || w.Name == sheetName))
+                do
                 {
-                    var table = ds.Tables.Add(ws.Name);
-                    if (ws.Dimension == null) continue;
-                    for (int c = 1; c <= ws.Dimension.End.Column; c++)
+                    if (sheetName != null && reader.Name != sheetName) continue;
+                    var table = ds.Tables.Add(reader.Name);
+                    for (int c = 1; c <= reader.FieldCount; c++)
                         table.Columns.Add("F" + c, typeof(string));
-                    for (int r = 1; r <= ws.Dimension.End.Row; r++)
+                    while (reader.Read())
                     {
                         var row = table.NewRow();
-                        for (int c = 1; c <= ws.Dimension.End.Column; c++)
-                            row[c - 1] = ws.Cells[r, c].Text;
+                        for (int c = 0; c < reader.FieldCount; c++)
+                            row[c] = Convert.ToString(reader.GetValue(c));
                         table.Rows.Add(row);
                     }
-                }
+                } while (reader.NextResult());
             }
             return ds;
         }

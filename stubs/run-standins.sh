@@ -44,7 +44,7 @@ _standins_start() {
   mono "$root/stubs/ASVApiServer/bin/Debug/net48/ASVApiServer.exe" http://127.0.0.1:17178/ \
     "Server=127.0.0.1;Port=5432;Database=asv;User Id=inventory;Password=inventory" INVTOKEN >"$run/logs/asvapi.log" 2>&1 &
   _standin_pids="$_standin_pids $!"
-  mono "$root/stubs/InvServiceServer/bin/Debug/net48/InvServiceServer.exe" http://127.0.0.1:18733/InvService 4084 \
+  mono "$root/stubs/InvServiceServer/bin/Debug/net48/InvServiceServer.exe" http://127.0.0.1:18733/InvService \
     "$run/invservice" >"$run/logs/invservice.log" 2>&1 &
   _standin_pids="$_standin_pids $!"
   /usr/bin/python3 "$root/stubs/smtp/run_smtp.py" --host 127.0.0.1 --port 2525 --maildir "$run/mail" \

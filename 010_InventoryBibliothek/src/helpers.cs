@@ -298,8 +298,9 @@ namespace InventoryBibliothek
         }
 
         /// <summary>
-        /// Protects a message for this machine (DPAPI, LocalMachine). The service stand-in keeps the
-        /// requests unread; decryptArray reads its answers, which it protects the same way.
+        /// Protects a message for this machine (DPAPI, LocalMachine). The service stand-in reads the
+        /// update check's request (the wrong-cover report it keeps unread); decryptArray reads its
+        /// answers, which it protects the same way.
         /// </summary>
         public static byte[] encryptArray(byte[] data)
         {

@@ -1,13 +1,13 @@
 // Stands in for the vendor's WCF service IService1 (SOAP, basicHttpBinding, actions
 // http://tempuri.org/IService1/*) that 008_InvClient's ServiceReference2.Service1Client calls.
-// Usage: mono InvServiceServer.exe [baseAddress] [version] [dataFolder]
-//   baseAddress default http://127.0.0.1:18733/InvService ; version: the newest program version this
-//   stand-in knows (default 4084) ; dataFolder default ./data beside the exe (covers/, uploads/,
-//   reports/, versions/).
+// Usage: mono InvServiceServer.exe [baseAddress] [dataFolder]
+//   baseAddress default http://127.0.0.1:18733/InvService ; dataFolder default ./data beside the exe
+//   (covers/, uploads/, reports/, versions/).
 // Book data comes from books.json beside the exe. Licence activation is always refused (null answer).
-// Encrypted arguments (InfoSRVUni, NewVersionInventoryExistsMSGb) are kept as they are, not decoded.
-// Update check: a file placed in versions/ whose name is a number above the version argument
-// (e.g. versions/4085.exe) is answered as a newer version, as the client's helpers.decryptArray reads it.
+// The wrong-cover report (InfoSRVUni) is kept as it comes, not decoded.
+// Update check: a file placed in versions/ whose name is a number above the version the client sends
+// (e.g. versions/4085.exe) is answered as a newer version; request and answer are protected as the
+// client's helpers.encryptArray/decryptArray do it.
 // Stops on Ctrl+C / kill.
 using ServerEntities;
 using System;
@@ -33,7 +33,6 @@ namespace InvServiceServer
 
     public class Service1 : IService1
     {
-        internal static int Version;
         internal static string Covers, Uploads, Reports, Versions;
         internal static List<BookContainer> Books;
         static readonly object _lock = new object();
@@ -87,15 +86,18 @@ namespace InvServiceServer
             }
         }
 
-        // The request (with the client's version) stays unread: the answer names the newest version
-        // held in versions/ when it is above the version argument, else null (no update).
+        // The request names the client's version (cic.CPUIdent): the answer names the newest version
+        // held in versions/ when it is above the client's, else null (no update).
         public byte[] NewVersionInventoryExistsMSGb(byte[] ba)
         {
+            var request = (InfoContainer)new System.Runtime.Serialization.DataContractSerializer(typeof(InfoContainer))
+                .ReadObject(new MemoryStream(ProtectedData.Unprotect(ba, null, DataProtectionScope.LocalMachine)));
+            int version = int.Parse(request.cic.CPUIdent);
             int newest = Directory.GetFiles(Versions).Select(f => int.TryParse(Path.GetFileNameWithoutExtension(f), out int v) ? v : 0)
                 .DefaultIfEmpty(0).Max();
-            Log("NewVersionInventoryExistsMSGb " + (ba?.Length ?? 0) + " bytes, newest held " + newest + " (known " + Version + ")");
-            if (newest <= Version) return null;
-            var ic = new InfoContainer { msg = new List<string> { "Version " + newest + " ist verfügbar (bisher " + Version + ")." } };
+            Log("NewVersionInventoryExistsMSGb " + (ba?.Length ?? 0) + " bytes, newest held " + newest + " (client " + version + ")");
+            if (newest <= version) return null;
+            var ic = new InfoContainer { msg = new List<string> { "Version " + newest + " ist verfügbar (bisher " + version + ")." } };
             using (var ms = new MemoryStream())
             {
                 new System.Runtime.Serialization.DataContractSerializer(typeof(InfoContainer)).WriteObject(ms, ic);
@@ -125,9 +127,8 @@ namespace InvServiceServer
         static void Main(string[] args)
         {
             string address = args.Length > 0 ? args[0] : "http://127.0.0.1:18733/InvService";
-            Service1.Version = args.Length > 1 ? int.Parse(args[1]) : 4084;
             string exeDir = AppDomain.CurrentDomain.BaseDirectory;
-            string data = args.Length > 2 ? args[2] : Path.Combine(exeDir, "data");
+            string data = args.Length > 1 ? args[1] : Path.Combine(exeDir, "data");
             Service1.Covers = Directory.CreateDirectory(Path.Combine(data, "covers")).FullName;
             Service1.Uploads = Directory.CreateDirectory(Path.Combine(data, "uploads")).FullName;
             Service1.Reports = Directory.CreateDirectory(Path.Combine(data, "reports")).FullName;
@@ -141,7 +142,7 @@ namespace InvServiceServer
             {
                 host.AddServiceEndpoint(typeof(IService1), binding, "");
                 host.Open();
-                Console.WriteLine("InvServiceServer listening on " + address + " (version " + Service1.Version + ", " + Service1.Books.Count + " books)");
+                Console.WriteLine("InvServiceServer listening on " + address + " (" + Service1.Books.Count + " books)");
                 System.Threading.Thread.Sleep(System.Threading.Timeout.Infinite);
             }
         }

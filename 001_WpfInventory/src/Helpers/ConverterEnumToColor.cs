@@ -21,7 +21,7 @@ namespace WpfInventory.Helpers
             switch (((DrucklistenVorschau)value).Kategorie)
             {
                 case enumDrucklisteKategorie.Lerngruppenbildung:
-                    firstColor = (Color)ColorConverter.ConvertFromString("Lightgrey");
+                    firstColor = (Color)ColorConverter.ConvertFromString("LightGray");
                     secondColor = (Color)ColorConverter.ConvertFromString("Black");
                     break;
                 case enumDrucklisteKategorie.Jahrgangsstufe:

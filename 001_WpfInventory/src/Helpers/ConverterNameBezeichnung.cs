@@ -39,12 +39,12 @@ namespace WpfInventory.Helpers
 
         public object[] ConvertBack(object value, Type[] targetTypes, object parameter, CultureInfo culture)
         {
-            // Needs at least two words; a single word throws on myvalues[1]. Extra words go to the
+            // A single word or empty text gives an empty second part. Extra words go to the
             // first part, last word to the second: "Anna Maria Meier" gives "Anna Maria" and
             // "Meier".
             string[] myvalues = ((string)value).Trim().Split(' ');
 
-            object[] p = { myvalues[0], myvalues[1] };
+            object[] p = { myvalues[0], myvalues.Length > 1 ? myvalues[1] : string.Empty };
             if (myvalues.Length > 2)
             {
                 string hg = myvalues[myvalues.Length - 1];

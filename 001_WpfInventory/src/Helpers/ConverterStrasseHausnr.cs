@@ -23,13 +23,13 @@ namespace WpfInventory.Helpers
                 return string.Empty;
             }
             // keine darstellung wenn alles leer aktuell um nicht . anzuzeigen!
-            if ((string)values[0] == string.Empty && (string)values[1] == string.Empty)
+            if (string.IsNullOrEmpty((string)values[0]) && string.IsNullOrEmpty((string)values[1]))
             {
                 return string.Empty;
             }
 
-            string values_0 = values[0].ToString();
-            string values_1 = values[1].ToString();
+            string values_0 = (values[0] ?? string.Empty).ToString();
+            string values_1 = (values[1] ?? string.Empty).ToString();
 
             switch ((string)parameter)
             {

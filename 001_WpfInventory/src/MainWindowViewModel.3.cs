@@ -87,6 +87,7 @@ namespace WpfInventory
                 optionFromSettings.mwVerkauftLMFrist = Properties.Settings.Default.mwVerkauftLMFrist;
                 optionFromSettings.mwAbschreibungVerwenden = Properties.Settings.Default.mwAbschreibungVerwenden;
                 optionFromSettings.abschLaufzeitJahre = Properties.Settings.Default.optabschLaufzeitJahre;
+                optionFromSettings.abschLinear = Properties.Settings.Default.optabschLinear;
                 optionFromSettings.optCreatePrintPDF = Properties.Settings.Default.optCreatePrintPDF;
                 optionFromSettings.optShowPrintDialog = Properties.Settings.Default.optDialogPrintOptions;
                 // The options are registered under the name "optio" with a container-controlled

@@ -306,11 +306,21 @@ namespace WpfInventory
                         vm.config.Netzwerkpfad = pathsplan;
 
                     }
+
+
+
+
+
+                    GetConfigurationFromStrings();
+                    // Opened without a database the options were never loaded: the saved ones stay.
+                    if (_container.IsRegistered<OptionenObj>("optio")) WriteOptionenToProperties();
+
+                    SaveConfig(vm.config);
                     try
                     {
                         // Only SchildSQL keeps its connection data in the registry; every other
-                        // program removes those keys. Registry errors are ignored so the
-                        // configuration is still saved.
+                        // program removes those keys. Written after SaveConfig, so the keys get the
+                        // edited settings and the strings built from them. Registry errors are ignored.
                         if (ConfigurationDatabase.Schulverwaltung == "SchildSQL")
                         {
                             EditRegistry.SetKey("SchulverwaltungPRG", ConfigurationDatabase.Schulverwaltung);
@@ -327,16 +337,6 @@ namespace WpfInventory
                         }
                     }
                     catch (Exception) { }
-
-
-
-
-
-                    GetConfigurationFromStrings();
-                    // Opened without a database the options were never loaded: the saved ones stay.
-                    if (_container.IsRegistered<OptionenObj>("optio")) WriteOptionenToProperties();
-
-                    SaveConfig(vm.config);
                     SetMainWindowHeaderText();
 
                     // Changing the program, choosing SCHILD, or switching the dual flag needs a
@@ -390,6 +390,7 @@ namespace WpfInventory
                         catch (Exception ex) { log.Error(ex); return false; }
 
                         eveCloseInventory(null, null);
+                        return false;
                     }
 
                     // True is returned only when the new connection can be opened. An error while

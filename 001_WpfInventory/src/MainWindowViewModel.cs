@@ -150,6 +150,7 @@ namespace WpfInventory
 
                     System.Windows.Application.Current.Shutdown();
                     _container.Resolve<MainWindow>().Close();
+                    return;
                 }
                 else
                 {
@@ -296,6 +297,7 @@ namespace WpfInventory
                                 if (l.connectionError)
                                 {
                                     InitAppWithoutDBConnection();
+                                    break;
                                 }
                                 else
                                 {

@@ -110,6 +110,7 @@ namespace WpfInventory.Views
             catch (Exception ex)
             {
                 log.Error(ex);
+                serviceInfo.SetInfoMessage(new InfoMsg($"Beim Sichern oder Ausmustern ist ein Fehler aufgetreten: {ex.Message}", enumErrorIcons.Error));
             }
             finally
             {

@@ -109,7 +109,7 @@ namespace WpfInventory.Views
          // Stock data is backed up before any change, even when nothing is selected.
          serviceImport.BestandsdatenSicherung();
 
-         foreach (var item in ListLernmittel)
+         foreach (var item in ListLernmittel ?? new ObservableCollection<Lernmittel>())
          {
             if (item.isSelected == true)
             {

@@ -74,6 +74,8 @@ namespace WpfInventory.Views
         {
             // The splash stays open while the list loads and is closed at the end of this method.
             ShowSplash();
+            try
+            {
 
             List<ExemplarDeleted> exemplare = new List<ExemplarDeleted>();
             if (Max1000Exempl)
@@ -97,8 +99,11 @@ namespace WpfInventory.Views
 
             // The count is the number of rows loaded, so with the limit on it is at most 1000.
             ExemplareAnzahl = ListExemplare.Count.ToString();
-
-            waitview.Close();
+            }
+            finally
+            {
+                waitview.Close();
+            }
         }
 
         SplashView waitview;

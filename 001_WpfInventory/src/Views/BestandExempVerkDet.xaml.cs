@@ -23,23 +23,24 @@ namespace WpfInventory.Views
             InitializeComponent();
         }
         /// <summary>
-        /// A second click on the same row, beyond the first, toggles the first copy in the list,
-        /// not the clicked one.
+        /// A second click on the same row, beyond the first, toggles the clicked copy.
         /// </summary>
         private void DataGrid_PreviewMouseDown(object sender, MouseButtonEventArgs e)
         {
             int index = ((DataGrid)sender).SelectedIndex;
             if (index == lastSelectedIndex && index > 0)
             {
-                BestandExempVerkDetVM vm = (BestandExempVerkDetVM)this.DataContext;
-                if (vm != null && vm.ListExemplare != null && vm.ListExemplare.Count > 0)
+                // SelectedIndex counts rows as shown (a sorted column reorders them), so the clicked
+                // copy is the grid's selected item.
+                objBestExempVerk exemplar = ((DataGrid)sender).SelectedItem as objBestExempVerk;
+                if (exemplar != null)
                 {
-                    vm.ListExemplare[0].Bezahlt = !vm.ListExemplare[0].Bezahlt;
+                    exemplar.Bezahlt = !exemplar.Bezahlt;
 
-                    if (vm.ListExemplare[0].Bezahlt)
-                        vm.ListExemplare[0].BezahltDatum = DateTime.Now;
+                    if (exemplar.Bezahlt)
+                        exemplar.BezahltDatum = DateTime.Now;
                     else
-                        vm.ListExemplare[0].BezahltDatum = null;
+                        exemplar.BezahltDatum = null;
                 }
             }
             lastSelectedIndex = index;

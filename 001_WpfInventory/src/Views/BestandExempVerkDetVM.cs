@@ -93,7 +93,7 @@ namespace WpfInventory.Views
             set
             {
                 aktuelleAuswahl = value;
-                if (merkerAktuelleAuswahl)
+                if (merkerAktuelleAuswahl && aktuelleAuswahl != null)
                 {
                     // The first assignment only arms the flag; every later selection toggles the
                     // paid state of the row chosen, so clicking a row acts as a tick box.

@@ -345,13 +345,14 @@ namespace WpfInventory.Views
         {
             if (listLernmittel == null) { return; }
             if (listLernmittel.Count == 0) { return; }
+            if (AktuelleAuswahl == null) { return; }
 
             List<LernmittelKlaSch> lAll = _lernmittelService.GetLernmittelVerbleibInclKlassenSchueler(Verbleib.Verkauft, this._selectedDate, this._selectedDateBis, BezahlteElementeLaden);
 
             List<LernmittelKlaSch> lList = new List<LernmittelKlaSch>();
 
             
-            // Uses only the selected person; AktuelleAuswahl must be set or this throws.
+            // Uses only the selected person; nothing is printed without a selection.
             string personId = AktuelleAuswahl.PersonId;
             PersonArt personArt = AktuelleAuswahl.personArt;
             double summe = 0;

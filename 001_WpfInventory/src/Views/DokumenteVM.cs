@@ -62,6 +62,7 @@ namespace WpfInventory.Views
 
         private void ExecAllgemeineDoks()
         {
+            AktuellePerson = null;
            List<Dokument> li = this.serviceDokumente.GetAllgemeineDokumente("Lernmittel Liste");
             if (li != null)
             {

@@ -110,7 +110,7 @@ namespace WpfInventory.Views
             ProgressBarDD.Value = 13838;
 
             btnDownload.IsEnabled = true;
-            if (File.Exists(savePathDLWithFile))
+            if (e.Error == null && !e.Cancelled && File.Exists(savePathDLWithFile))
             {
                 FileInfo f = new FileInfo(savePathDLWithFile);
 

@@ -207,8 +207,27 @@ namespace WpfInventory.Views
 
         private void Client_DownloadFileCompleted(object sender, System.ComponentModel.AsyncCompletedEventArgs e)
         {
-            // This handler runs even when the download failed or was cancelled, and it does not
-            // check e.Error before opening the file.
+            // This handler runs even when the download failed or was cancelled; in that case the
+            // incomplete file is removed and nothing is opened.
+            if (e.Error != null || e.Cancelled)
+            {
+                if (e.Error != null)
+                {
+                    log.Error(e.Error);
+                }
+
+                try
+                {
+                    File.Delete(savePathDL + "\\combit-listlabel-designer-handbuch.pdf");
+                }
+                catch (Exception ex)
+                {
+                    log.Error(ex);
+                }
+
+                return;
+            }
+
             Process.Start(savePathDL + "\\combit-listlabel-designer-handbuch.pdf");
         }
 

@@ -533,10 +533,11 @@ namespace WpfInventory.Views
         {
             get
             {
-                // SCHILD is not excluded here, unlike in the constructor and in visOrte, so with
-                // role 11 the button can be visible under SCHILD.
+                // SCHILD is excluded here as in the constructor and in visOrte, so the button
+                // stays hidden under SCHILD even with role 11.
                 if (ConfigurationDatabase.Schulverwaltung.ToUpper() == "STANDALONE" ||
-                    ConfigurationDatabase.Schulverwaltung.ToUpper() == "SPLAN")
+                    ConfigurationDatabase.Schulverwaltung.ToUpper() == "SPLAN" ||
+                    ConfigurationDatabase.Schulverwaltung.ToUpper() == "SCHILD")
                 {
                     return Visibility.Collapsed;
                 }

@@ -144,7 +144,7 @@ namespace WpfInventory.Views
                 IDataObject bb = e.Data;
                 Type ff = typeof(PersonVM);
 
-                if (bb.GetDataPresent(ff) == true)
+                if (bb.GetDataPresent(ff) == true && this.aktuelleGruppe != null)
                 {
                     var nn = bb.GetData(ff);
                     PersonVM objPerson = (PersonVM)nn;

@@ -95,10 +95,10 @@ public class InventurVM : ObservableObject
                 }
                 else
                 {
-                    // If the copy is not in the list, lib is null and IndexOf returns -1, so
-                    // RemoveAt throws.
+                    // If the copy is not in the list, lib is null and nothing is removed.
                     Exemplar lib = listExemplare.Where(x => x.IdExemplar == ex.IdExemplar).FirstOrDefault();
-                    listExemplare.RemoveAt(listExemplare.IndexOf(lib));
+                    if (lib != null)
+                        listExemplare.RemoveAt(listExemplare.IndexOf(lib));
                     StatusMessage = "Anzahl Elemente nicht markiert: " + listExemplare.Count;
                 }
             }

@@ -57,9 +57,7 @@ namespace WpfInventory.Views
 
             if (e.Key == Key.V && this.counterlog == 2)
             {
-                ((LogInVM)this.DataContext).PwCorrectEingegeben = true;
-                ((LogInVM)this.DataContext).PasswortEingegeben = true;
-                ((LogInVM)this.DataContext).PwOverride = true;
+                this.counterlog = 0;
             }
 
             if (this.counterlog == 6)

@@ -81,6 +81,7 @@ namespace WpfInventory.Views
         private void PWNewC(object obj)
         {
             _PWNew = (obj as PasswordBox).Password;
+            validationSuc = false;
         }
 
         /// <summary>
@@ -108,6 +109,7 @@ namespace WpfInventory.Views
         private void PWNew2C(object obj)
         {
             _PWNew2 = (obj as PasswordBox).Password;
+            validationSuc = false;
         }
 
         /// <summary>

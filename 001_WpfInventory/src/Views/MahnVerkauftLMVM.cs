@@ -166,9 +166,11 @@ namespace WpfInventory.Views
         internal void SetSelectedKlasse(MetaKlasse navigatorSelectedItem)
         {
             AktuelleKlasse = navigatorSelectedItem;
-            // The backing field is reset directly, so no change notification fires and the grid
-            // keeps showing the old rows.
+            // The backing field is reset directly because the setter does not accept null; the
+            // change is announced by hand, and the case list is cleared as well.
             _GridListFrist = null;
+            RaisePropertyChanged("GridListFrist");
+            GridListVorgang = null;
             AktuellePerson = null;
         }
 

@@ -236,14 +236,15 @@ namespace WpfInventory.Views
 
 
         /// <summary>
-        /// Clears the person without reloading the grids, so rows shown on screen stay until the
-        /// next InitNewPerson; GridListFrist now reads as null, which disables the deadline
-        /// buttons.
+        /// Clears the person and the case grid without reloading the deadline grid, so its rows
+        /// shown on screen stay until the next InitNewPerson; GridListFrist now reads as null,
+        /// which disables the deadline buttons.
         /// </summary>
         internal void SetSelectedKlasse(MetaKlasse navigatorSelectedItem)
         {
             AktuelleKlasse = navigatorSelectedItem;
             _GridListFrist = null;
+            GridListVorgang = null;
             AktuellePerson = null;
         }
 

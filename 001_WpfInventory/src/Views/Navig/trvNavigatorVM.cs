@@ -315,7 +315,7 @@ namespace WpfInventory.Views.Navig
 						}
 
 						// Geschlechter...
-						if (String.IsNullOrEmpty(prsvm.objPerson.Geschlecht))
+						if (String.IsNullOrEmpty(prsvm.objPerson.Geschlecht) && (filter.OhneGirls || filter.OhneJungs))
 						{
 							prsvm.IsCollapsed = true;
 						}
@@ -347,13 +347,13 @@ namespace WpfInventory.Views.Navig
 								{
 									if (lernmvm.Lernmittel.Status == enumLernmittelStatus.verkauft)
 									{
-										// A BezahltDatum in the year 1900 counts as not paid, so
-										// it does not end the search.
+										// A paid copy is skipped and the search goes on; a
+										// BezahltDatum in the year 1900 counts as not paid.
 										DateTime? test = lernmvm.Lernmittel.BezahltDatum;
 										if (test.HasValue && test.Value.Year != 1900)
 										{
 											noErrorYet = true;
-											break;
+											continue;
 										}
 									}
 									if (lernmvm.Lernmittel.RueckgabeDatum < DateTime.Now)

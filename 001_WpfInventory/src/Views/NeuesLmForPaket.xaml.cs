@@ -25,11 +25,19 @@ namespace WpfInventory.Views
 
         /// <summary>
         /// Copies the grid selection into each item's isSelected flag, which the view model reads
-        /// when adding to the package. Items are only ever marked, never unmarked here.
+        /// when adding to the package. Items that leave the selection are unmarked here.
         /// </summary>
         private void GridExemplare_SelectedCellsChanged(object sender, SelectedCellsChangedEventArgs e)
         {
             var selcell = (ExtendedGrid.ExtendedGridControl.ExtendedDataGrid) sender;
+            foreach (DataGridCellInfo cell in e.RemovedCells)
+            {
+                var removed = cell.Item as Entities.Lernmittel;
+                if (removed != null)
+                {
+                    removed.isSelected = false;
+                }
+            }
             foreach (Entities.Lernmittel item in selcell.SelectedItems)
             {
                 item.isSelected = true;

@@ -196,6 +196,10 @@ namespace WpfInventory.Views
 						this.ListLernmittel =
 							new ObservableCollection<Lernmittel>(this._lernmittelService.GetLernmittelForOrt(this.aktuellerOrt.Id));
 					}
+					else
+					{
+						this.ListLernmittel = new ObservableCollection<Lernmittel>();
+					}
 
 				}
 			}

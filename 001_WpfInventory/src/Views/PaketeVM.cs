@@ -104,11 +104,11 @@ namespace WpfInventory.Views
         }
         private bool canExecDeleteLernmittel()
         {
-            return (aktuellesLernmittel != null);
+            return (aktuellesLernmittel != null && aktuellesPaket != null);
         }
         private void ExecDeleteLernmittel()
         {
-            if (aktuellesLernmittel != null)
+            if (aktuellesLernmittel != null && aktuellesPaket != null)
             {
                 // Reloads from the service after removing, instead of removing the entry from the
                 // grid locally.

@@ -24,7 +24,7 @@ namespace WpfInventory.Views
         public SplashView2()
         {
             InitializeComponent();
-            System.Reflection.AssemblyName assemblyName = System.Reflection.AssemblyName.GetAssemblyName("Inventory.exe");
+            System.Reflection.AssemblyName assemblyName = System.Reflection.AssemblyName.GetAssemblyName(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Inventory.exe"));
             Version version = assemblyName.Version;
             lblVersion.Content = "4.0.8.4  9/2026";
             

@@ -56,6 +56,8 @@ namespace WpfInventory.Views
             // Every 2 s focus is re-evaluated, so a lost scan field recovers within that time.
             focusTimer.Interval = TimeSpan.FromMilliseconds(2000);
             focusTimer.Start();
+            this.Loaded += (s, e) => focusTimer.Start();
+            this.Unloaded += (s, e) => focusTimer.Stop();
         }
 
         /// <summary>

@@ -175,8 +175,8 @@ namespace WpfInventory.Views
 
         /// <summary>
         /// Books the returns for the source person first and the issues for the destination second,
-        /// each as one batch; any exception is only logged, and the status text then shows how far
-        /// it got.
+        /// each as one batch; any exception is logged and reported in the status text, which then
+        /// shows how far it got.
         /// </summary>
         private void ExecuteLmTausch(object obj)
         {
@@ -251,6 +251,7 @@ namespace WpfInventory.Views
             catch (Exception ex)
             {
                 log.Error(ex);
+                statusText += " Fehler: " + ex.Message;
             }
         }
 

@@ -28,6 +28,7 @@ namespace EFDBConnection.GetData
         private IUnityContainer _container;
 
         internal List<Fach> _listFach;
+        internal List<Fach> _listInventoryFach;
         internal List<Profil> _listProfile;
         internal List<Schulart> _listSchulart;
         internal List<ListeMapKeyValue> _listLmArt;
@@ -416,9 +417,9 @@ namespace EFDBConnection.GetData
         }
         public virtual List<Fach> GetInventoryFaecher()
         {
-            if (_listFach == null)
+            if (_listInventoryFach == null)
             {
-                _listFach = new List<Fach>();
+                _listInventoryFach = new List<Fach>();
                 using (ModelDBInventory DB = new ModelDBInventory())
                 {
                     foreach (var item in DB.BU_Fach.ToList())
@@ -426,11 +427,11 @@ namespace EFDBConnection.GetData
                         Fach row = new Fach();
                         row.Bezeichnung = item.bezeichnung;
                         row.Id = item.id.ToString();
-                        _listFach.Add(row);
+                        _listInventoryFach.Add(row);
                     }
                 }
             }
-            return _listFach;
+            return _listInventoryFach;
         }
 
         public Fach GetFachbyBez(string bezeichnung)

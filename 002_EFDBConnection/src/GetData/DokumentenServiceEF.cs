@@ -27,14 +27,21 @@ namespace EFDBConnection.GetData
                     var dokuments = mdbinv.BU_Dokumente.Where(s => s.fileending == dokart).ToList();
                     if (dokuments.Count > 0)
                     {
+                        var usedNames = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
                         foreach (var item in dokuments)
                         {
                            
                             // The file name is built from the creation date, description, dokart
-                            // and ending, so two documents with the same date and description
-                            // overwrite each other. The date format follows the current culture
+                            // and ending; documents with the same name get a running number.
+                            // The date format follows the current culture
                             // and may contain separators that are invalid in a path.
-                            File.WriteAllBytes(Path.Combine(exportpath, item.datumanlage.ToShortDateString() + " " + item.beschreibung + item.dokart + "." + item.fileending), item.dokument);
+                            string baseName = item.datumanlage.ToShortDateString() + " " + item.beschreibung + item.dokart;
+                            string fileName = baseName + "." + item.fileending;
+                            for (int n = 2; !usedNames.Add(fileName); n++)
+                            {
+                                fileName = baseName + " (" + n + ")." + item.fileending;
+                            }
+                            File.WriteAllBytes(Path.Combine(exportpath, fileName), item.dokument);
 
                         }
                     }

@@ -225,6 +225,11 @@ namespace EFDBConnection.GetData
             {
                 int id = ConvertID(g.Id);
                 est_Gruppe groupDB = context.BU_Gruppe.Where(u => u.id == id).FirstOrDefault();
+                if (groupDB == null)
+                {
+                    _imr.SetInfoMessage(new InfoMsg("Die Gruppe wurde nicht gefunden!", enumErrorIcons.Hinweis));
+                    return;
+                }
                 groupDB.bezeichnung = g.Bezeichnung;
                 groupDB.fach = MapFachDB(context, g.Fach);
                 // As with the subject, an existing year level with the same name is reused, and a

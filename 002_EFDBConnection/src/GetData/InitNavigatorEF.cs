@@ -39,8 +39,8 @@ namespace EFDBConnection.GetData
                 using (var dbEntity = new ModelDBInventory())
                 {
                     var Lernmittelliste = dbEntity.BU_Besta.OrderBy(b => b.buchtitel1)
-                                                        .OrderBy(b => b.buchtitel2)
-                                                        .OrderBy(b => b.buchid).ToList();
+                                                        .ThenBy(b => b.buchtitel2)
+                                                        .ThenBy(b => b.buchid).ToList();
 
 
                     foreach (est_lernmittel fach in Lernmittelliste)

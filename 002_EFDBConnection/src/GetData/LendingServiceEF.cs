@@ -466,7 +466,7 @@ namespace EFDBConnection.GetData
                     else if (item.isSammelbuchung && item.ZustandDefault != enumLernmittelZustandScan.Unveraendert)
                     {
                         //Bei einzelbuchung zwingend, da schon geprüft wird
-                        item.Zustand = helpers.ConvertZustandDefaultzustand(item.ZustandDefault, item.Zustand);
+                        item.Zustand = helpers.ConvertZustandDefaultzustand(item.ZustandDefault, freeExemplar.Zustand);
                     }
                 }
                 else

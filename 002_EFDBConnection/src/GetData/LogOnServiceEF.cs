@@ -169,7 +169,7 @@ namespace EFDBConnection.GetData
                 {
                     var user = context.DbLgUsers.FirstOrDefault(s => s.lgusers_id == um.id);
                     if (user == null) return true;
-                    user.user_pw = um.passwort;
+                    user.user_pw = InvEncryption.secEncryptString(um.passwort);
                     context.SaveChanges();
                 }
                 else
@@ -177,6 +177,9 @@ namespace EFDBConnection.GetData
                     var user = new InvLgUsers();
                     user.aktiv = true;
                     user.user_name = um.username;
+                    user.user_pw = InvEncryption.secEncryptString(um.passwort);
+                    user.gruppe = um.gruppe;
+                    user.userberechtigung = um.userMandantenRights.ToString();
                     context.DbLgUsers.Add(user);
                     context.SaveChanges();
                 }

@@ -367,10 +367,10 @@ namespace EFDBConnection.GetData
             using (ModelDBInventory context = new ModelDBInventory())
             {
                 var exem = context.BU_Indi.Where(i => i.id == mwo.ExemplarId).FirstOrDefault();
-                // The exemplar's id is read before it is checked for null, so an unknown exemplar
-                // id throws here rather than being skipped. At most one case is opened per
+                // The case is looked up by the requested exemplar id, so an unknown exemplar id
+                // is skipped by the check below. At most one case is opened per
                 // exemplar.
-                var exist = context.BU_Mahnwesen.Where(x => x.exemplar.id == exem.id).FirstOrDefault();
+                var exist = context.BU_Mahnwesen.Where(x => x.exemplar.id == mwo.ExemplarId).FirstOrDefault();
                 // The non-short-circuit "&" still needs both operands, but both are already
                 // computed above.
                 if (exem != null & exist == null)
@@ -426,8 +426,8 @@ namespace EFDBConnection.GetData
                 var retmsg = myClient.GetOrCreateEmailClient(emailBody, _optionen.Schulname, pers.eMail);
 
                 // A non-empty message from the mail client means sending failed. It is shown to
-                // the user and false is returned. An exception, by contrast, is only logged and
-                // still returns true.
+                // the user and false is returned. An exception is logged and also returns
+                // false.
                 if (!string.IsNullOrEmpty(retmsg))
                 {
                     _serviceInfoMsgRepo.SetInfoMessage(new InfoMsg(retmsg));
@@ -437,6 +437,7 @@ namespace EFDBConnection.GetData
             catch (Exception ex)
             {
                 log.Error("IMahnService.SendMail#rt", ex);
+                return false;
             }
 
             return true;

@@ -119,8 +119,8 @@ namespace EFDBConnection.GetData
             }
 
 
-            // "datrueck" is read only when "datausleih" exists. A table that has the first column
-            // without the second throws here.
+            // "datrueck" is read only when "datausleih" exists. A table without "datrueck" leaves
+            // the return date unset.
             if (dr.Table.Columns.Contains("datausleih"))
             {
                 if (DateTime.TryParse(dr["datausleih"].ToString(), out DateTime DTausleih))
@@ -128,6 +128,7 @@ namespace EFDBConnection.GetData
                 else
                     exemplar.ausleihdatum = localDBMinVal;
 
+                if (dr.Table.Columns.Contains("datrueck"))
                 if (DateTime.TryParse(dr["datrueck"].ToString(), out DateTime DTrueckgabe))
                     exemplar.rueckdatum = DTrueckgabe;
                 else
@@ -1697,9 +1698,9 @@ namespace EFDBConnection.GetData
                 ExemplarId = item.id.ToString().Trim(),
                 RueckgabeAm = item.rueckdatum.ToString(),
                 LernmittelID = item.buchid.ToString().Trim(),
-                ISBN = item.lernmittel?.isbnnr.ToString(),
-                Titel1 = item.lernmittel?.buchtitel1.ToString(),
-                Titel2 = item.lernmittel?.buchtitel2.ToString(),
+                ISBN = item.lernmittel?.isbnnr?.ToString(),
+                Titel1 = item.lernmittel?.buchtitel1?.ToString(),
+                Titel2 = item.lernmittel?.buchtitel2?.ToString(),
                 Preis = item.lernmittel?.schuelerekpreis?.ToString(),
                 Bemerkung = item.bemerkungen?.ToString(),
                 PersonID = item.personid?.ToString().Trim(),

@@ -77,27 +77,31 @@ namespace EFDBConnection.GetData
                         {
                             if (estOBJ != null)
                             {
-                                // Delete and insert are saved separately, each with its own catch.
-                                // If the delete fails, the insert still runs and the table can end
-                                // up with several rows.
-                                try
-                                {               
-                                    context.BU_Optionen.RemoveRange(context.BU_Optionen);
-                                    context.SaveChanges();
-                                }
-                                catch (Exception ex) 
+                                // Delete and insert are saved separately, each with its own catch,
+                                // but in one transaction that is committed only after the insert
+                                // has been saved. A failed save leaves the stored options in place.
+                                using (var transaction = context.Database.BeginTransaction())
                                 {
-                                    log.Error(ex);
-                                }
+                                    try
+                                    {               
+                                        context.BU_Optionen.RemoveRange(context.BU_Optionen);
+                                        context.SaveChanges();
+                                    }
+                                    catch (Exception ex) 
+                                    {
+                                        log.Error(ex);
+                                    }
 
-                                try
-                                {
-                                    context.BU_Optionen.Add(estOBJ);
-                                    context.SaveChanges();
-                                }
-                                catch (Exception ex)
-                                {
-                                    log.Error(ex);
+                                    try
+                                    {
+                                        context.BU_Optionen.Add(estOBJ);
+                                        context.SaveChanges();
+                                        transaction.Commit();
+                                    }
+                                    catch (Exception ex)
+                                    {
+                                        log.Error(ex);
+                                    }
                                 }
                             }
                             else

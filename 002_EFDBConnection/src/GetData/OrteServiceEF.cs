@@ -184,7 +184,7 @@ namespace EFDBConnection.GetData
 
         /// <summary>
         /// Follows ausbildung, then betrieb_beruf_person, then betrieb, then anschrift, taking the
-        /// first match at each step. Returns null when either of the first two links is missing.
+        /// first match at each step. Returns null when any of these links is missing.
         /// </summary>
         private Betrieb GetBetrieb(ModelDBASV context, string schuelerschuljID)
         {
@@ -195,7 +195,9 @@ namespace EFDBConnection.GetData
                 if (BBPtmp != null)
                 {
                     var betriebTMP = context.DbBetrieb.Where(s => s.id == BBPtmp.betrieb_id).FirstOrDefault();
+                    if (betriebTMP == null) return null;
                     var anschriftTMP = context.DbAnschrift.Where(s => s.id == betriebTMP.anschrift_id).FirstOrDefault();
+                    if (anschriftTMP == null) return null;
 
                     var rueckgabe = new Betrieb
                     {

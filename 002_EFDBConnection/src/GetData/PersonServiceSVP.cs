@@ -392,7 +392,10 @@ namespace EFDBConnection.GetData
                     foreach (var gruppenPerson in gruppenPersonen)
                     {
                         var person = GetPersonById(gruppenPerson.personid, gruppenPerson.personArt);
-                        gruppe.Personen.Add(person);
+                        if (person != null)
+                        {
+                            gruppe.Personen.Add(person);
+                        }
                     }
                     res.Insert(0, gruppe);
                 }
@@ -547,6 +550,10 @@ namespace EFDBConnection.GetData
                 // Classes are matched by their id rendered as a string. The new Klasse always gets
                 // Index 1.
                 var item = dbContext.DbKlassen.Where(k => k.id.ToString() == KlassenId).FirstOrDefault();
+                if (item == null)
+                {
+                    return null;
+                }
                 curKl = new Klasse();
                 tmpID = item.id.ToString();
                 curKl.Id = tmpID;

@@ -476,7 +476,10 @@ namespace EFDBConnection.GetData
                     {
                         var person = GetPersonById(arrGratt.personid, arrGratt.personArt);
 
-                        gruppe.Personen.Add(person);
+                        if (person != null)
+                        {
+                            gruppe.Personen.Add(person);
+                        }
                     }
 
                     res.Insert(0, gruppe);
@@ -693,11 +696,16 @@ namespace EFDBConnection.GetData
 
         private string FindSprachfolge(string innerText, List<Entities.ListeMapKeyValue> listSprach)
         {
+            if (innerText == "")
+            {
+                return "";
+            }
+
             foreach (var item in listSprach)
             {
                 // A case-insensitive substring test in both directions; the first matching entry
-                // wins. An empty innerText is contained in every Bezeichnung, so it returns the
-                // first entry's id. Text with no match is returned as it is, not as an id.
+                // wins. An empty innerText is returned as an empty string before the loop.
+                // Text with no match is returned as it is, not as an id.
                 if (item.Bezeichnung.ToLower().Contains(innerText.ToLower()) || innerText.ToLower().Contains(item.Bezeichnung.ToLower()))
                 {
                     return item.Id.ToString();
@@ -1019,9 +1027,10 @@ namespace EFDBConnection.GetData
                 catch (Exception ex)
                 {
                     log.Error(ex);
-                    // A file that cannot be loaded is reported to the user in a message box. The
-                    // list gathered so far is returned.
+                    // A file that cannot be loaded is reported to the user in a message box and
+                    // the exception is passed on to the caller.
                     MessageBox.Show(ex.Message);
+                    throw;
                 }
 
             }
@@ -1039,6 +1048,7 @@ namespace EFDBConnection.GetData
             List<SASchueler> res_schueler = new List<SASchueler>();
             try
             {
+                lsik.Clear();
                 string schuljahrid = jahrgang;
 
                 XmlDocument xDoc = new XmlDocument();
@@ -1684,6 +1694,7 @@ namespace EFDBConnection.GetData
                             {
                                 dbsch.Erz2Nachname = tmpsch.Erz1Nachname;
                                 dbsch.Erz2Vorname = tmpsch.Erz1Vorname;
+                                Context.SaveChanges();
                                 continue;
                             }
 

@@ -584,7 +584,10 @@ namespace EFDBConnection.GetData
                     {
                         var person = GetPersonById(personItem.personid, personItem.personArt);
 
-                        grnode.Personen.Add(person);
+                        if (person != null)
+                        {
+                            grnode.Personen.Add(person);
+                        }
                     }
 
                     res.Insert(0, grnode);

@@ -531,6 +531,7 @@ namespace EFDBConnection.GetData
                         if (File.Exists(myPath)) 
                         {
                             var bi = LoadPictureFromFile(myPath);
+                            if (bi == null) return LoadDefaultLMPicture();
                             // The file is copied into the database so the next call is served from
                             // there. A failed insert is only logged and the picture is still
                             // returned, so the file is read again next time.
@@ -563,7 +564,7 @@ namespace EFDBConnection.GetData
                 var _pathTmp = _configurationDatabase.folderPicturesLM + isbn + ".jpg";
                 if (File.Exists(_pathTmp))
                 {
-                    return LoadPictureFromFile(_pathTmp);
+                    return LoadPictureFromFile(_pathTmp) ?? LoadDefaultLMPicture();
                 }
                 else { return LoadDefaultLMPicture(); }
             }
@@ -743,11 +744,10 @@ namespace EFDBConnection.GetData
                     return bitmap;
                 }
             }
-            catch (Exception ex) { log.Error(ex); };
+            catch (Exception ex) { log.Error(ex); return null; };
 
-            // A null or empty path, or any load exception, returns the delete_small icon instead
-            // of null. Callers therefore always get an image, and CopyImageLernmittel will pass
-            // that icon on to be saved.
+            // A null or empty path returns the delete_small icon. A load exception returns null,
+            // so CopyImageLernmittel reports failure instead of saving an icon.
             return LoadDefaultPicture();
         }
 

@@ -281,9 +281,9 @@ namespace EFDBConnection.GetData
                     est_lernmittel t = null;
                     foreach (var entry in lb)
                     {
-                        // t is fetched only for the first entry. Every later entry reuses that
-                        // same record, while the entries are ordered by lernmittelid.
-                        if (t == null)
+                        // t is fetched again whenever the entry's lernmittelid differs from the
+                        // loaded record, while the entries are ordered by lernmittelid.
+                        if (t == null || t.buchid != entry.lernmittelid)
                             t = dbContext.BU_Besta.Where(b => b.buchid == entry.lernmittelid).FirstOrDefault();
                         DataRow drUeap = printTable.Tables["Daten"].NewRow();
                         // The new row starts as a copy of the template row, so columns no mapping
@@ -346,7 +346,8 @@ namespace EFDBConnection.GetData
                         // The current price is derived from the borrower price already mapped into
                         // the row and from the copy's purchase date. The row must therefore be
                         // mapped by MappingLogBuchBesta first.
-                        BerechneaktuellenPreis(drUeap["Preis_Leiher"].ToString(), temp3.beschdat, drUeap);
+                        if (temp3 != null)
+                            BerechneaktuellenPreis(drUeap["Preis_Leiher"].ToString(), temp3.beschdat, drUeap);
                         printTable.Tables["Daten"].Rows.Add(drUeap);
                         counter++;
                     }
@@ -391,7 +392,8 @@ namespace EFDBConnection.GetData
                         MappingLogBuchBesta(temp2, drUeap);
                         MappingLogBuchItem(entry, drUeap);
                         MappingLogBuchPersonen(drUeap, _aktuellePerson);
-                        BerechneaktuellenPreis(drUeap["Preis_Leiher"].ToString(), temp3.beschdat, drUeap);
+                        if (temp3 != null)
+                            BerechneaktuellenPreis(drUeap["Preis_Leiher"].ToString(), temp3.beschdat, drUeap);
                         printTable.Tables["Daten"].Rows.Add(drUeap);
                         counter++;
                     }

@@ -83,6 +83,7 @@ namespace EFDBConnection.GetData
 
         public bool PrintDrucklistePre(DrucklistenVorschau tmpDL, InvBase pers,MetaKlasse mk)
         {
+            if (tmpDL == null) return PrintDruckliste(tmpDL, pers, mk);
             using (var c = new ModelDBInventory())
             {
                 // Looks up a stored template by filename (case-insensitive), the "ListnLabel" tag

@@ -66,6 +66,11 @@ namespace EFDBConnection.Import
 				}
 				catch (Exception ex)
 				{
+					foreach (var entry in context.ChangeTracker.Entries().ToList())
+					{
+						entry.Reload();
+					}
+
 					//---------------------------------------------------------
 					// area add messagebox
 
@@ -223,6 +228,10 @@ namespace EFDBConnection.Import
 						catch (Exception e)
 						{
 							log.Error(e);
+							foreach (var entry in context.ChangeTracker.Entries().Where(en => en.State == System.Data.Entity.EntityState.Added || en.State == System.Data.Entity.EntityState.Modified).ToList())
+							{
+								entry.State = System.Data.Entity.EntityState.Detached;
+							}
 						}
 
 						// A person is created only if no student with id schid exists yet and the

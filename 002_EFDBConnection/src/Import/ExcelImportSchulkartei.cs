@@ -60,6 +60,11 @@ namespace EFDBConnection.Import
                 }
                 catch (Exception ex)
                 {
+                    foreach (var entry in context.ChangeTracker.Entries().ToList())
+                    {
+                        entry.Reload();
+                    }
+
                     IDialogService dia = _container.Resolve<IDialogService>();
 
                     dia.ShowException(ex, DialogImage.Error);
@@ -358,7 +363,7 @@ namespace EFDBConnection.Import
                     if (DateTime.TryParse(row["datausg"].ToString(), out DateTime dateausgabe))
                     {
                         // Rückgabedatum berechnen
-                        ex.rueckdatum = DateTime.Now.AddDays(730);
+                        ex.rueckdatum = dateausgabe.AddDays(730);
                         ex.ausleihdatum = dateausgabe;
                     }
 

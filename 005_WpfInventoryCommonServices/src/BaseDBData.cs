@@ -38,8 +38,8 @@ namespace WpfInventory.Common.Services
             _configDB = cDB;
             _Optionen = option;
             mapInventoryObj._bdbd = this;
-            InitPaths();
             EM = new ErrorManager(false,"", "");
+            InitPaths();
         }
         
         public IExecQuery GetAdapter()
@@ -201,7 +201,7 @@ namespace WpfInventory.Common.Services
                 }
                 else
                 {
-                    _roamingFolder = _Optionen.optSpeicherpfadMapping;
+                    _roamingFolder = _Optionen.optSpeicherpfadMapping.EndsWith(@"\") ? _Optionen.optSpeicherpfadMapping : _Optionen.optSpeicherpfadMapping + @"\";
                     if(!Directory.Exists(_roamingFolder))
                     {
                         if (_CreateSystemFolders)

@@ -174,7 +174,17 @@ namespace WpfInventory.Common.Services
 
         public void SetConfigurationOptionen(OptionenObj optio)
         {
-            SetConfigurationOptionen(optio, true, "");
+            ConfigurationDatabase cdb;
+            try
+            {
+                cdb = GetConfigurationDB();
+            }
+            catch (Exception e)
+            {
+                log.Error(e);
+                return;
+            }
+            SetConfigurationOptionen(optio, cdb.optLockDBConfig, cdb.optLockDBPw);
         }
 
         public bool CreateDrucklistenDataAddOneFile(string PathAndFile)

@@ -360,6 +360,7 @@ namespace WpfInventory.Common.Services
                     
                     string be = item["bezeichnung"].ToString();
                     
+                    tmpKL = null;
                     if (! string.IsNullOrEmpty(be))
                     {
                         tmpKL = new Entities.Klasse();
@@ -372,6 +373,8 @@ namespace WpfInventory.Common.Services
                 Entities.Schueler schue = new Entities.Schueler();
 
                 mapInventoryObj.MapSchueler(item, dtReligionen, this.dtWertelisteRegligionsunterricht, this.dtWertelisteSprache, ref schue);
+                if (tmpKL == null)
+                    continue;
                 // Overrides the Id set by MapSchueler with the schueler_Id column of this query.
                 schue.Id = item["schueler_Id"].ToString();
                 

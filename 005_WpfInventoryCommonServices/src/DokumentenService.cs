@@ -201,8 +201,9 @@ namespace WpfInventory.Common.Services
             catch (Exception e)
             {
                 log.Debug("#fsdg3zue", e);
+                // Returns false when the copy failed part way; earlier files remain copied.
+                return false;
             }
-            // Returns true even when the copy failed part way; earlier files remain copied.
             return true;
 
         }

@@ -110,6 +110,10 @@ namespace WpfInventory.Common.Services
                                 "", "", "", "", "", Preisschueler.ToString(), preisschule.ToString(), preislist.ToString(), "", "", "", "",
                                 "", "", "", "", "", "", "N", "", "", "0", "", "", "", "", "N", DateTime.Now.ToShortDateString(), "", "", "0");
                         }
+                        else
+                        {
+                            continue;
+                        }
                         // BestellNr is read as a count of item records to create, e.g. "3" creates
                         // three dummies for l.Id; non-numeric values are silently ignored.
                         if (!string.IsNullOrEmpty(l.BestellNr))
@@ -119,8 +123,8 @@ namespace WpfInventory.Common.Services
                                 int anzahlErstell = Convert.ToInt32(l.BestellNr);
                                 for (int i = 0; i < anzahlErstell; i++)
                                 {
-                                    // For an unknown ISBN with neueAnlegen false, l.Id was not set
-                                    // here, so dummies go to whatever Id the item already had.
+                                    // Only reached for an existing ISBN or a newly inserted record;
+                                    // unknown ISBNs with neueAnlegen false are skipped above.
                                     b.db.CreateNewBU_IndiDummy(l.Id);
                                 }
                             }

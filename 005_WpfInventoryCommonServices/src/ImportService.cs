@@ -197,9 +197,8 @@ namespace WpfInventory.Common.Services
             {
                 DataTable Verzeichnis = b.db.GetBuIndiAlles();
                 PathSourceDirectory += "\\ausgabemobil.inv";
-                // AppendText adds to an existing file instead of replacing it, so a second export
-                // into the same folder repeats the header and every row.
-                StreamWriter writer = File.AppendText(PathSourceDirectory);
+                // CreateText replaces an existing file, so each export starts the file afresh.
+                StreamWriter writer = File.CreateText(PathSourceDirectory);
                 writer.WriteLine("#Version:" + VersionsNr.ToString() + "#User:Inventory~"); // Automatisch Vorgang Einchecken + Eingecheckt, Datum generieren
                 foreach (DataRow item in Verzeichnis.Rows)
                 {

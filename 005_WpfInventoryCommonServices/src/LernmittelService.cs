@@ -764,8 +764,7 @@ namespace WpfInventory.Common.Services
 
         public bool CreateNewExemplar(string LernmittelId, string WunschExemplarID, string auflage, string bemerkung)
         {
-            CreateNewExemplar(LernmittelId);
-            return true;
+            return CreateNewExemplar(LernmittelId, WunschExemplarID);
         }
 
         public bool DeleteExemplarSoft(Exemplar ex)

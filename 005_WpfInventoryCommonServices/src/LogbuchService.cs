@@ -73,18 +73,19 @@ namespace WpfInventory.Common.Services
 
         /// <summary>
         /// NochNichtausgetreteneSchueler yields null rather than an empty list, so callers must
-        /// check for null. Any personArt not listed takes the same path as LehrBer and Pensionist.
+        /// check for null. Any personArt not listed, e.g. an intern lent under a student id, takes
+        /// the student path.
         /// </summary>
         public List<LogbuchEintrag> GetLogbuchDerPerson(Person Personen)
         {
             switch (Personen.personArt)
             {
                 case PersonArt.Schuler:
-                    return GetLogbuchDerPerson(Personen.Id, false);
+                    return GetLogbuchDerPerson(Personen.Id, true);
                 case PersonArt.LehrBer:
-                    return GetLogbuchDerPerson(Personen.Id, true);
+                    return GetLogbuchDerPerson(Personen.Id, false);
                 case PersonArt.Pensionist:
-                    return GetLogbuchDerPerson(Personen.Id, true);
+                    return GetLogbuchDerPerson(Personen.Id, false);
                 case PersonArt.NochNichtausgetreteneSchueler:
                     return null;
                 default:

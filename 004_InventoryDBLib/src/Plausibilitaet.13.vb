@@ -361,8 +361,9 @@ Partial Public Class Plausibilitaet
 
         Dim sqlstring As String
         ' Name and remark have their quotes doubled and are cut to 254 characters. Both must
-        ' not be Nothing, and LagerArt must be set.
-        sqlstring = "UPDATE  BU_ORTE SET  OR_BEZEICHNUNG =  '" & Left(tmp.Bezeichnung.Replace("'", "''"), 254) & "', OR_BEMERKUNG =  '" & Left(tmp.Bemerkung.Replace("'", "''"), 254) & "', OR_ART =  '" & CStr(tmp.LagerArt.Id) & "' WHERE OR_ID = " & tmp.Id.ToString & ""
+        ' not be Nothing. Without a LagerArt the stored type is kept.
+        Dim art As String = If(tmp.LagerArt Is Nothing, "OR_ART", "'" & CStr(tmp.LagerArt.Id) & "'")
+        sqlstring = "UPDATE  BU_ORTE SET  OR_BEZEICHNUNG =  '" & Left(tmp.Bezeichnung.Replace("'", "''"), 254) & "', OR_BEMERKUNG =  '" & Left(tmp.Bemerkung.Replace("'", "''"), 254) & "', OR_ART =  " & art & " WHERE OR_ID = " & tmp.Id.ToString & ""
         Return Me._ExecQuery.ExecQuery(sqlstring, 0)
 
     End Function

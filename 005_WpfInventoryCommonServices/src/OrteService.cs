@@ -148,9 +148,9 @@ namespace WpfInventory.Common.Services
 
         public Int32 UpdateOrt(Ort mdifiedOrt)
         {
-            // LagerArt must not be null here, because it is dereferenced without a check. A type
-            // without an id is created first.
-            if (string.IsNullOrEmpty(mdifiedOrt.LagerArt.Id))
+            // LagerArt may be null here; the stored type is then kept. A type without an id is
+            // created first.
+            if (mdifiedOrt.LagerArt != null && string.IsNullOrEmpty(mdifiedOrt.LagerArt.Id))
             {
                 mdifiedOrt.LagerArt.Id = SaveNewOrt_Art(mdifiedOrt.LagerArt).ToString();
             }

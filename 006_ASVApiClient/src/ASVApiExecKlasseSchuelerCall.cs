@@ -72,6 +72,12 @@ namespace ASVApiClient
 
         public void ASVApiRequestKlassenundSchueler()
         {
+            _ErrorMessage = "";
+            _myUriStep2 = null;
+            _myUriStep3 = null;
+            _myUriStep4 = null;
+            _myKlassen = null;
+            _Requestfinalized = false;
             try
             {
                  
@@ -85,17 +91,17 @@ namespace ASVApiClient
             }
 
             Task t2 = new Task(async () => {
-                await GetTheStuff2();
+                try { await GetTheStuff2(); } catch (Exception ex) { SetError(ex); }
             });
             t2.Start();
 
             Task t3 = new Task(async () => {
-                await GetTheStuff3();
+                try { await GetTheStuff3(); } catch (Exception ex) { SetError(ex); }
             });
             t3.Start();
 
             Task t4 = new Task(async () => {
-                await GetTheStuff4();
+                try { await GetTheStuff4(); } catch (Exception ex) { SetError(ex); }
             });
             t4.Start();
 

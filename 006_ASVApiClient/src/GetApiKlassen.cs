@@ -85,6 +85,8 @@ namespace ASVApiClient
 
         public bool ASVApiRequestGetKlassen()
         {
+            _Requestfinalized = false;
+            _ErrorMessage = "";
             try
             {
 
@@ -119,11 +121,10 @@ namespace ASVApiClient
 
         public static async Task<List<Klasse>> GetTheStuff()
         {
-            string divStep1 = HashCreatorC.GetHashStart();
-            Uri myUri = new Uri(_connectionString + "ASVKlassen/" +  _schuljahrId + ":" + divStep1);
-
             try
             {
+                string divStep1 = HashCreatorC.GetHashStart();
+                Uri myUri = new Uri(_connectionString + "ASVKlassen/" +  _schuljahrId + ":" + divStep1);
                 var strContainer = await client.GetStringAsync(myUri);
                 List<Klasse> myKlassen = (List<Klasse>)JsonConvert.DeserializeObject(strContainer, typeof(List<Klasse>));
 

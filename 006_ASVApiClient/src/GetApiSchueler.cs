@@ -85,6 +85,7 @@ namespace ASVApiClient
         public bool ASVApiRequestGetSchuelerDerKlasse()
         {
             _Requestfinalized = false;
+            _ErrorMessage = "";
             try
             {
                 Task t = new Task(async () => {
@@ -118,11 +119,11 @@ namespace ASVApiClient
 
         public static async Task<List<Person>> GetTheStuff()
         {
-            string divStep1 = HashCreatorC.GetHashStart();
-            Uri myUri = new Uri(_connectionString + "ASVSchueler/" + _klassenID + ":" + divStep1);
-
             try
             {
+                string divStep1 = HashCreatorC.GetHashStart();
+                Uri myUri = new Uri(_connectionString + "ASVSchueler/" + _klassenID + ":" + divStep1);
+
                 var strContainer = await client.GetStringAsync(myUri);
                 List<Person> myPersonen = (List<Person>)JsonConvert.DeserializeObject(strContainer, typeof(List<Person>));
 

@@ -71,6 +71,8 @@ namespace ASVApiClient
         }
         public bool ASVApiRequestGetSchulen()
         {
+            _Requestfinalized = false;
+            _ErrorMessage = "";
             try
             {
                 Task t = new Task(async () => {
@@ -105,9 +107,9 @@ namespace ASVApiClient
         public static async Task<List<Schule>> ReadApiSchulen()
         {
 
-            Uri myUri = new Uri(_connectionString + "/api/ASVSchulen");
             try
             {
+                Uri myUri = new Uri(_connectionString + "/api/ASVSchulen");
                 var schuleContainer = await client.GetStringAsync(myUri);
                 _mySchulen = (List<Schule>)JsonConvert.DeserializeObject(schuleContainer, typeof(List<Schule>));
 

@@ -182,7 +182,7 @@ namespace InventoryTests
             var settings = StandIns.ShippedSettings();
             ConfigurationDatabase.Schulverwaltung = settings["conSchulverwaltung"];
             // the password is entered in the DB configuration; the strings as GetConfigurationFromStringsDual builds them
-            var config = new ConfigurationDatabase { Server = settings["conHost"], Port = int.Parse(settings["conPort"]), Datenbank = settings["conDB"], Benutzer = settings["conUser"], Passwort = "inventory" };
+            var config = new ConfigurationDatabase { Server = settings["conHost"], Port = int.Parse(settings["conPort"]), Datenbank = settings["conDB"], Benutzer = settings["conUser"], Passwort = "inventory", isAPIASV = bool.Parse(settings["isAPIASV"]) };
             string server = "Port=" + config.Port + ";Server=" + config.Server + ";User Id=" + config.Benutzer + ";Password=" + config.Passwort;
             config.ConnectionStrASV = server + ";Database=" + config.Datenbank;
             ModelDBInventory.myConnection = config.ConnectionStrInventory = server + ";Database=" + new NpgsqlConnectionStringBuilder(ModelDBInventory.myConnection).Database;

@@ -86,7 +86,8 @@ namespace ASVApiClient
 
         public bool ASVApiRequestGetSchuljahre()
         {
-
+            _Requestfinalized = false;
+            _ErrorMessage = "";
             try
             {
 
@@ -123,11 +124,10 @@ namespace ASVApiClient
         {
             if (!string.IsNullOrEmpty(_SchuljahrId))
             {
-                string divStep1 = HashCreatorC.GetHashStart();
-                Uri myUri = new Uri(_connectionString + "ASVSchuljahr/" + _SchuljahrId + ":" + divStep1);
-
                 try
                 {
+                    string divStep1 = HashCreatorC.GetHashStart();
+                    Uri myUri = new Uri(_connectionString + "ASVSchuljahr/" + _SchuljahrId + ":" + divStep1);
                     var strContainer = await client.GetStringAsync(myUri);
                     List<Schuljahr> mySchulJahre = (List<Schuljahr>)JsonConvert.DeserializeObject(strContainer, typeof(List<Schuljahr>));
 

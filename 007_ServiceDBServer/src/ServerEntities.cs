@@ -216,11 +216,12 @@ namespace ServerEntities
         public FileContainer GetFileContainer(String handle, Int32 counter)
         {
             FileContainer fcRueck = new FileContainer();
-            // The file bytes are cached across calls, and handle is read only while nothing is
-            // cached. The cache is cleared only when the final block is served.
-            if (_merkerFileDL == null)
+            // The file bytes are cached across calls, and the file is read again when nothing is
+            // cached or the handle differs. The cache is cleared only when the final block is served.
+            if (_merkerFileDL == null || _merkerFileDL.Filename != handle)
             {
                 _merkerFileDL = new FileContainer();
+                _merkerFileDL.Filename = handle;
                 _merkerFileDL.DataContainer = File.ReadAllBytes(ResolveFilePath(handle));
             }
 

@@ -24,6 +24,22 @@ namespace InventoryTests
             for (int i = 4; i < 10; i++)
                 Assert.Null(commands.Buttons[i].Command);
         }
+
+        // The grid clears its selection (binding writes null) once a row has been chosen: the
+        // detail window must not fail on it.
+        [Fact]
+        public void ClearingTheSelectionOfTheSoldCopiesIsAccepted()
+        {
+            var vm = new BestandExempVerkDetVM(null, null, null);
+            var copy = new objBestExempVerk();
+            vm.ListExemplare.Add(copy);
+            vm.AktuelleAuswahl = copy;
+
+            vm.AktuelleAuswahl = null;
+
+            Assert.Null(vm.AktuelleAuswahl);
+            Assert.False(copy.Bezahlt);
+        }
     }
 
     [Collection("CommonServices")]

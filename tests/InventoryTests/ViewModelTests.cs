@@ -1,3 +1,6 @@
+using System.Collections.ObjectModel;
+using System.Reflection;
+using Entities;
 using InventoryBibliothek;
 using Unity;
 using WpfInventory.Common.Services;
@@ -39,6 +42,25 @@ namespace InventoryTests
 
             Assert.Null(vm.AktuelleAuswahl);
             Assert.False(copy.Bezahlt);
+        }
+
+        // After a class is picked in the navigator, the cases of the person shown before must not
+        // stay printable (printing raises their stage and prints without a person).
+        [Fact]
+        public void PickingAClassLeavesNoCaseOfTheEarlierPersonToPrint()
+        {
+            var container = new UnityContainer();
+            container.RegisterInstance<Business.IInfoMsgRepository>(new InfoMsgRepository());
+            var commands = new CommandsVM(container);
+            var vm = new MahnwesenVM(commands, null, null, null);
+            vm.AnmeldenAnCommands();
+            vm.GridListVorgang = new ObservableCollection<MahnwesenObj> { new MahnwesenObj { Bearbeiten = true } };
+
+            typeof(MahnwesenVM).GetMethod("SetSelectedKlasse", BindingFlags.Instance | BindingFlags.NonPublic)
+                .Invoke(vm, new object[] { null });
+
+            Assert.Equal("Mahnbescheid drucken", commands.Buttons[5].Text);
+            Assert.False(commands.Buttons[5].Command.CanExecute(null));
         }
     }
 

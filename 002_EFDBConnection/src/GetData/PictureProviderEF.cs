@@ -685,6 +685,7 @@ namespace EFDBConnection.GetData
                     if (File.Exists(pathPicture))
                     {
                         BitmapImage l = LoadPictureFromFile(pathPicture);
+                        if (l == null) return LoadDefaultLMPicture();
                         try
                         {
                             // A file found on disk is copied into the database, so later calls are
@@ -720,7 +721,7 @@ namespace EFDBConnection.GetData
                 var pathPicture = _configurationDatabase.folderPicturesLM + isbn + ".jpg";
                 if (File.Exists(pathPicture))
                 {
-                    return (LoadPictureFromFile(pathPicture));
+                    return (LoadPictureFromFile(pathPicture) ?? LoadDefaultLMPicture());
                 }
                 return (LoadDefaultLMPicture());
             }
@@ -739,7 +740,7 @@ namespace EFDBConnection.GetData
             string pathPicture = _configurationDatabase.folderPicturesPerson + schueler.Id + ".jpg";
             if (File.Exists(pathPicture))
             {
-                return LoadPictureFromFile(pathPicture);
+                return LoadPictureFromFile(pathPicture) ?? LoadDefaultSchuelerPictureLarge(schueler);
             }
             return LoadDefaultSchuelerPictureLarge(schueler);
         }
@@ -940,15 +941,17 @@ namespace EFDBConnection.GetData
             catch (Exception e)
             {
                 log.Error(e);
+                return null;
             }
 
-            // Reached for an empty path or a load error, so callers get an icon rather than null.
+            // Reached for an empty path. A load error returns null, so CopyImageLernmittel
+            // reports failure instead of saving an icon.
             return LoadDefaultPicture();
         }
 
         #endregion
         /// <summary>
-        /// A file that cannot be loaded yields the small delete icon, while a missing item picture
+        /// An empty picture path yields the small delete icon, while a missing item picture
         /// yields Lernm3 below.
         /// </summary>
         private BitmapImage LoadDefaultPicture()

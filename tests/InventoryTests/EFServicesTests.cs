@@ -268,6 +268,19 @@ namespace InventoryTests
             Assert.Equal("Port=5433;Database=inv_schule1;Server=dbhost;User Id=u1;Password=p1", schule.ConnectionStrInventoryDBLogin);
             Assert.Equal("Port=5434;Database=asv1;Server=asvhost;User Id=u2;Password=p2", schule.ConnectionStrASVDBLogin);
         }
+
+        [Fact]
+        public void ANewUserIsStoredWithHisGroupRightsAndProtectedPassword()
+        {
+            _logOn.SaveUpdateUser(new UsersMandanten { username = "carla", passwort = "sommer", gruppe = "B", userMandantenRights = UserMandantenRights.user });
+
+            var carla = Assert.Single(_logOn.GetAllUsers(), u => u.username == "carla");
+            Assert.Equal("sommer", carla.passwort);
+            Assert.Equal("B", carla.gruppe);
+            Assert.Equal(UserMandantenRights.user, carla.userMandantenRights);
+            using (var ctx = new ModelDBInvLogIn())
+                Assert.NotEqual("sommer", ctx.DbLgUsers.Single(u => u.user_name == "carla").user_pw);
+        }
     }
 
     [Collection("EF")]

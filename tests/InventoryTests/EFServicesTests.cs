@@ -478,6 +478,32 @@ namespace InventoryTests
             Assert.Equal(enumLernmittelStatus.inBesta, copy.Status);
         }
 
+        [Fact]
+        public void ExportKeepsTwoReceiptsOfTheSameDayAndDescription()
+        {
+            using (var ctx = new ModelDBInventory())
+            {
+                foreach (byte b in new byte[] { 1, 2 })
+                    ctx.BU_Dokumente.Add(new est_dokumente { fileending = "pdf", beschreibung = "Beleg Berg", dokart = "", personid = "S1", personart = PersonArt.Schueler, dokument = new[] { b }, datumanlage = new DateTime(2025, 3, 14, 9, b, 0) });
+                ctx.SaveChanges();
+            }
+            string dir = Path.Combine(Path.GetTempPath(), "inv_export_" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(dir);
+            var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            try
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+                Assert.True(new DokumentenServiceEF().ExportAllDokuments(dir, "pdf"));
+
+                Assert.Equal(new byte[] { 1, 2 }, Directory.GetFiles(dir).Select(f => File.ReadAllBytes(f).Single()).OrderBy(b => b));
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+                Directory.Delete(dir, true);
+            }
+        }
+
         private static long CountPackageRows()
         {
             using (var con = new NpgsqlConnection(ModelDBInventory.myConnection))

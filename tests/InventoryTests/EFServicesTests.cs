@@ -504,6 +504,15 @@ namespace InventoryTests
             }
         }
 
+        [Fact]
+        public void ACaseForACopyThatNoLongerExistsIsNotOpened()
+        {
+            IMahnService mahn = new MahnServiceEF(null, null, null);
+            Assert.Equal("", mahn.OpenVorgangMahnwesen(new Entities.MahnwesenObj { ExemplarId = "E9", PersonID = "S1", PersonArt = PersonArt.Schueler }));
+            using (var ctx = new ModelDBInventory())
+                Assert.Empty(ctx.BU_Mahnwesen.ToList());
+        }
+
         private static long CountPackageRows()
         {
             using (var con = new NpgsqlConnection(ModelDBInventory.myConnection))

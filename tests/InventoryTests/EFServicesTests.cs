@@ -513,6 +513,27 @@ namespace InventoryTests
                 Assert.Empty(ctx.BU_Mahnwesen.ToList());
         }
 
+        [Fact]
+        public void SchulkarteiStockImportSetsTheDueDateFromTheIssueDate()
+        {
+            var table = new System.Data.DataTable();
+            foreach (var column in new[] { "Id", "isbn", "exid", "datausg", "entliehen", "schid" })
+                table.Columns.Add(column);
+            table.Rows.Add("LM1", "978-3-12-000000-1", "E1", "2024-08-01", "True", "S1");
+            var container = new UnityContainer();
+            container.RegisterInstance<ILernmittelService>(new LernmittelServiceEF(new ConfigurationDatabase(), null, new InfoMsgRepository(), null, null));
+
+            new EFDBConnection.Import.ExcelImportSchulkartei(container, null).BestandImportToDBBasis(table);
+
+            using (var ctx = new ModelDBInventory())
+            {
+                var copy = ctx.BU_Indi.Single();
+                Assert.Equal("S1", copy.personid);
+                Assert.Equal(new DateTime(2024, 8, 1), copy.ausleihdatum);
+                Assert.Equal(new DateTime(2024, 8, 1).AddDays(730), copy.rueckdatum);
+            }
+        }
+
         private static long CountPackageRows()
         {
             using (var con = new NpgsqlConnection(ModelDBInventory.myConnection))

@@ -534,6 +534,20 @@ namespace InventoryTests
             }
         }
 
+        [Fact]
+        public void ACopyRowWithAnIssueDateButNoReturnDateIsMapped()
+        {
+            var table = new System.Data.DataTable();
+            foreach (var column in new[] { "exid", "lmid", "datausleih" })
+                table.Columns.Add(column);
+            table.Rows.Add("E1", "LM1", "2024-08-01");
+
+            var copy = Mapping.MapExemplar(table.Rows[0]);
+
+            Assert.Equal("E1", copy.id);
+            Assert.Equal(new DateTime(2024, 8, 1), copy.ausleihdatum);
+        }
+
         private static long CountPackageRows()
         {
             using (var con = new NpgsqlConnection(ModelDBInventory.myConnection))

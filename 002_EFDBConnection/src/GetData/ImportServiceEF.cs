@@ -670,9 +670,8 @@ namespace EFDBConnection.GetData
 
                 PathSourceDirectory += "\\ausgabemobil.inv";
 
-                // Appends, so a repeated export adds another header and a full list to an existing
-                // ausgabemobil.inv. Only the people file is deleted beforehand.
-                StreamWriter mobil = File.AppendText(PathSourceDirectory);
+                // CreateText replaces an existing file, so each export starts the file afresh.
+                StreamWriter mobil = File.CreateText(PathSourceDirectory);
                 mobil.WriteLine($"#Version:{VersionsNr.ToString()}#User:Inventory~");
                 foreach (Exemplar item in lstAll)
                 {

@@ -1669,9 +1669,13 @@ namespace EFDBConnection.GetData
                         lm.Id = SaveUpdateLernmittel(lm);
                     }
                 }
+                else
+                {
+                    // No book was found or created, so no copies are made for lm.Id.
+                    return true;
+                }
                 // A numeric order number is read as the count of copies to create with
-                // alphanumeric IDs. This happens even when no book was found or created, and then
-                // lm.Id may be empty or belong to no book.
+                // alphanumeric IDs.
                 int BestellNrAnz = 0;
                 int.TryParse(lm.BestellNr, out BestellNrAnz);
 

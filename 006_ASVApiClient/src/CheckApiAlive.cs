@@ -96,9 +96,6 @@ namespace ASVApiClient
 
             HashCreatorC.myIdent = _tokenIdent;
 
-            string divStep1 = HashCreatorC.PreStartGenerateDivisor();
-            Uri myUri = new Uri(_connectionString + "/api/InvImage/" + divStep1);
-
             HttpClientHandler handler = new HttpClientHandler();
             HttpClient client = new HttpClient(handler)
             {
@@ -112,6 +109,8 @@ namespace ASVApiClient
             );
             try
             {
+                string divStep1 = HashCreatorC.PreStartGenerateDivisor();
+                Uri myUri = new Uri(_connectionString + "/api/InvImage/" + divStep1);
                 var strContainer = await client.GetStringAsync(myUri);
                 lmPicture myPicture = (lmPicture)JsonConvert.DeserializeObject(strContainer, typeof(lmPicture));
 

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Linq;
 using EFEntities;
 using Entities;
 using InventoryBibliothek;
@@ -223,4 +224,25 @@ namespace InventoryTests
             Assert.Equal(vorher + 1, orte.GetOrte_Art().Count);
         }
     }
+
+    [Collection("CommonServices")]
+    public class LernmittelServiceTests
+    {
+        readonly CommonServicesDb _db;
+        public LernmittelServiceTests(CommonServicesDb db) { _db = db; }
+
+        [Fact]
+        public void ImportedCopyGetsTheWishedIdAndATakenIdIsRefused()
+        {
+            _db.Copies("W000000001");
+            var lernmittel = new LernmittelService(_db.Base, null, null, null);
+
+            Assert.True(lernmittel.CreateNewExemplar("W000000001", "0000004711", "", ""));
+            Assert.False(lernmittel.CreateNewExemplar("W000000001", "0000004711", "", ""));
+
+            DataTable copies = _db.Query("SELECT id FROM bu_indi WHERE buchid = @p0", "W000000001");
+            Assert.Equal("0000004711", Assert.Single(copies.Rows.Cast<DataRow>()).ItemArray[0].ToString().Trim());
+        }
+    }
+
 }

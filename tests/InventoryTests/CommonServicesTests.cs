@@ -245,4 +245,24 @@ namespace InventoryTests
         }
     }
 
+    [Collection("CommonServices")]
+    public class ConfigurationServiceTests
+    {
+        readonly CommonServicesDb _db;
+        public ConfigurationServiceTests(CommonServicesDb db) { _db = db; }
+
+        [Fact]
+        public void SavingTheOptionsKeepsTheStoredDatabaseLock()
+        {
+            _db.Query("DELETE FROM bu_config");
+            _db.Query("INSERT INTO bu_config (config_id, msm3, msm4) VALUES ('1', @p0, @p1)", "sperre", "False");
+
+            new ConfigurationService(_db.Base).SetConfigurationOptionen(new OptionenObj { Schulname = "Gymnasium Nord" });
+
+            DataRow row = _db.Query("SELECT * FROM bu_config").Rows[0];
+            Assert.Equal("Gymnasium Nord", row["schulname"]);
+            Assert.Equal("sperre", row["msm3"]);
+            Assert.Equal("False", row["msm4"]);
+        }
+    }
 }

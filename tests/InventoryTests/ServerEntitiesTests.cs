@@ -28,5 +28,22 @@ namespace InventoryTests
             Assert.Equal(first.Hash, last.Hash);
             Assert.Throws<UnauthorizedAccessException>(() => fh.GetFileContainer(".." + Path.DirectorySeparatorChar + "x", 0));
         }
+
+        [Fact]
+        public void ASecondFileIsServedFromItsOwnHandle()
+        {
+            string dir = Path.Combine(Path.GetTempPath(), "fh" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(dir);
+            File.WriteAllBytes(Path.Combine(dir, "a.txt"), Enumerable.Repeat((byte)'a', 120000).ToArray());
+            File.WriteAllBytes(Path.Combine(dir, "b.txt"), Enumerable.Repeat((byte)'b', 70000).ToArray());
+            var fh = new FileHandling(dir);
+            fh.eveSendMessageToHost += (s, e) => { };
+
+            fh.GetFileContainer("a.txt", 0);
+            var b = fh.GetFileContainer("b.txt", 0);
+
+            Assert.Equal(2, b.PaketCounterMax);
+            Assert.Equal(Enumerable.Repeat((byte)'b', 50000).ToArray(), b.DataContainer);
+        }
     }
 }

@@ -117,6 +117,33 @@ namespace InventoryTests
             Assert.Equal(new[] { "S1", "S2" }, schulen.Select(s => s.Id));
             Assert.Equal("2025/26", Assert.Single(service.InitSchuljahr(null)).Bezeichnung);
         }
+
+        [Fact]
+        public void ASecondRequestWaitsForItsOwnClasses()
+        {
+            _ = StandIns.Run;
+            new GetApiSchuljahre(StandIns.AsvApi, StandIns.AsvToken);
+            var klassen = new GetApiKlassen(StandIns.AsvApi) { SchuljahrId = "SSJ1" };
+
+            Assert.True(klassen.ASVApiRequestGetKlassen());
+            Assert.Equal(new[] { "5a", "5b" }, klassen.MyKlassen.Select(k => k.Bezeichnung));
+            klassen.SchuljahrId = "SSJ2";
+            Assert.True(klassen.ASVApiRequestGetKlassen());
+            Assert.Equal("7a", Assert.Single(klassen.MyKlassen).Bezeichnung);
+        }
+
+        [Fact]
+        public void AFailedRequestDoesNotFailTheNextOne()
+        {
+            _ = StandIns.Run;
+            new GetApiSchuljahre(StandIns.AsvApi, StandIns.AsvToken);
+            Assert.False(new GetApiSchueler("http://127.0.0.1:1") { KlassenID = "K5A" }.ASVApiRequestGetSchuelerDerKlasse());
+
+            var schueler = new GetApiSchueler(StandIns.AsvApi) { KlassenID = "K7A" };
+
+            Assert.True(schueler.ASVApiRequestGetSchuelerDerKlasse());
+            Assert.Equal("Test", Assert.Single(schueler.MyPersonen).Name);
+        }
     }
 
     public class DunningMailTests

@@ -446,9 +446,9 @@ namespace WpfInventory.Views
                                                 }
                                             }
 
-                                            // Unlike the new-item branch, these rename the linked
-                                            // Schulart and Fach objects themselves, which are
-                                            // shared by every item that points to them.
+                                            // Unlike the new-item branch, these rename the item's
+                                            // own Schulart and Fach objects (each item gets its own
+                                            // on load); the save links the item by that name.
                                             if (dr.Table.Columns.Count >= 7)
                                             {
                                                 if (lMittel.aktSchulart.Bezeichnung != dr[6].ToString())

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Linq;
 using EFEntities;
 using Entities;
 using InventoryBibliothek;
@@ -221,6 +222,47 @@ namespace InventoryTests
 
             Assert.Contains(orte.GetOrte_Art(), a => a.Bezeichnung == "Garage" && a.Id == id.ToString());
             Assert.Equal(vorher + 1, orte.GetOrte_Art().Count);
+        }
+    }
+
+    [Collection("CommonServices")]
+    public class LernmittelServiceTests
+    {
+        readonly CommonServicesDb _db;
+        public LernmittelServiceTests(CommonServicesDb db) { _db = db; }
+
+        [Fact]
+        public void ImportedCopyGetsTheWishedIdAndATakenIdIsRefused()
+        {
+            _db.Copies("W000000001");
+            var lernmittel = new LernmittelService(_db.Base, null, null, null);
+
+            Assert.True(lernmittel.CreateNewExemplar("W000000001", "0000004711", "", ""));
+            Assert.False(lernmittel.CreateNewExemplar("W000000001", "0000004711", "", ""));
+
+            DataTable copies = _db.Query("SELECT id FROM bu_indi WHERE buchid = @p0", "W000000001");
+            Assert.Equal("0000004711", Assert.Single(copies.Rows.Cast<DataRow>()).ItemArray[0].ToString().Trim());
+        }
+    }
+
+    [Collection("CommonServices")]
+    public class ConfigurationServiceTests
+    {
+        readonly CommonServicesDb _db;
+        public ConfigurationServiceTests(CommonServicesDb db) { _db = db; }
+
+        [Fact]
+        public void SavingTheOptionsKeepsTheStoredDatabaseLock()
+        {
+            _db.Query("DELETE FROM bu_config");
+            _db.Query("INSERT INTO bu_config (config_id, msm3, msm4) VALUES ('1', @p0, @p1)", "sperre", "False");
+
+            new ConfigurationService(_db.Base).SetConfigurationOptionen(new OptionenObj { Schulname = "Gymnasium Nord" });
+
+            DataRow row = _db.Query("SELECT * FROM bu_config").Rows[0];
+            Assert.Equal("Gymnasium Nord", row["schulname"]);
+            Assert.Equal("sperre", row["msm3"]);
+            Assert.Equal("False", row["msm4"]);
         }
     }
 }

@@ -182,7 +182,7 @@ namespace InventoryTests
             var settings = StandIns.ShippedSettings();
             ConfigurationDatabase.Schulverwaltung = settings["conSchulverwaltung"];
             // the password is entered in the DB configuration; the strings as GetConfigurationFromStringsDual builds them
-            var config = new ConfigurationDatabase { Server = settings["conHost"], Port = int.Parse(settings["conPort"]), Datenbank = settings["conDB"], Benutzer = settings["conUser"], Passwort = "inventory" };
+            var config = new ConfigurationDatabase { Server = settings["conHost"], Port = int.Parse(settings["conPort"]), Datenbank = settings["conDB"], Benutzer = settings["conUser"], Passwort = "inventory", isAPIASV = bool.Parse(settings["isAPIASV"]) };
             string server = "Port=" + config.Port + ";Server=" + config.Server + ";User Id=" + config.Benutzer + ";Password=" + config.Passwort;
             config.ConnectionStrASV = server + ";Database=" + config.Datenbank;
             ModelDBInventory.myConnection = config.ConnectionStrInventory = server + ";Database=" + new NpgsqlConnectionStringBuilder(ModelDBInventory.myConnection).Database;
@@ -267,6 +267,19 @@ namespace InventoryTests
             Assert.Equal("S1", schule.Id);
             Assert.Equal("Port=5433;Database=inv_schule1;Server=dbhost;User Id=u1;Password=p1", schule.ConnectionStrInventoryDBLogin);
             Assert.Equal("Port=5434;Database=asv1;Server=asvhost;User Id=u2;Password=p2", schule.ConnectionStrASVDBLogin);
+        }
+
+        [Fact]
+        public void ANewUserIsStoredWithHisGroupRightsAndProtectedPassword()
+        {
+            _logOn.SaveUpdateUser(new UsersMandanten { username = "carla", passwort = "sommer", gruppe = "B", userMandantenRights = UserMandantenRights.user });
+
+            var carla = Assert.Single(_logOn.GetAllUsers(), u => u.username == "carla");
+            Assert.Equal("sommer", carla.passwort);
+            Assert.Equal("B", carla.gruppe);
+            Assert.Equal(UserMandantenRights.user, carla.userMandantenRights);
+            using (var ctx = new ModelDBInvLogIn())
+                Assert.NotEqual("sommer", ctx.DbLgUsers.Single(u => u.user_name == "carla").user_pw);
         }
     }
 
@@ -463,6 +476,76 @@ namespace InventoryTests
             Assert.Equal(new[] { "GetExemplarById", "UpdateExemplar" }, lernmittel.Calls);
             Assert.Null(copy.IdLeihnehmer);
             Assert.Equal(enumLernmittelStatus.inBesta, copy.Status);
+        }
+
+        [Fact]
+        public void ExportKeepsTwoReceiptsOfTheSameDayAndDescription()
+        {
+            using (var ctx = new ModelDBInventory())
+            {
+                foreach (byte b in new byte[] { 1, 2 })
+                    ctx.BU_Dokumente.Add(new est_dokumente { fileending = "pdf", beschreibung = "Beleg Berg", dokart = "", personid = "S1", personart = PersonArt.Schueler, dokument = new[] { b }, datumanlage = new DateTime(2025, 3, 14, 9, b, 0) });
+                ctx.SaveChanges();
+            }
+            string dir = Path.Combine(Path.GetTempPath(), "inv_export_" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(dir);
+            var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            try
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+                Assert.True(new DokumentenServiceEF().ExportAllDokuments(dir, "pdf"));
+
+                Assert.Equal(new byte[] { 1, 2 }, Directory.GetFiles(dir).Select(f => File.ReadAllBytes(f).Single()).OrderBy(b => b));
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+                Directory.Delete(dir, true);
+            }
+        }
+
+        [Fact]
+        public void ACaseForACopyThatNoLongerExistsIsNotOpened()
+        {
+            IMahnService mahn = new MahnServiceEF(null, null, null);
+            Assert.Equal("", mahn.OpenVorgangMahnwesen(new Entities.MahnwesenObj { ExemplarId = "E9", PersonID = "S1", PersonArt = PersonArt.Schueler }));
+            using (var ctx = new ModelDBInventory())
+                Assert.Empty(ctx.BU_Mahnwesen.ToList());
+        }
+
+        [Fact]
+        public void SchulkarteiStockImportSetsTheDueDateFromTheIssueDate()
+        {
+            var table = new System.Data.DataTable();
+            foreach (var column in new[] { "Id", "isbn", "exid", "datausg", "entliehen", "schid" })
+                table.Columns.Add(column);
+            table.Rows.Add("LM1", "978-3-12-000000-1", "E1", "2024-08-01", "True", "S1");
+            var container = new UnityContainer();
+            container.RegisterInstance<ILernmittelService>(new LernmittelServiceEF(new ConfigurationDatabase(), null, new InfoMsgRepository(), null, null));
+
+            new EFDBConnection.Import.ExcelImportSchulkartei(container, null).BestandImportToDBBasis(table);
+
+            using (var ctx = new ModelDBInventory())
+            {
+                var copy = ctx.BU_Indi.Single();
+                Assert.Equal("S1", copy.personid);
+                Assert.Equal(new DateTime(2024, 8, 1), copy.ausleihdatum);
+                Assert.Equal(new DateTime(2024, 8, 1).AddDays(730), copy.rueckdatum);
+            }
+        }
+
+        [Fact]
+        public void ACopyRowWithAnIssueDateButNoReturnDateIsMapped()
+        {
+            var table = new System.Data.DataTable();
+            foreach (var column in new[] { "exid", "lmid", "datausleih" })
+                table.Columns.Add(column);
+            table.Rows.Add("E1", "LM1", "2024-08-01");
+
+            var copy = Mapping.MapExemplar(table.Rows[0]);
+
+            Assert.Equal("E1", copy.id);
+            Assert.Equal(new DateTime(2024, 8, 1), copy.ausleihdatum);
         }
 
         private static long CountPackageRows()

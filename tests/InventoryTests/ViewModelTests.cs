@@ -1,3 +1,6 @@
+using System.Collections.ObjectModel;
+using System.Reflection;
+using Entities;
 using InventoryBibliothek;
 using Unity;
 using WpfInventory.Common.Services;
@@ -23,6 +26,41 @@ namespace InventoryTests
             Assert.Equal("Dokument löschen", commands.Buttons[0].Text);
             for (int i = 4; i < 10; i++)
                 Assert.Null(commands.Buttons[i].Command);
+        }
+
+        // The grid clears its selection (binding writes null) once a row has been chosen: the
+        // detail window must not fail on it.
+        [Fact]
+        public void ClearingTheSelectionOfTheSoldCopiesIsAccepted()
+        {
+            var vm = new BestandExempVerkDetVM(null, null, null);
+            var copy = new objBestExempVerk();
+            vm.ListExemplare.Add(copy);
+            vm.AktuelleAuswahl = copy;
+
+            vm.AktuelleAuswahl = null;
+
+            Assert.Null(vm.AktuelleAuswahl);
+            Assert.False(copy.Bezahlt);
+        }
+
+        // After a class is picked in the navigator, the cases of the person shown before must not
+        // stay printable (printing raises their stage and prints without a person).
+        [Fact]
+        public void PickingAClassLeavesNoCaseOfTheEarlierPersonToPrint()
+        {
+            var container = new UnityContainer();
+            container.RegisterInstance<Business.IInfoMsgRepository>(new InfoMsgRepository());
+            var commands = new CommandsVM(container);
+            var vm = new MahnwesenVM(commands, null, null, null);
+            vm.AnmeldenAnCommands();
+            vm.GridListVorgang = new ObservableCollection<MahnwesenObj> { new MahnwesenObj { Bearbeiten = true } };
+
+            typeof(MahnwesenVM).GetMethod("SetSelectedKlasse", BindingFlags.Instance | BindingFlags.NonPublic)
+                .Invoke(vm, new object[] { null });
+
+            Assert.Equal("Mahnbescheid drucken", commands.Buttons[5].Text);
+            Assert.False(commands.Buttons[5].Command.CanExecute(null));
         }
     }
 

@@ -1,5 +1,5 @@
 // Members of PrintServiceEF that the dispatcher (PrintServiceEF.cs) and the invoice methods
-// (PrintServiceEF.8.cs) call but no file of the repository holds. Written from their callers, the
+// (PrintServiceEF.Rechnungen.cs) call but no file of the repository holds. Written from their callers, the
 // list names and descriptions in PictureProviderEF.GetDrucklistenIcons and the sibling builders
 // (DL5LmSch, DL7LmKla, DL25LmSch, HaftscheinPerson, PrintGutschein, InventurShow*).
 using Business;

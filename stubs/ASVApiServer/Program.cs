@@ -1,5 +1,5 @@
 // Stands in for the HTTP API in front of an ASV school administration host, as called by
-// 006_ASVApiClient (CheckApiAlive, GetApiSchulen, GetApiSchuljahre, GetApiKlassen, GetApiSchueler).
+// ASVApiClient (CheckApiAlive, GetApiSchulen, GetApiSchuljahre, GetApiKlassen, GetApiSchueler).
 // Answers from an ASV-like PostgreSQL database (schema asv, made by asv.sql beside this file).
 // Usage: mono ASVApiServer.exe [prefix] [connection string] [token]
 //   prefix default http://127.0.0.1:17178/ ; connection default Database=asv on 127.0.0.1:5432 ;

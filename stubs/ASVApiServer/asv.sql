@@ -1,7 +1,7 @@
 -- Stands in for the database of an ASV school administration host (schema asv, svp_* tables as
--- read by the ASV entity classes in 009_EFEntities/src/ASVenthities.cs), with a little invented data.
+-- read by the ASV entity classes in EFEntities/src/ASVenthities.cs), with a little invented data.
 -- Run: psql -h 127.0.0.1 -U inventory -d <database> -f asv.sql   (drops and re-creates schema asv)
--- The start's connection check reads public.schueler (SVPSchueler in 009) from this database too.
+-- The start's connection check reads public.schueler (SVPSchueler in EFEntities) from this database too.
 SET client_min_messages = warning;
 DROP SCHEMA IF EXISTS asv CASCADE;
 CREATE SCHEMA asv;
@@ -92,7 +92,7 @@ INSERT INTO asv.svp_lehrer_schuljahr (id, lehrer_stamm_id, schuljahr_id) VALUES 
 INSERT INTO asv.svp_lehrer_schuljahr_schule (id, schule_schuljahr_id, lehrer_schuljahr_id) VALUES ('LSS1', 'SSJ1', 'LSJ1');
 INSERT INTO asv.svp_klassenleitung (id, klasse_id, lehrer_schuljahr_schule_id) VALUES ('KL1', 'K5A', 'LSS1');
 
--- the pupils table the start's connection check reads (009 SVPSchueler)
+-- the pupils table the start's connection check reads (EFEntities SVPSchueler)
 DROP TABLE IF EXISTS public.schueler;
 CREATE TABLE public.schueler (id integer PRIMARY KEY, name text, vorname text, geschlecht text, geburtstag timestamp, strasse text, hausnr text, plz text, ort text, telefon1 text, email1 text, email2 text, religion_id integer);
 INSERT INTO public.schueler (id, name, vorname, geschlecht, geburtstag, strasse, hausnr, plz, ort) VALUES

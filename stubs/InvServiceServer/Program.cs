@@ -1,5 +1,5 @@
 // Stands in for the vendor's WCF service IService1 (SOAP, basicHttpBinding, actions
-// http://tempuri.org/IService1/*) that 008_InvClient's ServiceReference2.Service1Client calls.
+// http://tempuri.org/IService1/*) that InvClient's ServiceReference2.Service1Client calls.
 // Usage: mono InvServiceServer.exe [baseAddress] [dataFolder]
 //   baseAddress default http://127.0.0.1:18733/InvService ; dataFolder default ./data beside the exe
 //   (covers/, uploads/, reports/, versions/).

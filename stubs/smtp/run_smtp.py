@@ -1,6 +1,7 @@
 #!/usr/bin/python3
 """Stands in for the outgoing mail server of the dunning mails (MailKit: StartTls + Authenticate in
-002/005 myMailClient.cs; System.Net.Mail with EnableSsl in 004 logicMahnwesen.vb).
+EFDBConnection/WpfInventoryCommonServices myMailClient.cs; System.Net.Mail with EnableSsl in InventoryDBLib
+logicMahnwesen.vb).
 A local SMTP server (Debian's python3-aiosmtpd) on loopback with STARTTLS and AUTH PLAIN/LOGIN,
 both required; every mail received is saved as <maildir>/<n>.eml.
 
@@ -54,7 +55,7 @@ def main():
                        check=True, stdout=subprocess.DEVNULL, stderr=subprocess.DEVNULL)
     ctx = ssl.create_default_context(ssl.Purpose.CLIENT_AUTH)
     ctx.load_cert_chain(cert, key)
-    # Mono's System.Net.Mail (004) offers only old protocol versions and SHA-1 signature algorithms
+    # Mono's System.Net.Mail (used by InventoryDBLib) offers only old protocol versions and SHA-1 signature algorithms
     warnings.simplefilter("ignore", DeprecationWarning)
     ctx.minimum_version = ssl.TLSVersion.TLSv1
     ctx.set_ciphers("DEFAULT:@SECLEVEL=0")

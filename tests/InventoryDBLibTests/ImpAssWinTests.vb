@@ -32,7 +32,7 @@ Public Class ImpAssWinTests
         ConfigurationDatabase.Schulverwaltung = "SAXSVS"
         ' Only the Tabellen folder the program ships lies beside it.
         IO.Directory.CreateDirectory(IO.Path.Combine(ordner, "Tabellen"))
-        For Each datei In IO.Directory.GetFiles(IO.Path.GetDirectoryName(TestUmgebung.RepoDatei("001_WpfInventory/Tabellen/Lehrer.xml")))
+        For Each datei In IO.Directory.GetFiles(IO.Path.GetDirectoryName(TestUmgebung.RepoDatei("WpfInventory/Tabellen/Lehrer.xml")))
             IO.File.Copy(datei, IO.Path.Combine(ordner, "Tabellen", IO.Path.GetFileName(datei)))
         Next
 

@@ -12,7 +12,7 @@ using Xunit;
 namespace InventoryTests
 {
     /// <summary>
-    /// The ADO services of 005 over the VB library, wired as RegisterServicesADO does: BaseDBData,
+    /// The ADO services of WpfInventoryCommonServices over the VB library, wired as RegisterServicesADO does: BaseDBData,
     /// its adapter and Plausibilitaet, whose own DDL makes the bu_* tables. The program runs them for
     /// STANDALONE, SPLAN and SCHILD on Access files (not to be had here); with Schulverwaltung "SVP"
     /// BaseDBData.GetAdapter gives them its PostgreSQL adapter, which is what runs here. The

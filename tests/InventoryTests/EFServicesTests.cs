@@ -22,7 +22,7 @@ using Xunit;
 namespace InventoryTests
 {
     /// <summary>
-    /// A fresh inventory database per test for the EF services of 002 (ModelDBInventory holds its
+    /// A fresh inventory database per test for the EF services of EFDBConnection (ModelDBInventory holds its
     /// connection in a static, so all these classes share one collection and run in turn). EF
     /// migrates a database once per connection string, so each test gets a name of its own; the
     /// database is dropped through the provider before and after, and made by the migrations.
@@ -166,7 +166,7 @@ namespace InventoryTests
         }
     }
 
-    /// <summary>The start with the shipped settings of 001's App.config (ASV, one PostgreSQL server).</summary>
+    /// <summary>The start with the shipped settings of WpfInventory's App.config (ASV, one PostgreSQL server).</summary>
     [Collection("EF")]
     public class EFConnectionTests : IDisposable
     {

@@ -42,12 +42,12 @@ namespace InventoryTests
             }
         }
 
-        /// <summary>The user settings the program ships (001's App.config), by name.</summary>
+        /// <summary>The user settings the program ships (WpfInventory's App.config), by name.</summary>
         public static System.Collections.Generic.Dictionary<string, string> ShippedSettings()
         {
             string root = AppDomain.CurrentDomain.BaseDirectory;
             while (!File.Exists(Path.Combine(root, "WpfInventory.sln"))) root = Path.GetDirectoryName(root.TrimEnd('/'));
-            return System.Xml.Linq.XDocument.Load(Path.Combine(root, "001_WpfInventory", "src", "App.config")).Descendants("setting")
+            return System.Xml.Linq.XDocument.Load(Path.Combine(root, "WpfInventory", "src", "App.config")).Descendants("setting")
                 .ToDictionary(s => (string)s.Attribute("name"), s => (string)s.Element("value"));
         }
 

@@ -3,7 +3,7 @@
 // database (byte[]) and the print data to List & Label, for printing or for the designer. With the
 // option "PDF on print" a print for a person is also exported and saved as that person's document.
 // A thumbnail run (printThumbnail) exports the layout as a picture and stores it with the template.
-// It lives here because it needs the service interfaces (011), which sit above InventoryBibliothek.
+// It lives here because it needs the service interfaces (InterfacesService), which sit above InventoryBibliothek.
 using combit.Reporting;
 using Entities;
 using InterfacesService;

@@ -27,8 +27,8 @@ namespace WpfInventory
 
         /// <summary>
         /// Registers every service the program resolves, for the school administration program in
-        /// ConfigurationDatabase.Schulverwaltung: the EF services (002) for the database hosts, the
-        /// ADO services (005, over the VB library and a BaseDBData) for the Access hosts.
+        /// ConfigurationDatabase.Schulverwaltung: the EF services (EFDBConnection) for the database hosts, the
+        /// ADO services (WpfInventoryCommonServices, over the VB library and a BaseDBData) for the Access hosts.
         /// </summary>
         private void switchSchulverPRG()
         {

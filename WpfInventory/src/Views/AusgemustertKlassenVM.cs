@@ -63,16 +63,21 @@ namespace WpfInventory.Views
             return;
 
          ShowSplash();
+         try
+         {
 
-         // The splash is closed only at the end; if this call throws, the splash stays open.
+         // The splash is closed at the end, also when this call throws.
          ListLernmittel = new ObservableCollection<Lernmittel>(serviceLM.GetLernmittelderKlasse(AktuelleKlasse));
 
          if (0 == ListLernmittel.Count)
          {
             serviceInfo.SetInfoMessage(new Entities.InfoMsg($"In der Klasse " + AktuelleKlasse.Bezeichnung+ " gibt es keine ausgeliehenen Lernmittel.", enumErrorIcons.Info));
          }
-
-         waitview.Close();
+         }
+         finally
+         {
+            waitview.Close();
+         }
       }
 
       public void HilfeRequestCalled()

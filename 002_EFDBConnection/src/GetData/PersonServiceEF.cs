@@ -697,14 +697,14 @@ namespace EFDBConnection.GetData
             {
                 if (_configurationDatabase.isAPIASV)
                 {
-                    ASVApiClient.GetApiKlassen mybla = new ASVApiClient.GetApiKlassen(_configurationDatabase.APIURI);
-                    mybla.SchuljahrId = aktuellesSchuljahr.SchuleSchuljahrId;
+                    ASVApiClient.GetApiKlassen klassenRequest = new ASVApiClient.GetApiKlassen(_configurationDatabase.APIURI);
+                    klassenRequest.SchuljahrId = aktuellesSchuljahr.SchuleSchuljahrId;
 
-                    if (mybla.ASVApiRequestGetKlassen() == true)
+                    if (klassenRequest.ASVApiRequestGetKlassen() == true)
                     {
                         // A successful API call replaces res with the mapped classes. If the
                         // request returns false, res comes back as it was passed in.
-                        res = Mapping.MapApiKlassen(mybla.MyKlassen);
+                        res = Mapping.MapApiKlassen(klassenRequest.MyKlassen);
                         return res;
                     }
                 }
@@ -793,14 +793,14 @@ namespace EFDBConnection.GetData
             if (_configurationDatabase.isAPIASV)
             {
                 InitASVSchuelerundKlassenAPI(tmpKL, klasse);
-                ASVApiClient.GetApiSchueler mybla_da = new ASVApiClient.GetApiSchueler(_configurationDatabase.APIURI);
-                mybla_da.KlassenID = klasse.Id;
+                ASVApiClient.GetApiSchueler schuelerRequest = new ASVApiClient.GetApiSchueler(_configurationDatabase.APIURI);
+                schuelerRequest.KlassenID = klasse.Id;
 
                 // The API result replaces the whole Personen list. If the request fails, Personen
                 // stays unchanged and the database is not queried.
-                if (mybla_da.ASVApiRequestGetSchuelerDerKlasse() == true)
+                if (schuelerRequest.ASVApiRequestGetSchuelerDerKlasse() == true)
                 {
-                    tmpKL.Personen = Mapping.MapApiSchueler(mybla_da.MyPersonen);
+                    tmpKL.Personen = Mapping.MapApiSchueler(schuelerRequest.MyPersonen);
                     return;
                 }
             }
@@ -950,11 +950,11 @@ namespace EFDBConnection.GetData
         {
             if (_configurationDatabase.isAPIASV)
             {
-                ASVApiClient.GetApiSchulen mybla_da = new ASVApiClient.GetApiSchulen(_configurationDatabase.APIURI);
+                ASVApiClient.GetApiSchulen schulenRequest = new ASVApiClient.GetApiSchulen(_configurationDatabase.APIURI);
 
-                if (mybla_da.ASVApiRequestGetSchulen() == true)
+                if (schulenRequest.ASVApiRequestGetSchulen() == true)
                 {
-                    _listSchulen = Mapping.MapApiSchulen(mybla_da.MySchulen);
+                    _listSchulen = Mapping.MapApiSchulen(schulenRequest.MySchulen);
                     return;
                 }
             }
@@ -1016,12 +1016,12 @@ namespace EFDBConnection.GetData
                 if (schu == null)
                     schu = _listSchulen.First();
 
-                ASVApiClient.GetApiSchuljahre mybla_da = new ASVApiClient.GetApiSchuljahre(_configurationDatabase.APIURI, _configurationDatabase.APIToken);
-                mybla_da.SchulestammId = schu.Id;
+                ASVApiClient.GetApiSchuljahre schuljahreRequest = new ASVApiClient.GetApiSchuljahre(_configurationDatabase.APIURI, _configurationDatabase.APIToken);
+                schuljahreRequest.SchulestammId = schu.Id;
 
-                if (mybla_da.ASVApiRequestGetSchuljahre() == true)
+                if (schuljahreRequest.ASVApiRequestGetSchuljahre() == true)
                 {
-                    return Mapping.MapApiSchuljahre(mybla_da.MySchuljahre);
+                    return Mapping.MapApiSchuljahre(schuljahreRequest.MySchuljahre);
                 }
             }
             else

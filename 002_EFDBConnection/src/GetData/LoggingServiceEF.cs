@@ -165,17 +165,17 @@ namespace EFDBConnection.GetData
                 foreach (var item in lstLog)
                 {
 
-                    var zzz = Mapping.MapLog(item);
+                    var eintrag = Mapping.MapLog(item);
 
                     if (string.IsNullOrEmpty(item.nachname))
                     {
-                        zzz.nachname = person.Name;
-                        zzz.vorname = person.Vorname;
+                        eintrag.nachname = person.Name;
+                        eintrag.vorname = person.Vorname;
                     }
                     else
                     {
-                        zzz.nachname = item.nachname;
-                        zzz.vorname = item.vorname;
+                        eintrag.nachname = item.nachname;
+                        eintrag.vorname = item.vorname;
                     }
 
                     PushStatusBar(lstLog.Count, counter);
@@ -191,18 +191,18 @@ namespace EFDBConnection.GetData
                     var bestand = context.BU_Besta.Where(s => s.buchid == item.lernmittelid).FirstOrDefault();
                     if (bestand != null)
                     {
-                        zzz.LernmittelId = bestand?.buchid;
-                        zzz.ExemplarID = item.exemplarid;
-                        zzz.Titel = bestand?.buchtitel1;
-                        zzz.ISBN = bestand?.isbnnr;
-                        zzz.Autoren = bestand?.autoren;
+                        eintrag.LernmittelId = bestand?.buchid;
+                        eintrag.ExemplarID = item.exemplarid;
+                        eintrag.Titel = bestand?.buchtitel1;
+                        eintrag.ISBN = bestand?.isbnnr;
+                        eintrag.Autoren = bestand?.autoren;
                     }
                     else
                     {
-                        zzz.Titel = "Lernmittel wurde gelöscht";
+                        eintrag.Titel = "Lernmittel wurde gelöscht";
                     }
 
-                    lstG.Add(zzz);
+                    lstG.Add(eintrag);
                 }
             }
             return lstG;

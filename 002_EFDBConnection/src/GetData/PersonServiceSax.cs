@@ -222,8 +222,8 @@ namespace EFDBConnection.GetData
                             Entities.Schueler tmp = Mapping.MapPerson(Schueler);
                             // Pupils also get the Bezeichnung of their first class in KlassenKZ,
                             // or null when they have none.
-                            Entities.Klasse frind = GetKlassebyPersonenId(Schueler.id);
-                            tmp.KlassenKZ = (frind != null ? frind.Bezeichnung : null);
+                            Entities.Klasse klasse = GetKlassebyPersonenId(Schueler.id);
+                            tmp.KlassenKZ = (klasse != null ? klasse.Bezeichnung : null);
                             return tmp;
                         }
                     }
@@ -1423,10 +1423,10 @@ namespace EFDBConnection.GetData
                     // values replace the whole record.
                     foreach (var lehr in lehrXML)
                     {
-                        var sdsf = DBSax.DbLehrer.Where(s => s.id == lehr.id).FirstOrDefault();
-                        if (sdsf != null)
+                        var vorhandenerLehrer = DBSax.DbLehrer.Where(s => s.id == lehr.id).FirstOrDefault();
+                        if (vorhandenerLehrer != null)
                         {
-                            DBSax.DbLehrer.Remove(sdsf);
+                            DBSax.DbLehrer.Remove(vorhandenerLehrer);
                         }
 
                         DBSax.DbLehrer.Add(lehr);
@@ -1730,10 +1730,10 @@ namespace EFDBConnection.GetData
         {
             using (var Context = new ModelDBStandalone())
             {
-                var see = Context.Dbschueler_in_klassen.ToList();
-                Context.Dbschueler_in_klassen.RemoveRange(see);
-                var sgg = Context.DbKlassen.ToList();
-                Context.DbKlassen.RemoveRange(sgg);
+                var schuelerInKlassen = Context.Dbschueler_in_klassen.ToList();
+                Context.Dbschueler_in_klassen.RemoveRange(schuelerInKlassen);
+                var klassen = Context.DbKlassen.ToList();
+                Context.DbKlassen.RemoveRange(klassen);
                 Context.SaveChanges();
             }
         }

@@ -659,8 +659,8 @@ namespace EFDBConnection.GetData
             var generatedBuchID = string.Empty;
             using (var context = new ModelDBInventory())
             {
-                var refeso = true;
-                while (refeso)
+                var weiterSuchen = true;
+                while (weiterSuchen)
                 {
                     generatedBuchID = "LM" + RndStringID(8);
                     // The whole table is fetched into memory before the count is taken, so the
@@ -670,7 +670,7 @@ namespace EFDBConnection.GetData
                     // produce a collision.
                     if (context.BU_Besta.Where(i => i.buchid == generatedBuchID).ToList().Count == 0)
                     {
-                        refeso = false;
+                        weiterSuchen = false;
                     }
                 }
             }
@@ -683,47 +683,47 @@ namespace EFDBConnection.GetData
         private static string GenerateExemplarID()
         {
 
-            var generatedBuchID = string.Empty;
+            var generatedExemplarID = string.Empty;
             using (var context = new ModelDBInventory())
             {
-                var refeso = true;
-                while (refeso)
+                var weiterSuchen = true;
+                while (weiterSuchen)
                 {
                     // Same scheme as GenerateBuchID, with the "EX" prefix, checked against
                     // BU_Indi. The ID is only known to be free at the moment of the check.
-                    generatedBuchID = "EX" + RndStringID(8);
-                    if (context.BU_Indi.Where(i => i.id == generatedBuchID).ToList().Count == 0)
+                    generatedExemplarID = "EX" + RndStringID(8);
+                    if (context.BU_Indi.Where(i => i.id == generatedExemplarID).ToList().Count == 0)
                     {
-                        refeso = false;
+                        weiterSuchen = false;
                     }
                 }
             }
 
 
 
-            return generatedBuchID;
+            return generatedExemplarID;
         }
         private static string GeneratePraktikantenID()
         {
 
-            var generatedBuchID = string.Empty;
+            var generatedPraktikantenID = string.Empty;
             using (var context = new ModelDBInventory())
             {
-                var refeso = true;
-                while (refeso)
+                var weiterSuchen = true;
+                while (weiterSuchen)
                 {
                     // Same scheme with the "PR" prefix, checked against BU_Praktikant.
-                    generatedBuchID = "PR" + RndStringID(8);
-                    if (context.BU_Praktikant.Where(i => i.id == generatedBuchID).ToList().Count == 0)
+                    generatedPraktikantenID = "PR" + RndStringID(8);
+                    if (context.BU_Praktikant.Where(i => i.id == generatedPraktikantenID).ToList().Count == 0)
                     {
-                        refeso = false;
+                        weiterSuchen = false;
                     }
                 }
             }
 
 
 
-            return generatedBuchID;
+            return generatedPraktikantenID;
         }
 
         internal static InventoryBibliothek.VorgangAusgabeScanner MapVerbleib(Verbleib vorgang)

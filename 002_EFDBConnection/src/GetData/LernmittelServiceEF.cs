@@ -1428,8 +1428,8 @@ namespace EFDBConnection.GetData
                     TransferIdent = GetPinCode()
                 };
                 tmp.pincodeeingabe = tmp.TransferIdent;
-                InvClient.InvWCFSrvCommunication tst = new InvClient.InvWCFSrvCommunication(tmp);
-                tst.DoISBNIconDelete(tmpLernmittel);
+                InvClient.InvWCFSrvCommunication proxybook = new InvClient.InvWCFSrvCommunication(tmp);
+                proxybook.DoISBNIconDelete(tmpLernmittel);
             }
             catch (Exception ex)
             {
@@ -1448,8 +1448,8 @@ namespace EFDBConnection.GetData
                     TransferIdent = GetPinCode()
                 };
                 tmp.pincodeeingabe = tmp.TransferIdent;
-                InvClient.InvWCFSrvCommunication tst = new InvClient.InvWCFSrvCommunication(tmp);
-                ServerEntities.BookContainer result = tst.DoISBNgetBookTi(tmpLernmittel.ISBN, tmpLernmittel.Titel1);
+                InvClient.InvWCFSrvCommunication proxybook = new InvClient.InvWCFSrvCommunication(tmp);
+                ServerEntities.BookContainer result = proxybook.DoISBNgetBookTi(tmpLernmittel.ISBN, tmpLernmittel.Titel1);
 
                 if (result == null)
                 {
@@ -1510,8 +1510,8 @@ namespace EFDBConnection.GetData
                     TransferIdent = GetPinCode()
                 };
                 tmp.pincodeeingabe = tmp.TransferIdent;
-                InvClient.InvWCFSrvCommunication tst = new InvClient.InvWCFSrvCommunication(tmp);
-                ServerEntities.BookContainer result = tst.DoISBNgetBookTi(tmpLernmittel.ISBN, tmpLernmittel.Titel1);
+                InvClient.InvWCFSrvCommunication proxybook = new InvClient.InvWCFSrvCommunication(tmp);
+                ServerEntities.BookContainer result = proxybook.DoISBNgetBookTi(tmpLernmittel.ISBN, tmpLernmittel.Titel1);
 
                 if (result == null)
                 {

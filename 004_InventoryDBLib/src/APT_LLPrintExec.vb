@@ -406,10 +406,10 @@ Partial Public Class APT_LLPrintExec
         Dim tabSet As New DataSet
         Dim LogBuchtab As New DataTable("Daten") 'Tabelle anlegen
 
-        Dim drei = New DataColumn("SD_ID", GetType(Integer))
-        Dim viere = New DataColumn("SD_KLA_ID", GetType(Integer))
-        LogBuchtab.Columns.Add(drei)
-        LogBuchtab.Columns.Add(viere)
+        Dim columnSdId = New DataColumn("SD_ID", GetType(Integer))
+        Dim columnSdKlaId = New DataColumn("SD_KLA_ID", GetType(Integer))
+        LogBuchtab.Columns.Add(columnSdId)
+        LogBuchtab.Columns.Add(columnSdKlaId)
 
         tabSet.Tables.Add(LogBuchtab)
 

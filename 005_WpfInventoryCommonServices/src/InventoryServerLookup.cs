@@ -124,9 +124,9 @@ namespace WpfInventory.Common.Services
                             Herausgeber = erg[3].Remove(0, 7);
                             Autor = erg[2].Remove(0, 6);
                             Preis = erg[5].Remove(0, 6);
-                            string dummy = erg[4].Remove(0, 10);
+                            string coverUrl = erg[4].Remove(0, 10);
 
-                            if (string.IsNullOrEmpty(Titel1) && string.IsNullOrEmpty(dummy))
+                            if (string.IsNullOrEmpty(Titel1) && string.IsNullOrEmpty(coverUrl))
                             {
                                 return false;
                             }
@@ -134,7 +134,7 @@ namespace WpfInventory.Common.Services
                             {
                                 // Part 4 is the cover URL. The first element that parses decides
                                 // the result, which is whether the download succeeded.
-                                return DownloadImageFromUrl(dummy);
+                                return DownloadImageFromUrl(coverUrl);
                             }
                         }
                         catch (Exception ex)

@@ -25,8 +25,8 @@ namespace WpfInventory
         /// </summary>
         private void InitOptionen()
         {
-            var xx = _container.Resolve<IOptionenService>();
-            var option = xx.GetOptionen();
+            var optionenService = _container.Resolve<IOptionenService>();
+            var option = optionenService.GetOptionen();
 
             // These host programs, or a missing options row in the database, take every option
             // from the local user settings and stop at the return. Every other host uses the

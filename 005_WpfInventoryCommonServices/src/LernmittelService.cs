@@ -483,12 +483,12 @@ namespace WpfInventory.Common.Services
                         }
 
                         p.Id = ex.IdLeihnehmer;
-                        var dummymahnverg = _Mahnservice.GetMahnVorgangAlle(p);
+                        var mahnVorgaenge = _Mahnservice.GetMahnVorgangAlle(p);
                         List<MahnwesenObj> lstmw = new List<MahnwesenObj>();
                         // Only the list at index 1 of the result is searched, and only entries
                         // whose ExemplarId equals this copy's id are closed. If none match,
                         // CloseVorgang still runs, with an empty list.
-                        foreach(MahnwesenObj mwo in dummymahnverg[1])
+                        foreach(MahnwesenObj mwo in mahnVorgaenge[1])
                         {
                             if(mwo.ExemplarId == ex.IdExemplar)
                             {

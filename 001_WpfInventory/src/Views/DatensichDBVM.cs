@@ -61,8 +61,8 @@ namespace WpfInventory.Views
                 {
                     // Entries are expected as "Version: n | …"; the number before the first bar
                     // becomes the selected version, and a text that is not a number throws here.
-                    string test3 = datalistitem.Split('|')[0].Replace("Version:", "").Trim();
-                    SelectedVersion = Int32.Parse(test3);
+                    string versionText = datalistitem.Split('|')[0].Replace("Version:", "").Trim();
+                    SelectedVersion = Int32.Parse(versionText);
 
                 }
             }

@@ -516,8 +516,8 @@ namespace WpfInventory.Views
             {
                 // The delegate's result decides what happens: null means access was refused. The
                 // button stays highlighted even then.
-                AusgemustertVM test = actShowAusgemustert();
-                if (test == null)
+                AusgemustertVM ausgemustertVM = actShowAusgemustert();
+                if (ausgemustertVM == null)
                 {
                     _serviceInfo.SetInfoMessage(new InfoMsg("Sie besitzen nicht die notwendigen Rechte für diese Funktion.", enumErrorIcons.gelb));
                     return;

@@ -728,9 +728,9 @@ namespace EFDBConnection.GetData
                     {
                         // "L" for teachers and "S" for every other person type, the same prefixes
                         // used in personenmobil.inv.
-                        string test2 = item.personArt == PersonArt.Lehrer ? "L" : "S";
-                        test2 += item.IdLeihnehmer;
-                        aus += test2 + "~";
+                        string leihnehmer = item.personArt == PersonArt.Lehrer ? "L" : "S";
+                        leihnehmer += item.IdLeihnehmer;
+                        aus += leihnehmer + "~";
                     }
 
                     mobil.WriteLine(aus);

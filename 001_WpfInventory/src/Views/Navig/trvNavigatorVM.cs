@@ -349,8 +349,8 @@ namespace WpfInventory.Views.Navig
 									{
 										// A paid copy is skipped and the search goes on; a
 										// BezahltDatum in the year 1900 counts as not paid.
-										DateTime? test = lernmvm.Lernmittel.BezahltDatum;
-										if (test.HasValue && test.Value.Year != 1900)
+										DateTime? bezahltDatum = lernmvm.Lernmittel.BezahltDatum;
+										if (bezahltDatum.HasValue && bezahltDatum.Value.Year != 1900)
 										{
 											noErrorYet = true;
 											continue;
@@ -399,8 +399,8 @@ namespace WpfInventory.Views.Navig
 								{
 									if (lernmvm.Lernmittel.Status == enumLernmittelStatus.verkauft)
 									{
-										DateTime? test = lernmvm.Lernmittel.BezahltDatum;
-										if (test.HasValue)
+										DateTime? bezahltDatum = lernmvm.Lernmittel.BezahltDatum;
+										if (bezahltDatum.HasValue)
 										{
 											DateTime dt = lernmvm.Lernmittel.BezahltDatum.Value;
 											if (dt.Year < 1901)
@@ -428,8 +428,8 @@ namespace WpfInventory.Views.Navig
 								{
 									if (lernmvm.Lernmittel.Status == enumLernmittelStatus.verkauft)
 									{
-										DateTime? test = lernmvm.Lernmittel.BezahltDatum;
-										if (test.HasValue)
+										DateTime? bezahltDatum = lernmvm.Lernmittel.BezahltDatum;
+										if (bezahltDatum.HasValue)
 										{
 											DateTime dt = lernmvm.Lernmittel.BezahltDatum.Value;
 											if (dt.Year > 1901)

@@ -121,7 +121,7 @@ Public Class ImportExcel
             m_ToolStripProgressBar1.Value = 0
 
             For Each r In dstemp.Tables(0).Rows
-                If r.Item("Id").ToString.ToString <> "" Then
+                If r.Item("Id").ToString <> "" Then
                     Try
 
                         Dim CLehrerkz As String = r.Item("KlassenLehrerId").ToString

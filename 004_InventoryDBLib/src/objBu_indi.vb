@@ -198,8 +198,8 @@ Public Class objBu_indi
     ''' The row must contain every column read here. ZustandAlt is not filled.
     ''' </summary>
     Public Sub InitFromDatarow(row As DataRow)
-        ID = CType(row("id").ToString, String)
-        BuchId = CType(row("buchid").ToString, String)
+        ID = row("id").ToString
+        BuchId = row("buchid").ToString
         SchuelerId = Trim(row("leihschuelerid").ToString)
         ' Both setters write PersonenId. With both ids present, the "L" id wins because LehrerId
         ' is assigned last.
@@ -215,7 +215,7 @@ Public Class objBu_indi
         ' These two columns are cast directly and must hold dates; DBNull throws.
         Ausleihdatum = CType(row("ausleihdatum"), Date)
         Rueckdatum = CType(row("rueckdatum"), Date)
-        Bemerkung = CType(row("bemerkungen").ToString, String)
+        Bemerkung = row("bemerkungen").ToString
         ' When beschdat is null or blank, Beschaffungsdatum keeps its previous value, which is
         ' Date.MinValue on a new object.
         If IsDBNull(row("beschdat")) = False AndAlso Trim(row("beschdat").ToString) <> "" Then

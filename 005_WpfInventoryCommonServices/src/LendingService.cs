@@ -56,8 +56,7 @@ namespace WpfInventory.Common.Services
         /// </summary>
         public bool RemoveLernmittelFromPerson(List<VorgangBuchenObj> lmList, InvBase Person)
         {
-            bool ret = false;
-            return ret;
+            return false;
         }
 
         /// <summary>

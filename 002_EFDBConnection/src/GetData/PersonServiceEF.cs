@@ -126,8 +126,7 @@ namespace EFDBConnection.GetData
                             }
                             // Reached when no class can be resolved; the student is returned
                             // without a KlassenKZ.
-                            var retr = Mapping.MapPerson(sv);
-                            return retr;
+                            return Mapping.MapPerson(sv);
                         }
                         else return null;
                     }

@@ -13,8 +13,7 @@ namespace EFDBConnection.GetData
         
         public List<InvBase> GetSearchResults(string searchString)
         {
-            var rv = new List<InvBase>();
-            return rv;
+            return new List<InvBase>();
         }
         /// <summary>
         /// Finds copies whose remarks contain the trimmed, lower-cased input and ignores case. Each

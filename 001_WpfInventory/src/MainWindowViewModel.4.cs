@@ -283,7 +283,7 @@ namespace WpfInventory {
             Users aktuellerUser = _selOpt.aktuellerUser;
             // Only a user with role ident 3 can open the retired items view. Without that role, or
             // without a current user, nothing changes and null is returned.
-            UserRole userRoles = aktuellerUser?.rollen.Where(r => r.roleident == 3).FirstOrDefault();
+            UserRole userRoles = aktuellerUser?.rollen.Where(r => r.roleident == UserRole.ADMIN).FirstOrDefault();
             if (userRoles != null) {
                 _AktuellerView = InventoryFunktionen.Ausgemustert;
                 Ausgemustert _ausgemustert = _container.Resolve<Ausgemustert>();
@@ -458,7 +458,7 @@ namespace WpfInventory {
             // ident 4 is still treated as being in the documents view even though no view is
             // shown.
             Users aktuellerUser = _container.Resolve<OptionenObj>("optio")?.aktuellerUser;
-            UserRole userRoles = aktuellerUser?.rollen.Where(r => r.roleident == 4).FirstOrDefault();
+            UserRole userRoles = aktuellerUser?.rollen.Where(r => r.roleident == (int)enuRoles.allowMahnwesen).FirstOrDefault();
             if (userRoles != null) {
                 _AktuellerView = InventoryFunktionen.Dokumente;
                 Dokumente dokumente = _container.Resolve<Dokumente>();

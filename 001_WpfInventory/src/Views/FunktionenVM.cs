@@ -9,6 +9,7 @@ using InventoryBibliothek;
 using WpfInventory.Common.Infrastructure;
 using Business;
 using Entities;
+using EFEntities;
 
 
 
@@ -171,7 +172,7 @@ namespace WpfInventory.Views
                 // Visible only when the current user has role 8. With no user (Optionen or
                 // aktuellerUser null), the result is Collapsed. If rollen itself is null, this
                 // still throws.
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 8).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowAusgabe).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -186,7 +187,7 @@ namespace WpfInventory.Views
         public Visibility visSuchen
         {
             get {
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 9).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowSuche).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -217,7 +218,7 @@ namespace WpfInventory.Views
         {
             get
             {
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 12).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowLogbuch).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -248,7 +249,7 @@ namespace WpfInventory.Views
         {
             get
             {
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 17).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowBestand).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -281,7 +282,7 @@ namespace WpfInventory.Views
             {
                 // Role 15 also controls visDrucklisten, so Gruppen and Drucklisten are always
                 // shown or hidden together.
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 15).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowGruppen).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -313,7 +314,7 @@ namespace WpfInventory.Views
         {
             get
             {
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 14).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowPakete).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -367,7 +368,7 @@ namespace WpfInventory.Views
         {
             get
             {
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 15).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowDrucklisten).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -400,7 +401,7 @@ namespace WpfInventory.Views
             {
                 // Role 4 also controls Dokumente and BestandExempVerk, which are additionally
                 // hidden for STANDALONE and SPLAN.
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 4).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)enuRoles.allowMahnwesen).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -438,7 +439,7 @@ namespace WpfInventory.Views
                 {
                     return Visibility.Collapsed;
                 }
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 4).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)enuRoles.allowMahnwesen).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -476,7 +477,7 @@ namespace WpfInventory.Views
                 {
                     return Visibility.Collapsed;
                 }
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 4).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)enuRoles.allowMahnwesen).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -541,7 +542,7 @@ namespace WpfInventory.Views
                 {
                     return Visibility.Collapsed;
                 }
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 11).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowAusgemustert).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }
@@ -576,7 +577,7 @@ namespace WpfInventory.Views
                     visAusgemustert = Visibility.Collapsed;
                     return Visibility.Collapsed;
                 }
-                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == 10).FirstOrDefault() != null)
+                if (Optionen.aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowOrte).FirstOrDefault() != null)
                 {
                     return Visibility.Visible;
                 }

@@ -1,6 +1,7 @@
 using Business;
 using EFDBConnection;
 using EFDBConnection.GetData;
+using EFEntities;
 using Entities;
 using InterfacesService;
 using InventoryBibliothek;
@@ -467,7 +468,7 @@ namespace WpfInventory.Views
             // Enabled only if the current user has a role with roleident 20. With no logged-in
             // user the ?. yields null, the comparison is false and the command stays disabled. The
             // other can-methods follow the same pattern with their own roleident.
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 20).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowPreisUpdate).FirstOrDefault() != null;
         }
 
         private void ShowInfoDlg(object obj)
@@ -478,7 +479,7 @@ namespace WpfInventory.Views
 
         private bool canStartInventurView(object obj)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 19).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowInventur).FirstOrDefault() != null;
         }
 
         private void StartInventurView(object obj)
@@ -504,7 +505,7 @@ namespace WpfInventory.Views
 
         private bool canOptionen(object o)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 5).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == (int)enuRoles.allowOptionen).FirstOrDefault() != null;
         }
 
         private void CloseApp(object o)
@@ -530,7 +531,7 @@ namespace WpfInventory.Views
 
         private bool canDatenbank(object o)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 6).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == (int)enuRoles.allowDatenbank).FirstOrDefault() != null;
         }
 
         private void ImpExcel(object o)
@@ -540,7 +541,7 @@ namespace WpfInventory.Views
 
         private bool canImpExcel(object o)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 3).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == UserRole.ADMIN).FirstOrDefault() != null;
         }
 
 
@@ -704,7 +705,7 @@ namespace WpfInventory.Views
 
         private bool canAssBasis(object o)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 3).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == UserRole.ADMIN).FirstOrDefault() != null;
         }
 
         /// <summary>
@@ -941,7 +942,7 @@ namespace WpfInventory.Views
             // command in this class; cmdAssSync uses canAssBasis.
             return ConfigurationDatabase.GetSVPrg() == HostProgramm.LocalSAXDBASVInventar
                                     || ConfigurationDatabase.GetSVPrg() == HostProgramm.LokalASV 
-                                        && _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 3).FirstOrDefault() != null;
+                                        && _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == UserRole.ADMIN).FirstOrDefault() != null;
         }
 
         private void ASVBasisLehrer(object o)
@@ -1665,12 +1666,12 @@ namespace WpfInventory.Views
 
         private bool canASVBasis(object o)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 3).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == UserRole.ADMIN).FirstOrDefault() != null;
         }
 
         private bool canExecISBNSuchlauf(object obj)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 18).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowISBN).FirstOrDefault() != null;
         }
         private void ExecISBNSuchlauf(object obj)
         {
@@ -1759,7 +1760,7 @@ namespace WpfInventory.Views
         }
         private bool canASVSync(object o)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 3).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == UserRole.ADMIN).FirstOrDefault() != null;
         }
         public event EventHandler eveSaveFullDB;
 
@@ -1791,7 +1792,7 @@ namespace WpfInventory.Views
 
         private bool canSicherung(object o)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 3).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == UserRole.ADMIN).FirstOrDefault() != null;
         }
 
         private void RestoreBestand(object o)
@@ -1802,7 +1803,7 @@ namespace WpfInventory.Views
 
         private bool canRestoreBestand(object o)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 3).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == UserRole.ADMIN).FirstOrDefault() != null;
         }
 
 
@@ -1836,7 +1837,7 @@ namespace WpfInventory.Views
 
         private bool canRestoreFull(object o)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 3).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == UserRole.ADMIN).FirstOrDefault() != null;
         }
 
         /// <summary>
@@ -1853,7 +1854,7 @@ namespace WpfInventory.Views
 
         private bool canRestoreFull2(object o)
         {
-            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 3).FirstOrDefault() != null;
+            return _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == UserRole.ADMIN).FirstOrDefault() != null;
 
         }
 
@@ -2004,7 +2005,7 @@ namespace WpfInventory.Views
             {
                 // Computed on every read. The menu shows role 21 changes only when the binding
                 // re-reads this property.
-                var usrRolle = _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == 21).FirstOrDefault();
+                var usrRolle = _container.Resolve<OptionenObj>("optio").aktuellerUser?.rollen.Where(r => r.roleident == (int)users.ebenen.allowDrucklistenDB).FirstOrDefault();
                 if (usrRolle != null)
                 {
                     return Visibility.Visible;

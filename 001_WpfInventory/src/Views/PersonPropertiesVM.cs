@@ -81,7 +81,7 @@ namespace WpfInventory.Views
             _optionen = opt;
             // Hides personal info unless the current user has a role with roleident 1. A missing
             // user or missing roles also hides it. For example, roles 2 and 3 hide the info.
-            HidePersonalInfo = _optionen.aktuellerUser?.rollen?.Where(r => r.roleident == 1)?.FirstOrDefault() == null ? true : false;
+            HidePersonalInfo = _optionen.aktuellerUser?.rollen?.Where(r => r.roleident == (int)enuRoles.viewPersonalInfo)?.FirstOrDefault() == null ? true : false;
         }
         /// <summary>
         /// For guests the confession is always visible; only allowVisibility depends on the host

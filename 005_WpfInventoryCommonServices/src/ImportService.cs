@@ -689,11 +689,11 @@ namespace WpfInventory.Common.Services
             // counts get no picture.
             if (myBu_Mobil.Eingecheckt == 0)
             {
-                myBu_Mobil.imgVorgangArt = _PictureService.LoadBU_MOBILVorgangPicture(1);
+                myBu_Mobil.imgVorgangArt = _PictureService.LoadBU_MOBILVorgangPicture(VorgangMobil.Ausgehend);
             }
             if (myBu_Mobil.Eingecheckt > 0)
             {
-                myBu_Mobil.imgVorgangArt = _PictureService.LoadBU_MOBILVorgangPicture(2);
+                myBu_Mobil.imgVorgangArt = _PictureService.LoadBU_MOBILVorgangPicture(VorgangMobil.Eingehend);
             }
             return myBu_Mobil;
         }

@@ -623,12 +623,12 @@ namespace WpfInventory
             _container.Resolve<BestandVM>().ISBNSuchlaufWCF(isSilent:true);
 
             //Alle vorhandenen Bilder aus dem Ordner lesen und in die Imagetable schreiben. Wichtig fuer die Appstart
-            IPictureProvider gecko = _container.Resolve<IPictureProvider>();
+            IPictureProvider pictureProvider = _container.Resolve<IPictureProvider>();
             // Directory.GetFiles throws if folderPicturesLM does not exist. Every file in it is
             // passed on, whatever its type.
             foreach (string file in Directory.GetFiles(_configurationDatabase.folderPicturesLM))
             {
-                gecko.SaveImageLernmittelToDBsingleton(file);
+                pictureProvider.SaveImageLernmittelToDBsingleton(file);
             }
         }
 
@@ -636,10 +636,10 @@ namespace WpfInventory
         {
             _container.Resolve<BestandVM>().ExecInetLookupAlle();
 
-            IPictureProvider gecko = _container.Resolve<IPictureProvider>();
+            IPictureProvider pictureProvider = _container.Resolve<IPictureProvider>();
             foreach (string file in Directory.GetFiles(_configurationDatabase.folderPicturesLM))
             {
-                gecko.SaveImageLernmittelToDBsingleton(file);
+                pictureProvider.SaveImageLernmittelToDBsingleton(file);
             }
         }
 

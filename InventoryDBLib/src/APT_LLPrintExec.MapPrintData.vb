@@ -360,7 +360,7 @@ Partial Public Class APT_LLPrintExec
 
             'Preise
             Try
-                If .Table.Columns.Contains("Listenpreis") = True And tmpBesta.Table.Columns.Contains("Listenpreis") = True Then
+                If .Table.Columns.Contains("Kaufpreis") = True And tmpBesta.Table.Columns.Contains("Listenpreis") = True Then
                     ' An empty source price gives an empty field instead of "0.00 €".
                     If Not tmpBesta.Item("Listenpreis").ToString = "" Then
                         If .Table.Columns.Contains("Kaufpreis") Then .Item("Kaufpreis") = Format(CDbl(tmpBesta.Item("Listenpreis")), "0.00") + " €"
@@ -372,7 +372,7 @@ Partial Public Class APT_LLPrintExec
             End Try
 
             Try
-                If .Table.Columns.Contains("schuelerekpreis") = True And tmpBesta.Table.Columns.Contains("schuelerekpreis") = True Then
+                If .Table.Columns.Contains("Preis_ms") = True And tmpBesta.Table.Columns.Contains("schuelerekpreis") = True Then
                     If Not tmpBesta.Item("schuelerekpreis").ToString = "" Then
                         If .Table.Columns.Contains("Preis_ms") Then .Item("Preis_ms") = Format(CDbl(tmpBesta.Item("schuelerekpreis")), "0.00") + " €"
                     Else
@@ -394,7 +394,7 @@ Partial Public Class APT_LLPrintExec
             End Try
 
             Try
-                If .Table.Columns.Contains("schuelerekpreis") = True And tmpBesta.Table.Columns.Contains("schuelerekpreis") = True Then
+                If .Table.Columns.Contains("Preis_Schule") = True And tmpBesta.Table.Columns.Contains("schulekpreis") = True Then
                     If Not tmpBesta.Item("schulekpreis").ToString = "" Then
                         If .Table.Columns.Contains("Preis_Schule") Then .Item("Preis_Schule") = Format(CDbl(tmpBesta.Item("schulekpreis")), "0.00") + " €"
                     Else
@@ -420,7 +420,10 @@ Partial Public Class APT_LLPrintExec
 
             printdlg.dtView = tmpView
             printdlg.ShowDialog()
-            If printdlg.DialogResult = DialogResult.Cancel Then Return False
+            tmpView = printdlg.dtView
+            Dim dlgResult As DialogResult = printdlg.DialogResult
+            printdlg.Dispose()
+            If dlgResult = DialogResult.Cancel Then Return False
 
             Dim neuLFDNr As Integer = 1
 
@@ -431,7 +434,7 @@ Partial Public Class APT_LLPrintExec
             ds.Tables("SubjDaten").Rows(0).Item("SD_ID") = neuLblId
 
             ' The rows are read from the dialog's table after it has closed.
-            For Each tmpRow As DataRow In printdlg.dtView.Rows
+            For Each tmpRow As DataRow In tmpView.Rows
                 Try
                     ' Only "J" counts as already printed. Any other value, including empty or
                     ' DBNull, gets a label.

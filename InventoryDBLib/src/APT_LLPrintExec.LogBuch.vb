@@ -45,7 +45,7 @@ Partial Public Class APT_LLPrintExec
                 ElseIf Trim(tmprow("leihlehrerId").ToString) <> String.Empty Then
                     Dim tmp As DataTable = m_Plausi.getDBLehrer(tmprow("leihlehrerId").ToString)
 
-                    If Not tmp Is Nothing Then
+                    If Not tmp Is Nothing AndAlso tmp.Rows.Count > 0 Then
                         MapPrintDataAusgegebeneLernmittelKlasseinsertData2Leh(ds, tmp.Rows(0), i)
                     End If
                 Else
@@ -55,7 +55,7 @@ Partial Public Class APT_LLPrintExec
                     If GetType(Gruppe) Is klagrup.GetType Then
                         Dim tmp As DataTable = m_Plausi.getDB_bu_gruppe_person(klagrup.ID)
                         For Each objrowP As DataRow In tmp.Rows
-                            If Trim(objSuS.ID) = Trim(objrowP.Item("schueler_id").ToString) Then
+                            If Not objSuS Is Nothing AndAlso Trim(objSuS.ID) = Trim(objrowP.Item("schueler_id").ToString) Then
                                 MapPrintDataAusgegebeneLernmittelKlasseinsertData(ds, tmprow, i, objSuS)
                                 Exit For
                             End If
@@ -289,7 +289,8 @@ Partial Public Class APT_LLPrintExec
                 End Try
             Next
         Catch ex As Exception
-
+            m_Plausi.EM.ErrorHandling(ex, "GetDataForPrintLogBuchExemplarHistory")
+            Return False
         End Try
         Return True
     End Function
@@ -352,7 +353,8 @@ Partial Public Class APT_LLPrintExec
                 End Try
             Next
         Catch ex As Exception
-
+            m_Plausi.EM.ErrorHandling(ex, "GetDataForPrintLogBuchSchAktuell")
+            Return False
         End Try
         Return True
     End Function
@@ -410,7 +412,8 @@ Partial Public Class APT_LLPrintExec
                 End Try
             Next
         Catch ex As Exception
-
+            m_Plausi.EM.ErrorHandling(ex, "GetDataForPrintLogBuchSchGesamt")
+            Return False
         End Try
         Return True
     End Function

@@ -436,9 +436,9 @@ Partial Public Class APT_LLPrintExec
     Public Function GetDataForPrintLernmittelVerschwunden(ByRef ds As DataSet) As Boolean
         Try
             Dim dr As DataRow = Nothing
-            ' Fills dr with the school data for SubjDaten index 1. If dr stays Nothing, the
-            ' assignments below fail and only a silent log entry is written.
-            GetSubjDatenSchule(ds, 1, dr)
+            ' dr is the first SubjDaten row itself, which already holds the school data. It
+            ' becomes the list's only header, with key 1.
+            GetSubjDatenSchule(ds, 0, dr)
             Try
                 dr("SD_ID") = 1
                 dr("SD_KLA_ID") = 1
@@ -452,7 +452,6 @@ Partial Public Class APT_LLPrintExec
             Dim dt As DataTable
             dt = m_Plausi.getDB_BU_INDIBooksMitBestaVerschwunden("J")
             ' Returns False when no items are marked as lost, so the caller can skip the print.
-            ' Unlike the per-pupil list, dr is not added to SubjDaten here.
             If dt.Rows.Count = 0 Then
                 Return False
             End If
@@ -461,10 +460,10 @@ Partial Public Class APT_LLPrintExec
             dr("xDef4") = "Anzahl Lernmittel: " + dt.Rows.Count.ToString
 
             Dim klagrup As New Entities.MetaKlasse
-            ' Placeholder class label. The mapping below runs with SubjDaten index 0 and class
+            ' Placeholder class label. The mapping below runs with SubjDaten index 1 and class
             ' index 1.
             klagrup.Bezeichnung = "Dummyvalue246845"
-            MapPrintDataSchuelerToPrintDataset(ds, dt, 0, 1, klagrup)
+            MapPrintDataSchuelerToPrintDataset(ds, dt, 1, 1, klagrup)
         Catch ex As Exception
             m_Plausi.EM.ErrorHandlingSilent(ex, "#sd12x1234 Kein Schueler in der Auflistung" + vbCrLf + ex.Message)
         End Try
@@ -476,7 +475,7 @@ Partial Public Class APT_LLPrintExec
     Public Function GetDataForPrintLernmittelVerkauft(ByRef ds As DataSet) As Boolean
         Try
             Dim dr As DataRow = Nothing
-            GetSubjDatenSchule(ds, 1, dr)
+            GetSubjDatenSchule(ds, 0, dr)
             Try
                 dr("SD_ID") = 1
                 dr("SD_KLA_ID") = 1
@@ -496,10 +495,10 @@ Partial Public Class APT_LLPrintExec
             dr("xDef4") = "Anzahl Lernmittel: " + dt.Rows.Count.ToString
 
             Dim klagrup As New Entities.MetaKlasse
-            ' Placeholder class label. The mapping below runs with SubjDaten index 0 and class
+            ' Placeholder class label. The mapping below runs with SubjDaten index 1 and class
             ' index 1.
             klagrup.Bezeichnung = "Dummyvalue246845"
-            MapPrintDataSchuelerToPrintDataset(ds, dt, 0, 1, klagrup)
+            MapPrintDataSchuelerToPrintDataset(ds, dt, 1, 1, klagrup)
         Catch ex As Exception
             m_Plausi.EM.ErrorHandlingSilent(ex, "#sd1x74 Kein Schueler in der Auflistung" + vbCrLf + ex.Message)
         End Try

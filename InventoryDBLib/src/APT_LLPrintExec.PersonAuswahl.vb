@@ -70,7 +70,7 @@ Partial Public Class APT_LLPrintExec
                     If dtTmp.Columns.Contains("C") Then
                         '-> nicht mehrfach drucken, wenn es mehrere Leihnehmer gibt
                         If Param <> r("C").ToString Then
-                            Param = r("BuchId").ToString
+                            Param = r("C").ToString
                             Dim rowUEAP As DataRow = ds.Tables("UEAP").NewRow
                             rowUEAP("Nummer") = lernmittelNummervergeber
                             MapPrintData(rowUEAP, r)
@@ -94,8 +94,9 @@ Partial Public Class APT_LLPrintExec
                 End Try
             Next
         Catch ex As Exception
-            ' After this message the function still reaches Return True.
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            ' After this message the function returns False so the caller stops before printing.
+            m_Plausi.EM.ErrorHandling(ex, "GetDataForPrintLernmittel der Klasse" & vbNewLine & ex.Message)
+            Return False
         End Try
         Return True
     End Function
@@ -430,10 +431,11 @@ Partial Public Class APT_LLPrintExec
                     rowUEAP("Stueckzahl") = noWert
                     rowUEAP("Verantwortlicher") = noWert
                     ds.Tables("UEAP").Rows.Add(rowUEAP)
-                    ' The counter only advances after a row is added. Rows that fail are skipped
-                    ' without a message, so Nummer stays without gaps.
+                    ' The counter only advances after a row is added. Rows that fail are reported
+                    ' and skipped, so Nummer stays without gaps.
                     buchungNummervergeber += 1
                 Catch ex As Exception
+                    m_Plausi.EM.ErrorHandling(ex, "GetDataForPrintAktuelleBuchungenDesSchueler" & vbNewLine & ex.Message)
                 End Try
             Next
             ' This runs once over the whole UEAP table, after every booking row is in place.

@@ -54,8 +54,9 @@ Partial Public Class APT_LLPrintExec
                 OneStarterForAll(DS, "\Listen\Schueler.lst", LlProject.List, "SubjDaten", "")
             End If
         Catch ex As Exception
-            ' Any failure here, including data errors, is reported as a missing class selection.
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            ' Any failure here is shown together with its message and logged silently.
+            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
+            m_Plausi.EM.ErrorHandlingSilent(ex, "")
             Return
 
         End Try
@@ -379,6 +380,7 @@ Partial Public Class APT_LLPrintExec
                     Return
                 End If
             Catch ex As Exception
+                MessageBox.Show("btnDLStatistik_Click 2" & vbCrLf & ex.Message)
                 Return
             End Try
             OneStarterForAll(DS3, "\Listen\alleLernmittelStatistik.lst", LlProject.List, "SubjDaten", "")
@@ -403,6 +405,7 @@ Partial Public Class APT_LLPrintExec
                 End If
             Catch ex As Exception
                 MessageBox.Show("btnDLLogBuch_Click 2" & vbCrLf & ex.Message)
+                Return
 
             End Try
 

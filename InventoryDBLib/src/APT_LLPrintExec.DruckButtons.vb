@@ -564,7 +564,7 @@ Partial Public Class APT_LLPrintExec
 
             Dim DS3 As DataSet = CreatePrintTableSubUeap()
 
-            GetDataForPrintLernmittelDesLehrers(DS3, lehObj)
+            If Not GetDataForPrintLernmittelDesLehrers(DS3, lehObj) Then Return
             If m_Plausi.m_DListe3 <> "" Then
 
                 If OneStarterForAll(DS3, "\Listen\alleLernmitteldesLehrers.lst", LlProject.List, "SubjDaten", m_Plausi.m_DListe3) Then

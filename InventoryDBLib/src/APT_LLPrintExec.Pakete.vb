@@ -77,6 +77,8 @@ Partial Public Class APT_LLPrintExec
                     ds.Tables("SubjDaten").Rows.Add(row)
 
                 Catch ex As Exception
+                    m_Plausi.EM.ErrorHandling(ex, "GetDataForPrintLernmittelDesLehrers" & ex.Message)
+                    Continue For
                 End Try
 
                 Dim tmpBesta As DataTable = m_Plausi.getDB_BU_INDIBooksGeliehenMitBestaLeh(sus.Id)
@@ -116,6 +118,7 @@ Partial Public Class APT_LLPrintExec
 
         Catch ex As Exception
             MessageBox.Show("Bitte wählen Sie im Navigator einen Lehrer aus.")
+            Return False
         End Try
 
         ds.Tables("SubjDaten").Rows.RemoveAt(0)

@@ -81,14 +81,13 @@ Partial Public Class APT_LLPrintExec
 
             System.IO.Directory.CreateDirectory(IO.Path.Combine(m_USERAppPath, "Docs"))
 
+            ' The leading separator goes, e.g. "\Listen\a.lst" becomes "Listen\a.lst". Path.Combine
+            ' returns a second argument that starts with a backslash unchanged, so only without it
+            ' do the checks, copy, designer and print below resolve under the base folders.
+            If lstFile.StartsWith("\Listen\") Then lstFile = lstFile.Remove(0, 1)
             If _CreateSystemFolders = True Then
                 If Not System.IO.File.Exists(Path.Combine(m_USERAppPath, lstFile)) Then
-                    ' The first character is dropped, e.g. "\Listen\a.lst" becomes "Listen\a.lst".
-                    ' Path.Combine returns a second argument that starts with a backslash
-                    ' unchanged, so the leading separator must go before the copy below can
-                    ' resolve under both base folders.
-                    lstFile = lstFile.Remove(0, 1)
-                    System.IO.Directory.CreateDirectory(IO.Path.Combine(m_USERAppPath, "\Listen"))
+                    System.IO.Directory.CreateDirectory(IO.Path.Combine(m_USERAppPath, "Listen"))
                     If m_USERAppPath IsNot Nothing And _appInstallPath IsNot Nothing Then
                         System.IO.File.Copy(Path.Combine(_appInstallPath, lstFile), Path.Combine(m_USERAppPath, lstFile), True)
                     End If
@@ -109,8 +108,7 @@ Partial Public Class APT_LLPrintExec
                     m_ListLabel.Design(artProject, spezialpath)
                 End If
                 ' Path.Combine with one argument returns it unchanged. The callee joins path and
-                ' file without a separator, so lstFile must still carry its leading backslash
-                ' here.
+                ' file with Path.Combine, the same way as the call before the designer.
                 TryTofindoutNewDesigners(Path.Combine(m_USERAppPath), lstFile)
             Else
                 If spezialpath = "" Then
@@ -122,7 +120,7 @@ Partial Public Class APT_LLPrintExec
                         m_ListLabel.Print(artProject, Path.Combine(m_USERAppPath, lstFile), False)
                     ElseIf System.IO.File.Exists(m_USERAppPath & lstFile) = True Then
                         PrintPDFLL(lstFile, ds)
-                        m_ListLabel.Print(artProject, Path.Combine(m_USERAppPath, lstFile), False, CType(512, LlPrintMode))
+                        m_ListLabel.Print(artProject, m_USERAppPath & lstFile, False, CType(512, LlPrintMode))
                     End If
                 Else
                     PrintPDFLL(spezialpath, ds)
@@ -141,10 +139,11 @@ Partial Public Class APT_LLPrintExec
         Try
             If m_Plausi._optionen.optCreatePrintPDF = True Then
                 ' Needs at least one row, and the columns SubjBarcode, SubjVorname and
-                ' SubjNachname, in the dataset's first table. Otherwise the exception goes to
-                ' ErrorHandling and no PDF is written.
-                Dim barcode As String = ds.Tables.Item(0).Rows.Item(0).Item("SubjBarcode").ToString
-                Dim VornNachnAdd As String = "-" & ds.Tables.Item(0).Rows.Item(0).Item("SubjVorname").ToString & ds.Tables.Item(0).Rows.Item(0).Item("SubjNachname").ToString & "-"
+                ' SubjNachname, in SubjDaten when present, otherwise in the dataset's first table.
+                ' Otherwise the exception goes to ErrorHandling and no PDF is written.
+                Dim personTab As DataTable = If(ds.Tables.Contains("SubjDaten"), ds.Tables("SubjDaten"), ds.Tables.Item(0))
+                Dim barcode As String = personTab.Rows.Item(0).Item("SubjBarcode").ToString
+                Dim VornNachnAdd As String = "-" & personTab.Rows.Item(0).Item("SubjVorname").ToString & personTab.Rows.Item(0).Item("SubjNachname").ToString & "-"
 
                 ' The file name is barcode, "-", first name, last name, "-", then ticks. For
                 ' example, "4711", "Anna" and "Berg" give Docs\4711-AnnaBerg-<ticks>.pdf. Ticks
@@ -172,12 +171,12 @@ Partial Public Class APT_LLPrintExec
     ''' <param name="path"></param>
     ''' <param name="file"></param>
     Private Sub TryTofindoutNewDesigners(path As String, file As String)
-        Dim DateTimeNach As DateTime = System.IO.File.GetLastWriteTime(path & file)
+        Dim DateTimeNach As DateTime = System.IO.File.GetLastWriteTime(System.IO.Path.Combine(path, file))
         ' Any difference, not only a later time, triggers the backup.
         If Not DateTimeNach.Ticks = dateVorDesigner.Ticks Then
-            ' The backup receives the Listen folder and the bare file name without "\Listen\".
+            ' The backup receives the Listen folder and the bare file name without "Listen\".
             path = path & "\Listen\"
-            file = file.Replace("\Listen\", "")
+            file = file.Replace("Listen\", "")
             m_Plausi.CopyToBU_DrucklistenFile(path, file)
         End If
     End Sub

@@ -617,6 +617,7 @@ Public Class InternetPageManager
                 IO.Directory.Delete(m_USERAppPath & "Temp\", True)
                 Threading.Thread.Sleep(500)
             End If
+            IO.Directory.CreateDirectory(m_USERAppPath & "Temp\")
         Catch ex As Exception
             m_Plausi.EM.InfoHandlingSilent("Masterform checkISBNInstant" & vbCrLf & ex.Message)
         End Try
@@ -648,6 +649,8 @@ Public Class InternetPageManager
                     ' Reset so that a title from the previous row cannot carry over into this one,
                     ' because one FilterTitel1 branch fills it only when empty.
                     _lookupAmazon.Titel1 = ""
+                    _lookupAmazon.Herausgeber = ""
+                    _lookupAmazon.Autor = ""
                     Dim test As String = row("ISBNNr").ToString
                     ' Rows whose cover already exists under the cleaned ISBN are skipped entirely.
                     If Not System.IO.File.Exists(Me.m_USERAppPath + (m_Plausi.ClearISBN(test) & ".jpg")) Then
@@ -659,8 +662,12 @@ Public Class InternetPageManager
                                 row("buchtitel2") = _lookupAmazon.Titel1
                             End If
 
-                            row("Herausgeber") = _lookupAmazon.Herausgeber
-                            row("Autoren") = _lookupAmazon.Autor
+                            If Not String.IsNullOrEmpty(_lookupAmazon.Herausgeber) Then
+                                row("Herausgeber") = _lookupAmazon.Herausgeber
+                            End If
+                            If Not String.IsNullOrEmpty(_lookupAmazon.Autor) Then
+                                row("Autoren") = _lookupAmazon.Autor
+                            End If
 
                             Try
                                 Dim PREIS As Double

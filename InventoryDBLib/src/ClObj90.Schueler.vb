@@ -61,12 +61,13 @@ Public Class objSchueler
         End With
     End Sub
     ''' <summary>
-    ''' Orders by the "Name, Vorname" text from ToString. Equal texts give -1, so this never returns
-    ''' 0 and never treats two entries as equal.
+    ''' Orders by the "Name, Vorname" text from ToString. Equal texts give 0.
     ''' </summary>
     Public Function Compare(x As Object, y As Object) As Integer Implements IComparer.Compare
         If x.ToString > y.ToString = True Then
             Return 1
+        ElseIf x.ToString = y.ToString Then
+            Return 0
         Else
             Return -1
         End If

@@ -109,7 +109,7 @@ Public Class DataAdapterAccess
                 TurboOpen_Standalone()
             End If
 
-            If Turbocmd_Standalone.Connection.State = ConnectionState.Closed Then
+            If Turbocmd_Standalone.Connection Is Nothing OrElse Turbocmd_Standalone.Connection.State = ConnectionState.Closed Then
                 TurboOpen_Standalone()
             End If
 
@@ -173,12 +173,13 @@ Public Class DataAdapterAccess
             End If
 
             Try
-                If Turbocmd_Standalone.Connection.State = ConnectionState.Closed Then
+                If Turbocmd_Standalone.Connection Is Nothing OrElse Turbocmd_Standalone.Connection.State = ConnectionState.Closed Then
                     TurboOpen_Standalone()
                 End If
 
             Catch ex As Exception
                 Turbocmd_Standalone = Nothing
+                Throw
             End Try
 
             Turbocmd_Standalone.CommandText = query
@@ -189,8 +190,9 @@ Public Class DataAdapterAccess
 
             Return Turbocmd_Standalone.ExecuteNonQuery()
         Catch ex As Exception
-            If Not Turbocmd_Standalone.Connection Is Nothing Then
+            If Not Turbocmd_Standalone Is Nothing AndAlso Not Turbocmd_Standalone.Connection Is Nothing Then
                 _EM.ErrorHandling(ex, "ExecQuery_Standalone" & vbCrLf & ex.Message & vbCrLf & query)
+                Turbocmd_Standalone.Connection.Close()
             End If
             ' Dropping the command makes the next call build a new command and connection.
             Turbocmd_Standalone = Nothing

@@ -70,7 +70,7 @@ Public Class DataAdapterAtlantis
 
         Finally
             ' Parameters are cleared after every call, so none carry over on the shared command.
-            Turbocmd.Parameters.Clear()
+            If Turbocmd IsNot Nothing Then Turbocmd.Parameters.Clear()
         End Try
         Return Nothing
     End Function

@@ -90,7 +90,7 @@ Public Class ErrorManager
                     _fname &= ".txt"
                 Else
                     ' One file per day, named from the current culture's short date format.
-                    _fname = _fname & Now.ToShortDateString & ".txt"
+                    _fname = _fname & Now.ToShortDateString.Replace("/", "-") & ".txt"
                 End If
                 Dim sw As StreamWriter = File.AppendText(_fname)
                 msg = Now & ": " & msg
@@ -107,7 +107,7 @@ Public Class ErrorManager
             If _suppressDateinFilename Then
                 _fname &= ".txt"
             Else
-                _fname = _fname & Now.ToShortDateString & ".txt"
+                _fname = _fname & Now.ToShortDateString.Replace("/", "-") & ".txt"
             End If
 
             Dim sw As StreamWriter = File.AppendText(_fname)
@@ -149,7 +149,11 @@ Public Class ErrorManager
             Dim filePaths As String() = Directory.GetFiles(_folderProtokolle)
             Dim sw As StreamWriter = File.AppendText(_folderAllUsers & "\errorlog.log")
             For Each filePath As String In filePaths
-                sw.WriteLine(File.ReadAllText(filePath))
+                Try
+                    sw.WriteLine(File.ReadAllText(filePath))
+                Catch ex As Exception
+                    Continue For
+                End Try
                 hatdaten = True
                 Try
                     ' A file that cannot be deleted is still bundled, so it will be sent again

@@ -119,6 +119,7 @@ Public Class ImpAssWin
         Catch ex As Exception
             PictureBoxBestand.BackgroundImage = My.Resources.delete
             m_plausi.EM.ErrorHandling(ex, NameOf(Schueler_Click))
+            m_impBestand = False
 
         End Try
         checkReadyToImport()
@@ -152,6 +153,7 @@ Public Class ImpAssWin
         Catch ex As Exception
             PictureBoxLehrer.BackgroundImage = My.Resources.delete
             m_plausi.EM.ErrorHandling(ex, NameOf(Schueler_Click))
+            m_impLehrer = False
 
         End Try
         checkReadyToImport()
@@ -497,6 +499,7 @@ Public Class ImpAssWin
 
                         Else
                             MessageBox.Show("keine neue schuelerid verfügbar.")
+                            Continue For
                         End If
                         dr = drow
 

@@ -29,10 +29,10 @@ Public Class ImportExcel
     ''' row only. Any exception is reported and gives False.
     ''' </summary>
     Public Function CreateExcelFile(ByVal FilePath As String, ListeLernmittel As List(Of Entities.Lernmittel)) As Boolean
+        Dim oXL As Microsoft.Office.Interop.Excel.Application = Nothing
+        Dim oWB As Microsoft.Office.Interop.Excel.Workbook = Nothing
+        Dim oSheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
         Try
-            Dim oXL As Microsoft.Office.Interop.Excel.Application
-            Dim oWB As Microsoft.Office.Interop.Excel.Workbook
-            Dim oSheet As Microsoft.Office.Interop.Excel.Worksheet
 
             oXL = New Microsoft.Office.Interop.Excel.Application
 
@@ -68,15 +68,19 @@ Public Class ImportExcel
             oWB.SaveAs(FilePath + "\MusterPreislistenImport.xlsx", System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, _
                        System.Reflection.Missing.Value, Microsoft.Office.Interop.Excel.XlSaveAsAccessMode.xlNoChange, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value)
             oWB.Close(True, misval, misval)
-            oXL.Quit()
+        Catch ex As Exception
+            m_Plausi.EM.ErrorHandling(ex, "Excel ist nicht installiert")
+            Return False
+        Finally
+            If oXL IsNot Nothing Then
+                oXL.DisplayAlerts = False
+                oXL.Quit()
+            End If
             ' Excel stays alive while references to its objects exist. They are released sheet
             ' first, then workbook, then the application that owns them.
             releaseObject(oSheet)
             releaseObject(oWB)
             releaseObject(oXL)
-        Catch ex As Exception
-            m_Plausi.EM.ErrorHandling(ex, "Excel ist nicht installiert")
-            Return False
         End Try
         Return True
     End Function

@@ -25,6 +25,9 @@ namespace Microsoft.Office.Interop.Excel
     {
         public Workbooks Workbooks { get; } = new Workbooks();
 
+        /// <summary>No dialog is ever shown here; the flag is only kept.</summary>
+        public bool DisplayAlerts { get; set; } = true;
+
         /// <summary>Closes every open workbook without saving.</summary>
         public void Quit()
         {

@@ -319,7 +319,7 @@ Public Class ImportZuordnung
 
     ''' <summary>
     ''' Columns are read by fixed position, and m_arrZuord is not used. Rows with an empty first
-    ''' column are skipped, and a row whose fields fail is dropped without notice.
+    ''' column are skipped, and a row whose fields fail is dropped and reported.
     ''' </summary>
     Private Sub SchuelerSaxExcelMapping(ByVal row As Integer)
         Try
@@ -351,7 +351,7 @@ Public Class ImportZuordnung
             End If
 
         Catch ex As Exception
-
+            m_Plausi?.EM.ErrorHandling(ex, "")
         End Try
     End Sub
     Private Sub LehrerSaxExcelMapping(ByVal row As Integer)
@@ -395,14 +395,14 @@ Public Class ImportZuordnung
                     m_dtImport.Rows.Add(newRow)
 
                     newRow("Titel1") = System.Text.RegularExpressions.Regex.Replace(
-                               Me.m_ExceldataField(row, 3)?.ToString(), "\t\n\r", "")
+                               If(Me.m_ExceldataField(row, 3)?.ToString(), ""), "[\t\n\r]", "")
                     newRow("ISBN") = Me.m_ExceldataField(row, 1)
                     newRow("Preis") = Me.m_ExceldataField(row, 7)
                     newRow("Titel2") = Me.m_ExceldataField(row, 21)
                     ' Every row from this pass gets Id "0".
                     newRow("Id") = "0"
                     newRow("Fach") = Me.m_ExceldataField(row, 5)
-                    newRow("Verlag") = Me.m_ExceldataField(row, 4)
+                    newRow("Verlag") = Me.m_ExceldataField(row, 6)
 
                 End If
             End If
@@ -422,7 +422,7 @@ Public Class ImportZuordnung
 
                 newRow("AnzahlExemplare") = Me.m_ExceldataField(row, 56)
                 newRow("Titel1") = System.Text.RegularExpressions.Regex.Replace(
-                           Me.m_ExceldataField(row, 20)?.ToString(), "\t\n\r", "")
+                           If(Me.m_ExceldataField(row, 20)?.ToString(), ""), "[\t\n\r]", "")
                 newRow("ISBN") = Me.m_ExceldataField(row, 26)
                 newRow("Preis") = Me.m_ExceldataField(row, 39)
                 newRow("Titel2") = Me.m_ExceldataField(row, 21)

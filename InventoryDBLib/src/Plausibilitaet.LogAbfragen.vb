@@ -321,7 +321,7 @@ Partial Public Class Plausibilitaet
                 sql = "SELECT 	bu_log.blo_bu_besta_id,bu_log.blo_bu_indi_id,bu_log.blo_datum,bu_log.blo_time,bu_log.blo_vorgang,bu_besta.buchtitel1,bu_besta.buchtitel2,bu_besta.isbnnr,bu_besta.schuelerekpreis,bu_besta.autoren,bu_log.blo_zustand_alt,bu_log.blo_zustand_neu, bu_log.blo_sch_id" &
                 " FROM bu_log bu_log " &
                 "LEFT OUTER JOIN bu_besta bu_besta 	ON bu_log.blo_bu_besta_id = bu_besta.buchid  " &
-                 "WHERE	(bu_log.blo_leh_id = '" & lehidText & "' AND bu_log.blo_datum = '" & Now.ToShortDateString & "') order by bu_log.bu_log_id desc"
+                 "WHERE	(bu_log.blo_leh_id = '" & lehidText & "' AND bu_log.blo_datum = " & If(m_HostAnwendung = helper.HostProgramm.Atlantis, "'" & Now.ToShortDateString & "'", "#" & Now.Month & "/" & Now.Day & "/" & Now.Year & "#") & ") order by bu_log.bu_log_id desc"
                 Dim dtA = _ExecQuery.ExecQueryDTAdapter(sql, 0)
                 dt = dtA.Copy
                 Dim x As Integer = 0
@@ -396,7 +396,7 @@ Partial Public Class Plausibilitaet
 
             ' Returned directly; unlike the other methods, no copy or translation step follows.
             Return _ExecQuery.ExecQueryDTAdapter(sql, p, 0)
-        ElseIf (m_HostAnwendung = helper.HostProgramm.SPlan Or m_HostAnwendung = helper.HostProgramm.Standalone) Then
+        ElseIf (m_HostAnwendung = helper.HostProgramm.SPlan Or m_HostAnwendung = helper.HostProgramm.Standalone Or m_HostAnwendung = helper.HostProgramm.Schild) Then
             sql = "select * from bu_log where blo_datum =#" & Now.Month & "/" & Now.Day & "/" & Now.Year & "# AND blo_sch_id ='" & schidText & "' order by blo_time desc"
             Return _ExecQuery.ExecQueryDTAdapter(sql, 0)
         ElseIf m_HostAnwendung = helper.HostProgramm.Atlantis Then

@@ -178,13 +178,13 @@ Partial Public Class Plausibilitaet
                 param = New NpgsqlParameter("BLO_Time", NpgsqlTypes.NpgsqlDbType.Time)
                 Dim Time1 As DateTime = CDate(tmp("blo_time"))
                 Dim ts As TimeSpan
-                ts = New TimeSpan(Time1.Ticks)
+                ts = Time1.TimeOfDay
                 param.Value = ts
                 paramList.Add(param)
 
                 _ExecQuery.ExecQuery(sql, paramList, 0)
 
-            ElseIf (m_HostAnwendung = helper.HostProgramm.Standalone Or m_HostAnwendung = helper.HostProgramm.SPlan) Then
+            ElseIf (m_HostAnwendung = helper.HostProgramm.Standalone Or m_HostAnwendung = helper.HostProgramm.SPlan Or m_HostAnwendung = helper.HostProgramm.Schild) Then
                 _ExecQuery.ExecQuery(sql, 0)
             ElseIf (m_HostAnwendung = helper.HostProgramm.Atlantis) Then
                 _ExecQuery.ExecQuery(sql, 0)
@@ -247,20 +247,22 @@ Partial Public Class Plausibilitaet
             Dim param As NpgsqlParameter
             If m_isSchueler Then
                 tmp = "INSERT INTO BU_LOG VALUES(nextval('IDBU_LOG_seq'),'" &
-                BLO_BU_INDI_ID & "','" & buchid & "','" & PersonenID.ToString & "','" & "','" & helper.hlpEnumVorgang(Vorgang) & "','" & ZustandAlt & "','" & BLO_ZUSTAND_NEU & "',:BLO_Date)"
+                BLO_BU_INDI_ID & "','" & buchid & "','" & PersonenID.ToString & "','" & "','" & helper.hlpEnumVorgang(Vorgang) & "','" & ZustandAlt & "','" & BLO_ZUSTAND_NEU & "',:BLO_Date,:BLO_Time)"
                 param = New NpgsqlParameter("BLO_Date", NpgsqlTypes.NpgsqlDbType.Date)
                 param.Value = Now
                 paramList.Add(param)
                 param = New NpgsqlParameter("BLO_Time", NpgsqlTypes.NpgsqlDbType.Time)
-                param.Value = Now
+                param.Value = Now.TimeOfDay
+                paramList.Add(param)
             Else
                 tmp = "INSERT INTO BU_LOG VALUES(nextval('IDBU_LOG_seq'),'" &
-                BLO_BU_INDI_ID & "','" & buchid & "','" & "','" & PersonenID & "','" & helper.hlpEnumVorgang(Vorgang) & "','" & ZustandAlt & "','" & BLO_ZUSTAND_NEU & "',:BLO_Date)"
+                BLO_BU_INDI_ID & "','" & buchid & "','" & "','" & PersonenID & "','" & helper.hlpEnumVorgang(Vorgang) & "','" & ZustandAlt & "','" & BLO_ZUSTAND_NEU & "',:BLO_Date,:BLO_Time)"
                 param = New NpgsqlParameter("BLO_Date", NpgsqlTypes.NpgsqlDbType.Date)
                 param.Value = Now
                 paramList.Add(param)
                 param = New NpgsqlParameter("BLO_Time", NpgsqlTypes.NpgsqlDbType.Time)
-                param.Value = Now
+                param.Value = Now.TimeOfDay
+                paramList.Add(param)
             End If
             _ExecQuery.ExecQuery(tmp, paramList, 0)
         ElseIf (m_HostAnwendung = helper.HostProgramm.Standalone Or m_HostAnwendung = helper.HostProgramm.SPlan Or m_HostAnwendung = helper.HostProgramm.Schild) Then

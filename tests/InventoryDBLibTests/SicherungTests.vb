@@ -4,8 +4,9 @@ Imports InventoryBibliothek
 ''' <summary>
 ''' Backup and restore round trip of ImportManagerSicherung on the SVP host. The SVP host's own
 ''' pupil, teacher and class tables, which the backup also reads, are made here with a few columns.
-''' The copy is lent without a log entry: on SVP the log insert leaves BLO_TIME empty and the
-''' restore of such a row fails (see the report), so the log is not part of this round trip.
+''' The copy is lent without a log entry: the backup writes BLO_TIME as an XML duration
+''' (PT10H15M), which the restore of such a row cannot read, so the log is not part of this round
+''' trip.
 ''' </summary>
 <Collection("VB-Bibliothek")>
 Public Class SicherungTests

@@ -24,11 +24,11 @@ Partial Public Class Plausibilitaet
                     " WHERE (bu_indi.leihschuelerid ='" & EscapeSqlLiteral(Trim(Schid)) & "' AND (bu_indi.rueckdatum <= to_date('" & Pruefdatum.ToShortDateString & "','DD mm yyyy')))" &
                     " order by " & " bu_besta.buchtitel1"
             ElseIf m_HostAnwendung = HostProgramm.Atlantis Then
-                ' The date is passed without separators, e.g. 5 March 2024 becomes '05032024',
+                ' The date is passed as dd.MM.yyyy, e.g. 5 March 2024 becomes '05.03.2024',
                 ' and both sides are converted with style 104.
                 sqlstr = "SELECT bu_besta.InventurJN,bu_indi.beschdat,bu_indi.paketJN,bu_indi.InventurJN,bu_indi.leihschuelerid,bu_indi.leihlehrerid,bu_indi.id,bu_indi.rueckdatum,bu_indi.buchid,bu_besta.isbnnr,bu_besta.schulartkz,bu_besta.BeschDat  as BBeschDat,bu_besta.Jahrgang_ab,bu_besta.Jahrgang_bis,bu_besta.buchtitel1,bu_besta.buchtitel2,bu_besta.autoren,bu_besta.herausgeber,bu_besta.fach,bu_besta.jahrgang,bu_besta.auflage,bu_besta.listenpreis,bu_besta.schulekpreis,bu_besta.schuelerekpreis,bu_indi.zustand,bu_indi.ausgeliehen,bu_indi.verkauft,bu_indi.verschwunden,bu_indi.auflage,bu_indi.ausleihdatum,bu_indi.bemerkungen " &
                     " FROM bu_indi bu_indi INNER JOIN bu_besta bu_besta ON bu_indi.buchid = bu_besta.buchid " &
-                    " WHERE (bu_indi.leihschuelerid ='" & EscapeSqlLiteral(Trim(Schid)) & "')" & " AND ( convert(datetime,bu_indi.rueckdatum,104) <= convert (datetime, '" & Pruefdatum.ToString("ddMMyyyy") & "',104))" &
+                    " WHERE (bu_indi.leihschuelerid ='" & EscapeSqlLiteral(Trim(Schid)) & "')" & " AND ( convert(datetime,bu_indi.rueckdatum,104) <= convert (datetime, '" & Pruefdatum.ToString("dd.MM.yyyy") & "',104))" &
                     " order by " & " bu_besta.buchtitel1"
             ElseIf m_HostAnwendung = HostProgramm.Standalone Or m_HostAnwendung = HostProgramm.SPlan Or m_HostAnwendung = HostProgramm.Schild Then
                 ' This column list has no bu_indi.auflage, unlike the SVP/ASV and Atlantis
@@ -51,7 +51,7 @@ Partial Public Class Plausibilitaet
             ElseIf m_HostAnwendung = HostProgramm.Atlantis Then
                 sqlstr = "SELECT bu_besta.InventurJN,bu_indi.beschdat,bu_indi.paketJN,bu_indi.InventurJN,bu_indi.leihschuelerid,bu_indi.leihlehrerid,bu_indi.id,bu_indi.rueckdatum,bu_indi.buchid,bu_besta.isbnnr,bu_besta.schulartkz,bu_besta.BeschDat  as BBeschDat,bu_besta.Jahrgang_ab,bu_besta.Jahrgang_bis,bu_besta.buchtitel1,bu_besta.buchtitel2,bu_besta.autoren,bu_besta.herausgeber,bu_besta.fach,bu_besta.jahrgang,bu_besta.auflage,bu_besta.listenpreis,bu_besta.schulekpreis,bu_besta.schuelerekpreis,bu_indi.zustand,bu_indi.ausgeliehen,bu_indi.verkauft,bu_indi.verschwunden,bu_indi.auflage,bu_indi.ausleihdatum,bu_indi.bemerkungen " &
                     " FROM bu_indi bu_indi INNER JOIN bu_besta bu_besta ON bu_indi.buchid = bu_besta.buchid " &
-                    " WHERE (bu_indi.leihlehrerid ='" & EscapeSqlLiteral(Trim(lehrerID)) & "')" & " AND ( convert(datetime,bu_indi.rueckdatum,104) <= convert (datetime, '" & Pruefdatum.ToString("ddMMyyyy") & "',104))" &
+                    " WHERE (bu_indi.leihlehrerid ='" & EscapeSqlLiteral(Trim(lehrerID)) & "')" & " AND ( convert(datetime,bu_indi.rueckdatum,104) <= convert (datetime, '" & Pruefdatum.ToString("dd.MM.yyyy") & "',104))" &
                     " order by " & " bu_besta.buchtitel1"
             ElseIf m_HostAnwendung = HostProgramm.Standalone Or m_HostAnwendung = HostProgramm.SPlan Then
                 sqlstr = "SELECT bu_besta.InventurJN,bu_indi.beschdat,bu_indi.paketJN,bu_indi.InventurJN,bu_indi.leihschuelerid,bu_indi.leihlehrerid,bu_indi.id,bu_indi.rueckdatum,bu_indi.buchid,bu_besta.isbnnr,bu_besta.schulartkz,bu_besta.BeschDat  as BBeschDat,bu_besta.jahrgang_ab,bu_besta.jahrgang_bis, bu_besta.buchtitel1,bu_besta.buchtitel2,bu_besta.autoren,bu_besta.herausgeber,bu_besta.fach,bu_besta.jahrgang,bu_besta.auflage,bu_besta.listenpreis,bu_besta.schulekpreis,bu_besta.schuelerekpreis,bu_indi.zustand,bu_indi.ausgeliehen,bu_indi.verkauft,bu_indi.verschwunden,bu_indi.ausleihdatum,bu_indi.bemerkungen  " &
@@ -296,10 +296,10 @@ Partial Public Class Plausibilitaet
         Else
             Dim datum As Date = tmp("MW_DAT_ANLAGE")
             Dim datum2 As Date = tmp("MW_DAT_BEARBEITET")
-            ' Every value is sent as a quoted literal. Quotes in MW_BEMERKUNG are doubled
-            ' first and the result is then cut to 254 characters, so doubled quotes count
+            ' Every value is sent as a quoted literal. MW_BEMERKUNG is cut to 254 characters
+            ' first and its quotes are then doubled, so doubled quotes do not count
             ' toward that limit. The Npgsql branch above does not shorten the remark.
-            sqlstring = "INSERT INTO BU_MAHNWESEN (MW_ID,MW_SCH_ID ,MW_BU_INDI_ID ,MW_STATUS ,MW_BEMERKUNG,MW_DAT_ANLAGE,MW_DAT_BEARBEITET) VALUES('" & id.ToString & "','" & EscapeSqlLiteral(tmp("MW_SCH_ID").ToString) & "','" & EscapeSqlLiteral(tmp("MW_BU_INDI_ID").ToString) & "','" & EscapeSqlLiteral(tmp("MW_STATUS").ToString) & "','" & Left(tmp("MW_BEMERKUNG").ToString.Replace("'", "''"), 254) & "','" & datum.ToShortDateString & "','" & datum2.ToShortDateString & "')"
+            sqlstring = "INSERT INTO BU_MAHNWESEN (MW_ID,MW_SCH_ID ,MW_BU_INDI_ID ,MW_STATUS ,MW_BEMERKUNG,MW_DAT_ANLAGE,MW_DAT_BEARBEITET) VALUES('" & id.ToString & "','" & EscapeSqlLiteral(tmp("MW_SCH_ID").ToString) & "','" & EscapeSqlLiteral(tmp("MW_BU_INDI_ID").ToString) & "','" & EscapeSqlLiteral(tmp("MW_STATUS").ToString) & "','" & Left(tmp("MW_BEMERKUNG").ToString, 254).Replace("'", "''") & "','" & datum.ToShortDateString & "','" & datum2.ToShortDateString & "')"
             Me._ExecQuery.ExecQuery(sqlstring, 0)
 
         End If
@@ -324,8 +324,8 @@ Partial Public Class Plausibilitaet
 
         Dim sqlstring As String
         ' MW_DAT_ANLAGE is left unchanged and MW_DAT_BEARBEITET is set to today. Bemerkung
-        ' must not be Nothing, because Replace is called on it directly.
-        sqlstring = "UPDATE  BU_MAHNWESEN SET  MW_SCH_ID =  '" & EscapeSqlLiteral(CStr(tmp.PersonID)) & "', MW_BU_INDI_ID =  '" & EscapeSqlLiteral(CStr(tmp.ExemplarId)) & "', MW_STATUS =  '" & CStr(tmp.Status) & "', MW_DAT_BEARBEITET =  '" & DateAndTime.Now.ToShortDateString & "', MW_BEMERKUNG =  '" & Left(tmp.Bemerkung.Replace("'", "''"), 254) & "' WHERE MW_ID = " & tmp.Id.ToString & ""
+        ' is cut to 254 characters before its quotes are doubled.
+        sqlstring = "UPDATE  BU_MAHNWESEN SET  MW_SCH_ID =  '" & EscapeSqlLiteral(CStr(tmp.PersonID)) & "', MW_BU_INDI_ID =  '" & EscapeSqlLiteral(CStr(tmp.ExemplarId)) & "', MW_STATUS =  '" & CStr(tmp.Status) & "', MW_DAT_BEARBEITET =  '" & DateAndTime.Now.ToShortDateString & "', MW_BEMERKUNG =  '" & Left(tmp.Bemerkung, 254).Replace("'", "''") & "' WHERE MW_ID = " & tmp.Id.ToString & ""
 
         Return Me._ExecQuery.ExecQuery(sqlstring, 0)
 

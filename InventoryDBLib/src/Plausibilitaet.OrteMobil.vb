@@ -39,12 +39,12 @@ Partial Public Class Plausibilitaet
         End If
 
         If m_HostAnwendung = helper.HostProgramm.SVP Or m_HostAnwendung = helper.HostProgramm.ASV Then
-            ' Name and remark are cut to 254 characters after their quotes are doubled. The
+            ' Name and remark are cut to 254 characters before their quotes are doubled. The
             ' barcode is not cut.
-            sqlStr = "INSERT INTO BU_ORTE (OR_ID,OR_BEZEICHNUNG,OR_BEMERKUNG,OR_BARCODE, OR_ART) VALUES(nextval('IDBU_ORTE_seq'),'" & Left(tmp("OR_BEZEICHNUNG").ToString.Replace("'", "''"), 254) & "','" & Left(tmp("OR_BEMERKUNG").ToString.Replace("'", "''"), 254) & "','" & tmp("OR_BARCODE").ToString().Replace("'", "''") & "'," & art & ")"
+            sqlStr = "INSERT INTO BU_ORTE (OR_ID,OR_BEZEICHNUNG,OR_BEMERKUNG,OR_BARCODE, OR_ART) VALUES(nextval('IDBU_ORTE_seq'),'" & Left(tmp("OR_BEZEICHNUNG").ToString, 254).Replace("'", "''") & "','" & Left(tmp("OR_BEMERKUNG").ToString, 254).Replace("'", "''") & "','" & tmp("OR_BARCODE").ToString().Replace("'", "''") & "'," & art & ")"
 
         ElseIf m_HostAnwendung = helper.HostProgramm.Standalone Or m_HostAnwendung = helper.HostProgramm.SPlan Then
-            sqlStr = "INSERT INTO BU_ORTE (OR_BEZEICHNUNG,OR_BEMERKUNG,OR_BARCODE, OR_ART) VALUES('" & Left(tmp("OR_BEZEICHNUNG").ToString.Replace("'", "''"), 254) & "','" & Left(tmp("OR_BEMERKUNG").ToString.Replace("'", "''"), 254) & "','" & tmp("OR_BARCODE").ToString().Replace("'", "''") & "'," & art & ")"
+            sqlStr = "INSERT INTO BU_ORTE (OR_BEZEICHNUNG,OR_BEMERKUNG,OR_BARCODE, OR_ART) VALUES('" & Left(tmp("OR_BEZEICHNUNG").ToString, 254).Replace("'", "''") & "','" & Left(tmp("OR_BEMERKUNG").ToString, 254).Replace("'", "''") & "','" & tmp("OR_BARCODE").ToString().Replace("'", "''") & "'," & art & ")"
 
         ElseIf m_HostAnwendung = helper.HostProgramm.Atlantis Then
             Throw New NotImplementedException
@@ -67,10 +67,10 @@ Partial Public Class Plausibilitaet
         End If
 
         If m_HostAnwendung = helper.HostProgramm.SVP Or m_HostAnwendung = helper.HostProgramm.ASV Then
-            sqlStr = "INSERT INTO BU_ORTE (OR_ID,OR_BEZEICHNUNG,OR_BEMERKUNG,OR_BARCODE, OR_ART) VALUES(nextval('IDBU_ORTE_seq'),'" & Left(Bezeichnung.Replace("'", "''"), 254) & "','" & Left(Bemerkung.Replace("'", "''"), 254) & "','" & Replace(Barcode, "'", "''") & "'," & art & ")"
+            sqlStr = "INSERT INTO BU_ORTE (OR_ID,OR_BEZEICHNUNG,OR_BEMERKUNG,OR_BARCODE, OR_ART) VALUES(nextval('IDBU_ORTE_seq'),'" & Left(Bezeichnung, 254).Replace("'", "''") & "','" & Left(Bemerkung, 254).Replace("'", "''") & "','" & Replace(Barcode, "'", "''") & "'," & art & ")"
 
         ElseIf m_HostAnwendung = helper.HostProgramm.Standalone Or m_HostAnwendung = helper.HostProgramm.SPlan Or m_HostAnwendung = helper.HostProgramm.Schild Then
-            sqlStr = "INSERT INTO BU_ORTE (OR_BEZEICHNUNG,OR_BEMERKUNG,OR_BARCODE, OR_ART) VALUES('" & Left(Bezeichnung.Replace("'", "''"), 254) & "','" & Left(Bemerkung.Replace("'", "''"), 254) & "','" & Replace(Barcode, "'", "''") & "'," & art & ")"
+            sqlStr = "INSERT INTO BU_ORTE (OR_BEZEICHNUNG,OR_BEMERKUNG,OR_BARCODE, OR_ART) VALUES('" & Left(Bezeichnung, 254).Replace("'", "''") & "','" & Left(Bemerkung, 254).Replace("'", "''") & "','" & Replace(Barcode, "'", "''") & "'," & art & ")"
 
         ElseIf m_HostAnwendung = helper.HostProgramm.Atlantis Then
             Throw New NotImplementedException
@@ -185,7 +185,7 @@ Partial Public Class Plausibilitaet
 
             ' Datum is bound as NpgsqlDbType.Date, so the time of day from Now is not kept. This
             ' branch returns here with its own result.
-            sqlStr = "INSERT INTO BU_MOBIL (ID,Benutzer,Datum,Beschreibung,Version, Eingecheckt) VALUES(nextval('IDBU_MOBIL_seq'),'" & Left(Benutzer.Replace("'", "''"), 254) & "',  :Datum,'" & Left(Beschreibung.Replace("'", "''"), 254) & "'," & Version & "," & Eingecheckt & ")"
+            sqlStr = "INSERT INTO BU_MOBIL (ID,Benutzer,Datum,Beschreibung,Version, Eingecheckt) VALUES(nextval('IDBU_MOBIL_seq'),'" & Left(Benutzer, 254).Replace("'", "''") & "',  :Datum,'" & Left(Beschreibung, 254).Replace("'", "''") & "'," & Version & "," & Eingecheckt & ")"
 
             Dim params As New List(Of NpgsqlParameter)
             Dim p As NpgsqlParameter = New NpgsqlParameter("Datum", NpgsqlDbType.Date)
@@ -199,7 +199,7 @@ Partial Public Class Plausibilitaet
         ElseIf m_HostAnwendung = helper.HostProgramm.Standalone Or m_HostAnwendung = helper.HostProgramm.SPlan Or m_HostAnwendung = helper.HostProgramm.Schild Then
             ' Here Datum is written as Now.ToString(), so its format follows the current culture
             ' of the process.
-            sqlStr = "INSERT INTO BU_MOBIL (Benutzer,Datum,Beschreibung,Version, Eingecheckt) VALUES('" & Left(Benutzer.Replace("'", "''"), 254) & "','" & Now.ToString() & "','" & Left(Beschreibung.Replace("'", "''"), 254) & "'," & Version & "," & Eingecheckt & ")"
+            sqlStr = "INSERT INTO BU_MOBIL (Benutzer,Datum,Beschreibung,Version, Eingecheckt) VALUES('" & Left(Benutzer, 254).Replace("'", "''") & "','" & Now.ToString() & "','" & Left(Beschreibung, 254).Replace("'", "''") & "'," & Version & "," & Eingecheckt & ")"
 
         ElseIf m_HostAnwendung = helper.HostProgramm.Atlantis Then
             Throw New NotImplementedException("insertDB_BU_MOBIL")

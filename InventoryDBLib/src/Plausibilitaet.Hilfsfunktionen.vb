@@ -509,9 +509,9 @@ Partial Public Class Plausibilitaet
 
                         ' Path is joined to the file name directly, so it must end with a
                         ' backslash.
-                        Dim fl As String = File.ReadAllText(Path & filename)
+                        Dim fl As Byte() = File.ReadAllBytes(Path & filename)
 
-                        Dim ssq As String = "INSERT INTO  bu_drucklisten(dl_id,dl_blob,dl_cat,dl_version) VALUES (nextval('IDBU_DRUCKLISTEN_seq'),'" & EscapeSqlText(fl) & "','" & EscapeSqlText(filename) & "'," & version.ToString & ")"
+                        Dim ssq As String = "INSERT INTO  bu_drucklisten(dl_id,dl_blob,dl_cat,dl_version) VALUES (nextval('IDBU_DRUCKLISTEN_seq'),decode('" & System.BitConverter.ToString(fl).Replace("-", "") & "','hex'),'" & EscapeSqlText(filename) & "'," & version.ToString & ")"
 
                         _ExecQuery.ExecQueryDTAdapter(ssq, 0)
 
@@ -570,9 +570,9 @@ Partial Public Class Plausibilitaet
                         Else
 
                             ' With several versions, the version is taken from the last row this
-                            ' unordered query returns. The matching blob then always overwrites
-                            ' the local file.
-                            Dim sql2 As String = "Select dl_version from bu_drucklisten  where dl_cat='" & EscapeSqlText(row("dl_cat").ToString) & "'  "
+                            ' ordered query returns, which holds the highest version. The matching
+                            ' blob then always overwrites the local file.
+                            Dim sql2 As String = "Select dl_version from bu_drucklisten  where dl_cat='" & EscapeSqlText(row("dl_cat").ToString) & "' order by dl_version "
                             Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(sql2, 0)
                             Dim sql3 As String = "Select * from bu_drucklisten  where dl_cat='" & EscapeSqlText(row("dl_cat").ToString) & "' and dl_version=" & SqlInteger(dt.Rows(dt.Rows.Count - 1)("dl_version").ToString)
                             Dim dt1 As DataTable = _ExecQuery.ExecQueryDTAdapter(sql3, 0)

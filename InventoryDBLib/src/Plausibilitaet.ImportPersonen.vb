@@ -149,9 +149,8 @@ Partial Public Class Plausibilitaet
                             konfessNr = "3002"
                         Case "OK"
                             konfessNr = "3006"
-                        ' Unlike the insert mapping, "ETH" and "KE" are not listed here, so they
-                        ' map to 3009 on update.
-                        Case "KEINE RELIGIONSZUGEHÖRIGKEIT"
+                        ' As in the insert mapping, "ETH" and "KE" map to 3006.
+                        Case "KEINE RELIGIONSZUGEHÖRIGKEIT", "ETH", "KE"
                             konfessNr = "3006"
                         Case "IS", "ISLAMISCH"
                             konfessNr = "3003"
@@ -306,12 +305,11 @@ Partial Public Class Plausibilitaet
                 ' An empty Id returns False without inserting, unlike the class import, which
                 ' returns True.
                 If row("Id").ToString <> "" Then
-                    SQL = "Select count(id) from lehrer"
+                    SQL = "Select max(id) from lehrer"
                     Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(SQL, 0)
                     Dim idLehrer As Integer = 0
                     Try
-                        ' The new id is the row count plus one, not the highest id plus one. Three
-                        ' teachers give 4 whatever their ids are.
+                        ' The new id is the highest id plus one. An empty table gives 1.
                         idLehrer = CInt(dt.Rows(0)("Expr1000").ToString) + 1
                     Catch ex As Exception
                         idLehrer = 1
@@ -436,12 +434,12 @@ Partial Public Class Plausibilitaet
             Dim SQL As String = ""
 
             If m_HostAnwendung = HostProgramm.Standalone Or m_HostAnwendung = HostProgramm.SPlan Then
-                SQL = "Select count(id) from lehrer"
+                SQL = "Select max(id) from lehrer"
                 Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(SQL, 0)
                 Dim idLehrer As Integer = 0
                 Try
-                    ' Same count-plus-one rule as the Excel teacher import: five rows in lehrer
-                    ' give id 6.
+                    ' Same highest-id-plus-one rule as the Excel teacher import: a highest id of 5
+                    ' gives id 6.
                     idLehrer = CInt(dt.Rows(0)("Expr1000").ToString) + 1
                 Catch ex As Exception
                     idLehrer = 1

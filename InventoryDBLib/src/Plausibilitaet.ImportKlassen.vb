@@ -515,7 +515,7 @@ Partial Public Class Plausibilitaet
             If m_SetProgressBarValue IsNot Nothing Then m_SetProgressBarValue()
             Dim Ort As String = r.Item("bestimmung").ToString
             Dim foundInList = liOrte.Find(Function(x) x = Ort)
-            If String.IsNullOrEmpty(foundInList) Then
+            If foundInList Is Nothing Then
                 insertDB_bu_orte(Ort, "", "", "1")
                 ' Adding the new location to the list stops the same location name from being
                 ' inserted twice in one run.

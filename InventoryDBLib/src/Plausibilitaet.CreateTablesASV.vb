@@ -488,6 +488,7 @@ Partial Public Class Plausibilitaet
     ''' connection 0. The name is lowercased to match how PostgreSQL folds an unquoted identifier.
     ''' </summary>
     Public Sub CreateTables_ASV()
+        Dim inTransaction As Boolean = False
         Try
             EM.ErrorHandlingSilent(New Exception, "************Inventory-ASV Datenbank wird gelöscht und neu erstellt! #7497392")
 
@@ -496,9 +497,10 @@ Partial Public Class Plausibilitaet
 
             Threading.Thread.Sleep(5000)
 
-            ' The catch below does not roll back. A failure inside this transaction leaves it open
-            ' and the database empty.
+            ' The catch below rolls back a failure inside this transaction, which leaves the
+            ' database empty.
             _ExecQuery.TransactionBegin()
+            inTransaction = True
             _ExecQuery.ExecQuery("CREATE TABLE BU_ORTE_ART(ID    int NOT NULL PRIMARY KEY," &
                                 "OA_BEZEICHNUNG varchar(255) NOT NULL   );", 0)
             ' BU_ORTE_ART must exist first because OR_ART references it.
@@ -595,6 +597,7 @@ Partial Public Class Plausibilitaet
             _ExecQuery.ExecQuery("CREATE SEQUENCE IDBU_LOG_seq INCREMENT BY 1 MINVALUE 0 NO MAXVALUE START WITH 1; ", 0)
 
             _ExecQuery.TransactionCommit()
+            inTransaction = False
 
             ' These run after the commit, so if they fail the tables stay in place without
             ' location entries or licence tables.
@@ -602,6 +605,9 @@ Partial Public Class Plausibilitaet
             CreateDBTablesest_lizenzen()
 
         Catch ex As Exception
+            If inTransaction Then
+                _ExecQuery.TransactionRollBack()
+            End If
             EM.ErrorHandling(ex, "ASV:Tabellen konnten nicht gelöscht/erzeugt werden." + vbCrLf + ex.Message)
         End Try
 

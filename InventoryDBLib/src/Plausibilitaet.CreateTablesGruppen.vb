@@ -321,6 +321,7 @@ Partial Public Class Plausibilitaet
 
             _ExecQuery.TransactionCommit()
         Catch ex As Exception
+            _ExecQuery.TransactionRollBack()
             EM.ErrorHandling(ex, "CreateTable_SVPPraktikanten" & vbNewLine & ex.Message)
         End Try
     End Sub

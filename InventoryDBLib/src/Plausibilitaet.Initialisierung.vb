@@ -195,7 +195,7 @@ Partial Public Class Plausibilitaet
           Optional cDB As InventoryBibliothek.ConfigurationDatabase = Nothing
           )
 
-        Me._EM = New ErrorManager(False, "", "")
+        Me._EM = If(EM, New ErrorManager(False, "", ""))
         Me._optionen = optio
         If cDB Is Nothing Then
             Me.EM.ErrorHandlingSilent(New Exception(), "new Plausi :cDB is nothing #tregdf")

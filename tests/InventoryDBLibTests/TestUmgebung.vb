@@ -119,9 +119,6 @@ Public Class TestUmgebung
                                     ordner, ordner, False, Sub()
                                                            End Sub, Sub(d)
                                                                     End Sub)
-        ' The constructor makes its own ErrorManager (logging beside the program); the test log
-        ' goes to the test folder instead.
-        p.EM = em
         Return p
     End Function
 

@@ -41,7 +41,7 @@ Partial Public Class Plausibilitaet
                     dtSchuelerklassen = _ExecQuery.ExecQueryDTAdapter(strQuery, 1)
                     ' Added after the fill because the class name comes from a second query.
                     dtSchuelerklassen.Columns.Add("BezeichnungKL")
-                    Dim strQueryKlasse As String = " SELECT svp_klassengruppe.id as klagruID, svp_klasse.id as klid,klassenname as bezeichnung FROM asv.svp_klasse  " & _
+                    Dim strQueryKlasse As String = " SELECT svp_klassengruppe.id as klagruID, svp_klasse.id as klid,klassenname as bezeichnung FROM " & schemaASV & "svp_klasse  " & _
                                  " inner join  " & schemaASV & "svp_klassengruppe on   svp_klasse.id =   svp_klassengruppe.klasse_id  " & _
                                  "  Where svp_klasse.schule_schuljahr_id = '" & Replace(SVPschuljahr_id, "'", "''") & "'  " & _
                                    " ORDER BY svp_klasse.klassenname"

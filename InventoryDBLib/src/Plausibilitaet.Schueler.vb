@@ -219,7 +219,7 @@ Partial Public Class Plausibilitaet
 
 
                         dt = _ExecQuery.ExecQueryDTAdapter(sql, 1)
-                        dt.Rows(0)(0) = schid
+                        dt.Rows(0)("id") = schid
                     End If
 
                 Catch ex As Exception

@@ -64,8 +64,8 @@ Partial Public Class Plausibilitaet
         ElseIf m_HostAnwendung = helper.HostProgramm.Atlantis Then
             strQuery = "SELECT akt_kl_id as klasse_id,schueler.name_1 as schuelername,schueler.name_2 as vorname,schueler.pu_id as schuelerid," _
                     & "adresse.plz,strasse,ort,haus_nr as hausnr, email as email1,tel_1 as telefon1, tel_2 as telefon2  " _
-                    & " FROM	 ( schueler INNER JOIN adresse 	ON schueler.id_hauptadresse = adresse.ad_id),	" _
-                    & " ( schueler INNER JOIN klasse ON schueler.akt_kl_id = klasse.kl_id) where schueler.akt_kl_id=" & SqlNumericLiteral(klaID)
+                    & " FROM	 ( schueler INNER JOIN adresse 	ON schueler.id_hauptadresse = adresse.ad_id)	" _
+                    & " INNER JOIN klasse ON schueler.akt_kl_id = klasse.kl_id where schueler.akt_kl_id=" & SqlNumericLiteral(klaID)
 
             dsSchueler = _ExecQuery.ExecQueryDTAdapter(strQuery, 0)
         Else
@@ -102,16 +102,17 @@ Partial Public Class Plausibilitaet
         ElseIf m_HostAnwendung = helper.HostProgramm.Atlantis Then
             strQuery = "SELECT akt_kl_id as klasse_id,schueler.name_1 as schuelername,schueler.name_2 as vorname,schueler.pu_id as schuelerid," _
                    & "adresse.plz,strasse,ort,haus_nr as hausnr, email as email1,tel_1 as telefon1, tel_2 as telefon2  " _
-                   & " FROM	 ( schueler INNER JOIN adresse 	ON schueler.id_hauptadresse = adresse.ad_id),	" _
-                   & " ( schueler INNER JOIN klasse ON schueler.akt_kl_id = klasse.kl_id) "
+                   & " FROM	 ( schueler INNER JOIN adresse 	ON schueler.id_hauptadresse = adresse.ad_id)	" _
+                   & " INNER JOIN klasse ON schueler.akt_kl_id = klasse.kl_id "
 
 
         Else
             EM.ErrorHandling(New Exception, "Not implemented error#89857685")
         End If
-        ' Unlike the other class queries, this runs after the If for every host and always uses
-        ' connection index 0.
-        Dim dtKlassen As DataTable = _ExecQuery.ExecQueryDTAdapter(strQuery, 0)
+        ' Unlike the other class queries, this runs after the If for every host with a query and
+        ' always uses connection index 0. Without a query an empty table is returned.
+        Dim dtKlassen As New DataTable
+        If strQuery <> "" Then dtKlassen = _ExecQuery.ExecQueryDTAdapter(strQuery, 0)
         MultiServerAtlantisSwitchAccess()
         Return dtKlassen
     End Function
@@ -133,11 +134,11 @@ Partial Public Class Plausibilitaet
             dsKlasse = _ExecQuery.ExecQueryDTAdapter(strQuery, 0)
         ElseIf m_HostAnwendung = helper.HostProgramm.ASV Then
             strQuery = "  SELECT   id as klasse_id  ,klassenname as bezeichnung  FROM	" & schemaASV & "svp_klasse " _
-                & " order by klassenname "
+                & " where klassenname = '" & EscapeSqlLiteral(Klassenid) & "' order by klassenname "
             dsKlasse = _ExecQuery.ExecQueryDTAdapter(strQuery, 1)
         ElseIf m_HostAnwendung = helper.HostProgramm.Schild Then
             strQuery = "  SELECT   id as klasse_id  ,klasse as bezeichnung  FROM schueler " _
-                & " order by klasse "
+                & " where klasse = '" & EscapeSqlLiteral(Klassenid) & "' order by klasse "
             dsKlasse = _ExecQuery.ExecQueryDTAdapter(strQuery, 1)
 
         ElseIf m_HostAnwendung = helper.HostProgramm.SPlan Or m_HostAnwendung = helper.HostProgramm.Standalone Then
@@ -198,14 +199,14 @@ Partial Public Class Plausibilitaet
             ' A copy counts as in stock only when both loan IDs are empty strings and it is
             ' neither sold nor vanished. A NULL loan ID does not equal '' in SQL, so such a row is
             ' not counted here.
-            strQuery = "select count(id) from bu_indi where buchid = '" & EscapeSqlLiteral(BuchID) & "' and leihschuelerid ='' AND leihlehrerid =''  and (verkauft ='N' AND verschwunden ='N')"
+            strQuery = "select count(bu_indi.id) from bu_indi where buchid = '" & EscapeSqlLiteral(BuchID) & "' and leihschuelerid ='' AND leihlehrerid =''  and (verkauft ='N' AND verschwunden ='N')"
             Dim dsAktuellVorhDreck As DataTable = _ExecQuery.ExecQueryDTAdapter(strQuery, 0)
             'Ausgegeben
-            strQuery = "select count(id) from bu_indi where buchid = '" & EscapeSqlLiteral(BuchID) & "'"
+            strQuery = "select count(bu_indi.id) from bu_indi where buchid = '" & EscapeSqlLiteral(BuchID) & "'"
             Dim dsAusgGesamt As DataTable = _ExecQuery.ExecQueryDTAdapter(strQuery, 0)
 
             'Verkaufte, Verschwundene, nicht verfügbare
-            strQuery = "select count(id) from bu_indi where buchid = '" & EscapeSqlLiteral(BuchID) & "' and (verkauft ='J' OR verschwunden ='J')"
+            strQuery = "select count(bu_indi.id) from bu_indi where buchid = '" & EscapeSqlLiteral(BuchID) & "' and (verkauft ='J' OR verschwunden ='J')"
             Dim dsVerkaufteVerschwundene As DataTable = _ExecQuery.ExecQueryDTAdapter(strQuery, 0)
 
             If m_HostAnwendung = helper.HostProgramm.SVP Then
@@ -342,26 +343,26 @@ Partial Public Class Plausibilitaet
             longLast = tmp("LongLast").ToString()
         End If
 
-        ' Text columns are cut to 254 characters after quote doubling, InventurJN is cut to 1
+        ' Text columns are cut to 254 characters before quote doubling, InventurJN is cut to 1
         ' character and BeschDat to 50. The euro sign is stripped from the three price fields
         ' before insert.
         Dim strInsertQuery As String = "INSERT INTO BU_BESTA" _
 & "(BuchId,ISBNNr,Buchtitel1,Buchtitel2,Herausgeber,Fach,Auflage,Jahrgang,Listenpreis,SchulEKPreis,SchuelerEKPreis,SchulartKZ,Anzahl,Mindestbestand,Bestellbestand,fuer_Schueler,fuer_Lehrer,BuchJN,Jahrgang_ab,Jahrgang_bis,entliehen,verkauft,verschwunden,Lagerbestand,LagerbestStr,Preis_ms,KeinePauRueck,VerlagsBestNr,Bemerkungen,Autoren,InventurJN,BeschDat,ORT_ID,PROFIL_ID,LongLast) VALUES " _
 & "('" & EscapeSqlLiteral(tmp("BuchId").ToString()) _
 & "','" & CStr(ClearISBN(tmp("ISBNNr").ToString().Replace("'", "''"))) _
-& "','" & CStr(Trim(Left(tmp("Buchtitel1").ToString().Replace("'", "''"), 254))) _
-& "','" & CStr(Trim(Left(tmp("Buchtitel2").ToString().Replace("'", "''"), 254))) _
-& "','" & CStr(Trim(Left(tmp("Herausgeber").ToString().Replace("'", "''"), 254))) _
-& "','" & CStr(Trim(Left(tmp("Fach").ToString().Replace("'", "''"), 254))) _
+& "','" & CStr(Trim(Left(tmp("Buchtitel1").ToString(), 254).Replace("'", "''"))) _
+& "','" & CStr(Trim(Left(tmp("Buchtitel2").ToString(), 254).Replace("'", "''"))) _
+& "','" & CStr(Trim(Left(tmp("Herausgeber").ToString(), 254).Replace("'", "''"))) _
+& "','" & CStr(Trim(Left(tmp("Fach").ToString(), 254).Replace("'", "''"))) _
 & "','" & CStr(Trim(tmp("Auflage").ToString().Replace("'", "''"))) _
 & "','" & CStr(Trim(tmp("Jahrgang").ToString().Replace("'", "''"))) _
-& "','" & CStr(Trim(Left(tmp("Listenpreis").ToString().Replace("'", "''").Replace("€", ""), 254))) _
-& "','" & CStr(Trim(Left(tmp("SchulEKPreis").ToString().Replace("'", "''").Replace("€", ""), 254))) _
-& "','" & CStr(Trim(Left(tmp("SchuelerEKPreis").ToString().Replace("'", "''").Replace("€", ""), 254))) _
-& "','" & CStr(Trim(Left(tmp("SchulartKZ").ToString().Replace("'", "''"), 254))) _
+& "','" & CStr(Trim(Left(tmp("Listenpreis").ToString().Replace("€", ""), 254).Replace("'", "''"))) _
+& "','" & CStr(Trim(Left(tmp("SchulEKPreis").ToString().Replace("€", ""), 254).Replace("'", "''"))) _
+& "','" & CStr(Trim(Left(tmp("SchuelerEKPreis").ToString().Replace("€", ""), 254).Replace("'", "''"))) _
+& "','" & CStr(Trim(Left(tmp("SchulartKZ").ToString(), 254).Replace("'", "''"))) _
 & "','" & CStr(EscapeSqlLiteral(tmp("Anzahl").ToString())) _
-& "','" & CStr(Left(tmp("Mindestbestand").ToString().Replace("'", "''"), 254)) _
-& "','" & CStr(Left(tmp("Bestellbestand").ToString().Replace("'", "''"), 254)) _
+& "','" & CStr(Left(tmp("Mindestbestand").ToString(), 254).Replace("'", "''")) _
+& "','" & CStr(Left(tmp("Bestellbestand").ToString(), 254).Replace("'", "''")) _
 & "','" & CStr(EscapeSqlLiteral(tmp("fuer_Schueler").ToString())) _
 & "','" & CStr(EscapeSqlLiteral(tmp("fuer_Lehrer").ToString())) _
 & "','" & CStr(EscapeSqlLiteral(tmp("BuchJN").ToString())) _
@@ -370,15 +371,15 @@ Partial Public Class Plausibilitaet
 & "','" & CStr(EscapeSqlLiteral(tmp("entliehen").ToString())) _
 & "','" & CStr(EscapeSqlLiteral(tmp("verkauft").ToString())) _
 & "','" & CStr(EscapeSqlLiteral(tmp("verschwunden").ToString())) _
-& "','" & CStr(Left(tmp("Lagerbestand").ToString().Replace("'", "''"), 254)) _
-& "','" & CStr(Left(tmp("LagerbestStr").ToString().Replace("'", "''"), 254)) _
+& "','" & CStr(Left(tmp("Lagerbestand").ToString(), 254).Replace("'", "''")) _
+& "','" & CStr(Left(tmp("LagerbestStr").ToString(), 254).Replace("'", "''")) _
 & "','" & CStr(EscapeSqlLiteral(tmp("Preis_ms").ToString())) _
 & "','" & CStr(EscapeSqlLiteral(tmp("KeinePauRueck").ToString())) _
-& "','" & CStr(Left(tmp("VerlagsBestNr").ToString().Replace("'", "''"), 254)) _
-& "','" & CStr(Left(tmp("Bemerkungen").ToString().Replace("'", "''"), 254)) _
-& "','" & CStr(Left(tmp("Autoren").ToString().Replace("'", "''"), 254)) _
-& "','" & Left(tmp("InventurJN").ToString().Replace("'", "''"), 1) _
-& "','" & Left(tmp("BeschDat").ToString().Replace("'", "''"), 50) _
+& "','" & CStr(Left(tmp("VerlagsBestNr").ToString(), 254).Replace("'", "''")) _
+& "','" & CStr(Left(tmp("Bemerkungen").ToString(), 254).Replace("'", "''")) _
+& "','" & CStr(Left(tmp("Autoren").ToString(), 254).Replace("'", "''")) _
+& "','" & Left(tmp("InventurJN").ToString(), 1).Replace("'", "''") _
+& "','" & Left(tmp("BeschDat").ToString(), 50).Replace("'", "''") _
 & "'," & SqlNumericLiteral(OrtId) _
 & "," & SqlNumericLiteral(profilid) _
 & "," & SqlNumericLiteral(longLast) & ")"
@@ -478,8 +479,8 @@ Partial Public Class Plausibilitaet
 & "' )"
         _ExecQuery.ExecQuery(strInsertQuery, 0)
 
-        ' This returns the raw Id, not the Add10Null form that was stored, so the two can differ.
-        Return tmp("Id").ToString()
+        ' This returns the Add10Null form of the Id, as it was stored.
+        Return Add10Null(tmp("Id").ToString())
     End Function
 
 #End Region

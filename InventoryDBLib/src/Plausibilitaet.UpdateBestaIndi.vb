@@ -21,26 +21,26 @@ Partial Public Class Plausibilitaet
                                "Fach =  '" & Left(Fach, 254).Replace("'", "''") & "', " &
                                "Auflage =  '" & Left(Auflage, 254).Replace("'", "''") & "', " &
                                "Jahrgang =  '" & Left(Jahrgang, 254).Replace("'", "''") & "', " &
-                               "Listenpreis =  '" & Listenpreis & "', " &
-                               "SchulEKPreis =  '" & SchulEKPreis & "', " &
-                               "SchuelerEKPreis =  '" & SchuelerEKPreis & "', " &
-                               "SchulartKZ =  '" & SchulartKZ & "', " &
-                               "Anzahl =  '" & Anzahl & "', " &
-                               "Mindestbestand =  '" & Mindestbestand & "', " &
-                               "Bestellbestand =  '" & Bestellbestand & "', " &
-                               "VerlagsBestNr =  '" & VerlagsBestNr & "', " &
-                               "fuer_Schueler =  '" & fuer_Schueler & "', " &
-                               "fuer_Lehrer =  '" & fuer_Lehrer & "', " &
-                               "BuchJN =  '" & BuchJN & "', " &
-                               "Jahrgang_ab =  '" & Jahrgang_ab & "', " &
-                               "Jahrgang_bis =  '" & Jahrgang_bis & "', " &
-                               "entliehen =  '" & entliehen & "', " &
-                               "verkauft =  '" & verkauft & "', " &
-                               "verschwunden =  '" & verschwunden & "', " &
-                               "Lagerbestand =  '" & Lagerbestand & "', " &
-                               "LagerbestStr =  '" & LagerbestStr & "', " &
-                               "Preis_ms =  '" & Preis_ms & "', " &
-                               "KeinePauRueck =  '" & KeinePauRueck & "', " &
+                               "Listenpreis =  '" & Listenpreis.Replace("'", "''") & "', " &
+                               "SchulEKPreis =  '" & SchulEKPreis.Replace("'", "''") & "', " &
+                               "SchuelerEKPreis =  '" & SchuelerEKPreis.Replace("'", "''") & "', " &
+                               "SchulartKZ =  '" & SchulartKZ.Replace("'", "''") & "', " &
+                               "Anzahl =  '" & Anzahl.Replace("'", "''") & "', " &
+                               "Mindestbestand =  '" & Mindestbestand.Replace("'", "''") & "', " &
+                               "Bestellbestand =  '" & Bestellbestand.Replace("'", "''") & "', " &
+                               "VerlagsBestNr =  '" & VerlagsBestNr.Replace("'", "''") & "', " &
+                               "fuer_Schueler =  '" & fuer_Schueler.Replace("'", "''") & "', " &
+                               "fuer_Lehrer =  '" & fuer_Lehrer.Replace("'", "''") & "', " &
+                               "BuchJN =  '" & BuchJN.Replace("'", "''") & "', " &
+                               "Jahrgang_ab =  '" & Jahrgang_ab.Replace("'", "''") & "', " &
+                               "Jahrgang_bis =  '" & Jahrgang_bis.Replace("'", "''") & "', " &
+                               "entliehen =  '" & entliehen.Replace("'", "''") & "', " &
+                               "verkauft =  '" & verkauft.Replace("'", "''") & "', " &
+                               "verschwunden =  '" & verschwunden.Replace("'", "''") & "', " &
+                               "Lagerbestand =  '" & Lagerbestand.Replace("'", "''") & "', " &
+                               "LagerbestStr =  '" & LagerbestStr.Replace("'", "''") & "', " &
+                               "Preis_ms =  '" & Preis_ms.Replace("'", "''") & "', " &
+                               "KeinePauRueck =  '" & KeinePauRueck.Replace("'", "''") & "', " &
                                "Autoren =  '" & Left(Autoren, 254).Replace("'", "''") & "', " &
                                "InventurJN =  '" & InventurJN & "', " &
                                "BeschDat =  '" & BeschDat
@@ -64,21 +64,21 @@ Partial Public Class Plausibilitaet
     Public Sub updateDB_BU_BESTA(tmp As DataRow)
         Dim sSQL As String = "UPDATE  BU_BESTA SET " &
                               " ISBNNr =  '" & ClearISBN(tmp.Item("ISBNNr").ToString.Replace("'", "''")) & "', " &
-                              "Buchtitel1 =  '" & Left(tmp.Item("Buchtitel1").ToString.Replace("'", "''"), 254) & "', " &
-                              "Buchtitel2 =  '" & Left(tmp.Item("Buchtitel2").ToString.Replace("'", "''"), 254) & "', " &
-                              "Herausgeber =  '" & Left(tmp.Item("Herausgeber").ToString.Replace("'", "''"), 254) & "', " &
-                              "Bemerkungen =  '" & Left(tmp.Item("Bemerkungen").ToString.Replace("'", "''"), 254) & "', " &
-                               "Fach =  '" & Left(tmp.Item("Fach").ToString.Replace("'", "''"), 254) & "', " &
-                               "Auflage =  '" & tmp.Item("Auflage").ToString & "', " &
-                               "Jahrgang =  '" & tmp.Item("Jahrgang").ToString & "', " &
-                               "Listenpreis =  '" & Left(tmp.Item("Listenpreis").ToString.Replace("'", "''").Replace("€", ""), 254) & "', " &
-                               "SchulEKPreis =  '" & Left(tmp.Item("SchulEKPreis").ToString.Replace("'", "''").Replace("€", ""), 254) & "', " &
-                               "SchuelerEKPreis =  '" & Left(tmp.Item("SchuelerEKPreis").ToString.Replace("'", "''").Replace("€", ""), 254) & "', " &
-                               "SchulartKZ =  '" & Left(tmp.Item("SchulartKZ").ToString.Replace("'", "''"), 254) & "', " &
-                               "Anzahl =  '" & Left(tmp.Item("Anzahl").ToString.Replace("'", "''"), 254) & "', " &
-                               "Mindestbestand =  '" & Left(tmp.Item("Mindestbestand").ToString.Replace("'", "''"), 254) & "', " &
-                               "Bestellbestand =  '" & Left(tmp.Item("Bestellbestand").ToString.Replace("'", "''"), 254) & "', " &
-                               "VerlagsBestNr =  '" & Left(tmp.Item("VerlagsBestNr").ToString.Replace("'", "''"), 254) & "', " &
+                              "Buchtitel1 =  '" & Left(tmp.Item("Buchtitel1").ToString, 254).Replace("'", "''") & "', " &
+                              "Buchtitel2 =  '" & Left(tmp.Item("Buchtitel2").ToString, 254).Replace("'", "''") & "', " &
+                              "Herausgeber =  '" & Left(tmp.Item("Herausgeber").ToString, 254).Replace("'", "''") & "', " &
+                              "Bemerkungen =  '" & Left(tmp.Item("Bemerkungen").ToString, 254).Replace("'", "''") & "', " &
+                               "Fach =  '" & Left(tmp.Item("Fach").ToString, 254).Replace("'", "''") & "', " &
+                               "Auflage =  '" & tmp.Item("Auflage").ToString.Replace("'", "''") & "', " &
+                               "Jahrgang =  '" & tmp.Item("Jahrgang").ToString.Replace("'", "''") & "', " &
+                               "Listenpreis =  '" & Left(tmp.Item("Listenpreis").ToString.Replace("€", ""), 254).Replace("'", "''") & "', " &
+                               "SchulEKPreis =  '" & Left(tmp.Item("SchulEKPreis").ToString.Replace("€", ""), 254).Replace("'", "''") & "', " &
+                               "SchuelerEKPreis =  '" & Left(tmp.Item("SchuelerEKPreis").ToString.Replace("€", ""), 254).Replace("'", "''") & "', " &
+                               "SchulartKZ =  '" & Left(tmp.Item("SchulartKZ").ToString, 254).Replace("'", "''") & "', " &
+                               "Anzahl =  '" & Left(tmp.Item("Anzahl").ToString, 254).Replace("'", "''") & "', " &
+                               "Mindestbestand =  '" & Left(tmp.Item("Mindestbestand").ToString, 254).Replace("'", "''") & "', " &
+                               "Bestellbestand =  '" & Left(tmp.Item("Bestellbestand").ToString, 254).Replace("'", "''") & "', " &
+                               "VerlagsBestNr =  '" & Left(tmp.Item("VerlagsBestNr").ToString, 254).Replace("'", "''") & "', " &
                                "fuer_Schueler =  '" & tmp.Item("fuer_Schueler").ToString & "', " &
                                "fuer_Lehrer =  '" & tmp.Item("fuer_Lehrer").ToString & "', " &
                                "BuchJN =  '" & tmp.Item("BuchJN").ToString & "', " &
@@ -91,9 +91,9 @@ Partial Public Class Plausibilitaet
                                "LagerbestStr =  '" & tmp.Item("LagerbestStr").ToString & "', " &
                                "Preis_ms =  '" & tmp.Item("Preis_ms").ToString & "', " &
                                "KeinePauRueck =  '" & tmp.Item("KeinePauRueck").ToString & "', " &
-                               "Autoren =  '" & Left(tmp.Item("Autoren").ToString.Replace("'", "''"), 254) & "', " &
-                               "InventurJN =  '" & Left(tmp.Item("InventurJN").ToString.Replace("'", "''"), 1) & "', " &
-                               "BeschDat =  '" & Left(tmp.Item("BeschDat").ToString.Replace("'", "''"), 50) & "' WHERE BuchId = '" & tmp.Item("BuchId").ToString & "'"
+                               "Autoren =  '" & Left(tmp.Item("Autoren").ToString, 254).Replace("'", "''") & "', " &
+                               "InventurJN =  '" & Left(tmp.Item("InventurJN").ToString, 1).Replace("'", "''") & "', " &
+                               "BeschDat =  '" & Left(tmp.Item("BeschDat").ToString, 50).Replace("'", "''") & "' WHERE BuchId = '" & tmp.Item("BuchId").ToString & "'"
         _ExecQuery.ExecQuery(sSQL, 0)
 
     End Sub
@@ -119,7 +119,7 @@ Partial Public Class Plausibilitaet
         Dim sSQL As String = "UPDATE  BU_BESTA SET  " &
                                   "SchulEKPreis =  '" & PreisSchule.ToString & "', " &
                                   "SchuelerEKPreis =  '" & PreisSchueler.ToString & "', " &
-                                  "listenpreis =  '" & PreisListe.ToString & "' WHERE ISBNNr = '" & ISBN & "'"
+                                  "listenpreis =  '" & PreisListe.ToString & "' WHERE ISBNNr = '" & ISBN.Replace("'", "''") & "'"
         _ExecQuery.ExecQuery(sSQL, 0)
     End Sub
 
@@ -162,7 +162,7 @@ Partial Public Class Plausibilitaet
     End Function
 
     Public Function CheckIfBUIndiExists(id As String) As Boolean
-        Dim sSql As String = "select * from bu_indi where id ='" & id & "'"
+        Dim sSql As String = "select * from bu_indi where id ='" & id.Replace("'", "''") & "'"
         Dim tmp As DataTable = _ExecQuery.ExecQueryDTAdapter(sSql, 0)
         If tmp.Rows.Count > 0 Then
             Return True
@@ -234,13 +234,13 @@ Partial Public Class Plausibilitaet
                                   "BCDruckJN =  '" & Trim(tmp.Item("BCDruckJN").ToString) & "', " &
                                   "PaketJN =  '" & Trim(tmp.Item("PaketJN").ToString) & "', " &
                                   "Bemerkungen =  '" & Left(Trim(tmp.Item("Bemerkungen").ToString).Replace("'", "''"), 254) & "', " &
-                                   "LeihSchuelerID =  '" & tmp.Item("LeihSchuelerID").ToString & "', " &
-                                   "LeihLehrerID =  '" & tmp.Item("LeihLehrerID").ToString & "', " &
-                                   "InventurJN =  '" & tmp.Item("InventurJN").ToString & "', " &
-                                   "BeschDat =  '" & Left(tmp.Item("BeschDat").ToString, 49) & "', " &
-                                   "rueckdatum =  '" & Left(tmp.Item("rueckdatum").ToString, 49) & "', " &
-                                   "AusleihDatum =  '" & tmp.Item("AusleihDatum").ToString & "' " &
-                                   "WHERE ID = '" & tmp.Item("ID").ToString & "'"
+                                   "LeihSchuelerID =  '" & tmp.Item("LeihSchuelerID").ToString.Replace("'", "''") & "', " &
+                                   "LeihLehrerID =  '" & tmp.Item("LeihLehrerID").ToString.Replace("'", "''") & "', " &
+                                   "InventurJN =  '" & tmp.Item("InventurJN").ToString.Replace("'", "''") & "', " &
+                                   "BeschDat =  '" & Left(tmp.Item("BeschDat").ToString, 49).Replace("'", "''") & "', " &
+                                   "rueckdatum =  '" & Left(tmp.Item("rueckdatum").ToString, 49).Replace("'", "''") & "', " &
+                                   "AusleihDatum =  '" & tmp.Item("AusleihDatum").ToString.Replace("'", "''") & "' " &
+                                   "WHERE ID = '" & tmp.Item("ID").ToString.Replace("'", "''") & "'"
             Return _ExecQuery.ExecQuery(sSQL, 0)
         End If
 

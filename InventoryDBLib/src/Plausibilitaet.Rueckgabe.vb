@@ -136,10 +136,10 @@ Partial Public Class Plausibilitaet
             p.Value = BCdruckJN
             params.Add(p)
             p = New NpgsqlParameter("AusLDat", NpgsqlDbType.Date)
-            p.Value = ausleihdate
+            p.Value = If(ausleihdate.HasValue, CObj(ausleihdate.Value), DBNull.Value)
             params.Add(p)
             p = New NpgsqlParameter("rueckDat", NpgsqlDbType.Date)
-            p.Value = rueckgabeDate
+            p.Value = If(rueckgabeDate.HasValue, CObj(rueckgabeDate.Value), DBNull.Value)
             params.Add(p)
             params.Add(NewTextParameter("indiid", BU_INDI_ID))
 

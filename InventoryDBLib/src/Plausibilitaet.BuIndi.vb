@@ -57,22 +57,22 @@ Partial Public Class Plausibilitaet
             tmpP.Value = tmp("ausgeliehen").ToString
             myParList.Add(tmpP)
             tmpP = New NpgsqlParameter("Bemerkungen", NpgsqlTypes.NpgsqlDbType.Text)
-            tmpP.Value = Left(tmp("Bemerkungen").ToString.Replace("'", "''"), 255)
+            tmpP.Value = Left(tmp("Bemerkungen").ToString, 255)
             myParList.Add(tmpP)
             tmpP = New NpgsqlParameter("verkauft", NpgsqlTypes.NpgsqlDbType.Text)
-            tmpP.Value = Left(tmp("verkauft").ToString.Replace("'", "''"), 255)
+            tmpP.Value = Left(tmp("verkauft").ToString, 255)
             myParList.Add(tmpP)
             tmpP = New NpgsqlParameter("verschwunden", NpgsqlTypes.NpgsqlDbType.Text)
-            tmpP.Value = Left(tmp("verschwunden").ToString.Replace("'", "''"), 255)
+            tmpP.Value = Left(tmp("verschwunden").ToString, 255)
             myParList.Add(tmpP)
             tmpP = New NpgsqlParameter("Auflage", NpgsqlTypes.NpgsqlDbType.Text)
-            tmpP.Value = Left(tmp("Auflage").ToString.Replace("'", "''"), 255)
+            tmpP.Value = Left(tmp("Auflage").ToString, 255)
             myParList.Add(tmpP)
             tmpP = New NpgsqlParameter("BCDruckJN", NpgsqlTypes.NpgsqlDbType.Text)
-            tmpP.Value = Left(tmp("BCDruckJN").ToString.Replace("'", "''"), 255)
+            tmpP.Value = Left(tmp("BCDruckJN").ToString, 255)
             myParList.Add(tmpP)
             tmpP = New NpgsqlParameter("PaketJN", NpgsqlTypes.NpgsqlDbType.Text)
-            tmpP.Value = Left(tmp("PaketJN").ToString.Replace("'", "''"), 255)
+            tmpP.Value = Left(tmp("PaketJN").ToString, 255)
             myParList.Add(tmpP)
             tmpP = New NpgsqlParameter("LSID", NpgsqlTypes.NpgsqlDbType.Text)
             tmpP.Value = Trim(remove10Null(tmp("LeihSchuelerID").ToString)).ToString
@@ -81,7 +81,7 @@ Partial Public Class Plausibilitaet
             tmpP.Value = Trim(remove10Null(tmp("LeihLehrerID").ToString)).ToString
             myParList.Add(tmpP)
             tmpP = New NpgsqlParameter("InventurJN", NpgsqlTypes.NpgsqlDbType.Text)
-            tmpP.Value = Left(tmp("InventurJN").ToString.Replace("'", "''"), 255)
+            tmpP.Value = Left(tmp("InventurJN").ToString, 255)
             myParList.Add(tmpP)
             tmpP = New NpgsqlParameter("BeschDat", NpgsqlTypes.NpgsqlDbType.Text)
             ' BeschDat is passed as the raw row value, untrimmed and uncut. The literal branch
@@ -114,7 +114,7 @@ Partial Public Class Plausibilitaet
                     "','" & EscapeSqlLiteral(tmp("BCDruckJN").ToString) &
                     "','" & EscapeSqlLiteral(tmp("PaketJN").ToString) &
                     "','" & EscapeSqlLiteral(Trim(remove10Null(tmp("LeihSchuelerID").ToString))) &
-                    "','" & EscapeSqlLiteral(Trim(tmp("LeihLehrerID").ToString)) &
+                    "','" & EscapeSqlLiteral(Trim(remove10Null(tmp("LeihLehrerID").ToString))) &
                     "','" & EscapeSqlLiteral(Trim(tmp("InventurJN").ToString)) &
                     "','" & EscapeSqlLiteral(Left(Trim(tmp("BeschDat").ToString), 49)) &
                     "','" & tmpAusleihDatum.ToShortDateString &
@@ -341,6 +341,7 @@ Partial Public Class Plausibilitaet
 
         Dim anzahlAll As Integer = alleDummys.Count
         Dim start As Integer = anzahlAll - AnzahlDummyZuviel
+        If start < 0 Then start = 0
         For i As Integer = start To anzahlAll - 1
             m_dsBU_INDI.Tables(0).Rows.Remove(alleDummys(i))
         Next

@@ -177,7 +177,7 @@ Partial Public Class Plausibilitaet
                   "WHEN verschwunden = 'J'    THEN 'S' " +
                   "ELSE 'L'  END as zustand " +
                   "FROM bu_indi  where buchid ='" & Replace(Trim(BuBesta_ID), "'", "''") & "'"
-        ElseIf m_HostAnwendung = HostProgramm.Standalone Or m_HostAnwendung = HostProgramm.SPlan Then
+        ElseIf m_HostAnwendung = HostProgramm.Standalone Or m_HostAnwendung = HostProgramm.SPlan Or m_HostAnwendung = HostProgramm.Schild Then
             ' The nested Iif keeps the same precedence as the CASE: ausgeliehen, then
             ' verkauft, then verschwunden, else 'L'.
             sql = "SELECT id, Iif ( ausgeliehen = 'J', 'E', " +

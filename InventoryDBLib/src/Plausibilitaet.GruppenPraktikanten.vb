@@ -140,9 +140,9 @@ Partial Public Class Plausibilitaet
     Public Function updateDB_bu_gruppe(ByVal id As String, ByVal gruppe_bez As String, ByVal schulart As String, ByVal fach As String, ByVal jahrgang As String) As Integer
         Dim MyString As String
 
-        ' Each text value is cut to 254 characters after its quotes are doubled. The id is not
+        ' Each text value is cut to 254 characters before its quotes are doubled. The id is not
         ' cut.
-        MyString = "UPDATE  bu_gruppe SET  gruppe_bez =  '" & Left(gruppe_bez.Replace("'", "''"), 254) & "', schulart =  '" & Left(schulart.Replace("'", "''"), 254) & "', fach =  '" & Left(fach.Replace("'", "''"), 254) & "', jahrgang =  '" & Left(jahrgang.Replace("'", "''"), 254) & "' WHERE ID = '" & Replace(id, "'", "''") & "'"
+        MyString = "UPDATE  bu_gruppe SET  gruppe_bez =  '" & Left(gruppe_bez, 254).Replace("'", "''") & "', schulart =  '" & Left(schulart, 254).Replace("'", "''") & "', fach =  '" & Left(fach, 254).Replace("'", "''") & "', jahrgang =  '" & Left(jahrgang, 254).Replace("'", "''") & "' WHERE ID = '" & Replace(id, "'", "''") & "'"
         Return _ExecQuery.ExecQuery(MyString, 0)
 
     End Function
@@ -232,7 +232,7 @@ Partial Public Class Plausibilitaet
     Public Sub insert_DB_PRAKTIKANTEN(row As System.Data.DataRow)
         Dim MyString As String = ""
         Dim pr_anlagedat As String = "-"
-        If row.Table.Columns.Contains("PR_AnlageDatum") Then pr_anlagedat = CType(row.Item("PR_AnlageDatum"), String)
+        If row.Table.Columns.Contains("PR_AnlageDatum") AndAlso Not IsDBNull(row.Item("PR_AnlageDatum")) Then pr_anlagedat = CType(row.Item("PR_AnlageDatum"), String)
         If m_HostAnwendung = helper.HostProgramm.SVP Or m_HostAnwendung = helper.HostProgramm.ASV Then
             MyString = "INSERT INTO  bu_praktikanten( pr_id, pr_name, pr_vorname, pr_geschlecht, pr_strasse, pr_hausnr, pr_plz, " &
                 "pr_ort, pr_email, pr_telefon_1, pr_telefon_2, pr_religion_1_id, pr_religion_2_id, pr_sprache_1, " &

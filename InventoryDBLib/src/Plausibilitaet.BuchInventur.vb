@@ -149,7 +149,7 @@ Partial Public Class Plausibilitaet
 
         ElseIf Me.m_HostAnwendung = HostProgramm.Atlantis Then
             strsql = "SELECT akt_kl_id as klasse_id,schueler.name_1 as schuelername,schueler.name_2 as vorname,schueler.pu_id as schueler_id, bu_indi.buchid,bu_besta.isbnnr,	bu_besta.buchtitel1,bu_besta.listenpreis,bu_besta.schulekpreis,bu_besta.schuelerekpreis,bu_besta.buchtitel2,	bu_besta.autoren,	bu_besta.herausgeber,bu_besta.BeschDat as BBeschDat,bu_besta.jahrgang_ab,bu_besta.jahrgang_bis,	bu_besta.verlagsbestnr,	bu_besta.fach,bu_besta.schulartkz, bu_indi.leihschuelerid ,adresse.plz,strasse,ort,haus_nr as hausnr, email as email1,tel_1 as telefon1, tel_2 as telefon2 " _
-                & "  FROM	 ( schueler INNER JOIN adresse 	ON schueler.id_hauptadresse = adresse.ad_id),	 ( schueler INNER JOIN (bu_indi INNER JOIN bu_besta ON bu_indi.buchid = bu_besta.buchid) ON schueler.pu_id = bu_indi.leihschuelerid)" _
+                & "  FROM	 ( schueler INNER JOIN adresse 	ON schueler.id_hauptadresse = adresse.ad_id)	 INNER JOIN (bu_indi INNER JOIN bu_besta ON bu_indi.buchid = bu_besta.buchid) ON schueler.pu_id = bu_indi.leihschuelerid" _
                 & " WHERE akt_kl_id=" + KlassenIdLiteral(KLAid) + " ORDER BY bu_besta.buchtitel1"
             values = Me._ExecQuery.ExecQueryDTAdapter(strsql, 0)
         ElseIf Me.m_HostAnwendung = HostProgramm.Standalone Or Me.m_HostAnwendung = HostProgramm.SPlan Then
@@ -402,7 +402,7 @@ Partial Public Class Plausibilitaet
     End Sub
     ''' <summary>
     ''' A Nothing paket_bez inserts nothing and returns "Error". The other texts are stored as empty
-    ''' when Nothing. All texts are cut to 254 characters after their quotes are doubled. The id is
+    ''' when Nothing. All texts are cut to 254 characters before their quotes are doubled. The id is
     ''' stored and returned exactly as given.
     ''' </summary>
     Public Function insertDB_bu_paket(ByVal id As String, ByVal paket_bez As String, ByVal schulart As String, ByVal fach As String, ByVal jahrgang As String, ByVal SortOrder As Integer) As String
@@ -417,8 +417,8 @@ Partial Public Class Plausibilitaet
         Dim strsql As String
 
         strsql = "INSERT INTO bu_paket (ID,paket_bez ,schulart ,fach ,jahrgang,sort) " _
-            & "VALUES('" & Replace(id, "'", "''") & "','" & Left(paket_bez.Replace("'", "''"), 254) & "','" & Left(schulart.Replace("'", "''"), 254) & "','" & Left(fach.Replace("'", "''"), 254) _
-             & "','" & Left(jahrgang.Replace("'", "''"), 254) & "'," & SortOrder & ")"
+            & "VALUES('" & Replace(id, "'", "''") & "','" & Left(paket_bez, 254).Replace("'", "''") & "','" & Left(schulart, 254).Replace("'", "''") & "','" & Left(fach, 254).Replace("'", "''") _
+             & "','" & Left(jahrgang, 254).Replace("'", "''") & "'," & SortOrder & ")"
 
         Call Me._ExecQuery.ExecQuery(strsql, 0)
         Return id
@@ -433,13 +433,13 @@ Partial Public Class Plausibilitaet
         Dim strsql As String
         If tmp.Table.Columns.Contains("sort") Then
             strsql = "INSERT INTO bu_paket (ID,paket_bez ,schulart ,fach ,jahrgang,sort) " _
-                & "VALUES('" & tmp.Item("ID").ToString.Replace("'", "''") & "','" & Left(tmp.Item("paket_bez").ToString.Replace("'", "''"), 254) & "','" & Left(tmp.Item("schulart").ToString.Replace("'", "''"), 254) & "','" & Left(tmp.Item("fach").ToString.Replace("'", "''"), 254) _
-                 & "','" & Left(tmp.Item("jahrgang").ToString.Replace("'", "''"), 254) & "'," & tmp.Item("sort") & ")"
+                & "VALUES('" & tmp.Item("ID").ToString.Replace("'", "''") & "','" & Left(tmp.Item("paket_bez").ToString, 254).Replace("'", "''") & "','" & Left(tmp.Item("schulart").ToString, 254).Replace("'", "''") & "','" & Left(tmp.Item("fach").ToString, 254).Replace("'", "''") _
+                 & "','" & Left(tmp.Item("jahrgang").ToString, 254).Replace("'", "''") & "'," & If(IsDBNull(tmp.Item("sort")), "NULL", tmp.Item("sort")) & ")"
 
         Else
             strsql = "INSERT INTO bu_paket (ID,paket_bez ,schulart ,fach ,jahrgang) " _
-              & "VALUES('" & tmp.Item("ID").ToString.Replace("'", "''") & "','" & Left(tmp.Item("paket_bez").ToString.Replace("'", "''"), 254) & "','" & Left(tmp.Item("schulart").ToString.Replace("'", "''"), 254) & "','" & Left(tmp.Item("fach").ToString.Replace("'", "''"), 254) _
-               & "','" & Left(tmp.Item("jahrgang").ToString.Replace("'", "''"), 254) & "')"
+              & "VALUES('" & tmp.Item("ID").ToString.Replace("'", "''") & "','" & Left(tmp.Item("paket_bez").ToString, 254).Replace("'", "''") & "','" & Left(tmp.Item("schulart").ToString, 254).Replace("'", "''") & "','" & Left(tmp.Item("fach").ToString, 254).Replace("'", "''") _
+               & "','" & Left(tmp.Item("jahrgang").ToString, 254).Replace("'", "''") & "')"
         End If
 
         Call Me._ExecQuery.ExecQuery(strsql, 0)
@@ -447,17 +447,17 @@ Partial Public Class Plausibilitaet
     End Function
 
     ''' <summary>
-    ''' Unlike insertDB_bu_paket, no text argument may be Nothing here, because .Replace on Nothing
-    ''' throws.
+    ''' Unlike insertDB_bu_paket, a Nothing text argument is not rejected here; Left turns it into
+    ''' empty text.
     ''' </summary>
     Public Function updateDB_bu_paket(ByVal id As String, ByVal paket_bez As String, ByVal schulart As String, ByVal fach As String, ByVal jahrgang As String, ByVal SortOrder As Integer) As Integer
 
         Dim strsql As String
 
-        strsql = "UPDATE  bu_paket SET  paket_bez =  '" & Left(paket_bez.Replace("'", "''"), 254) & "', " _
-            & "schulart =  '" & Left(schulart.Replace("'", "''"), 254) & "', " _
-            & "fach =  '" & Left(fach.Replace("'", "''"), 254) & "', " _
-            & "jahrgang =  '" & Left(jahrgang.Replace("'", "''"), 254) & "', " _
+        strsql = "UPDATE  bu_paket SET  paket_bez =  '" & Left(paket_bez, 254).Replace("'", "''") & "', " _
+            & "schulart =  '" & Left(schulart, 254).Replace("'", "''") & "', " _
+            & "fach =  '" & Left(fach, 254).Replace("'", "''") & "', " _
+            & "jahrgang =  '" & Left(jahrgang, 254).Replace("'", "''") & "', " _
             & "sort =" & SortOrder _
             & " WHERE ID = '" & Replace(id, "'", "''") & "'"
 

@@ -143,6 +143,8 @@ rowDeleted:
 
             Catch ex As Exception
 
+                m_Plausi.EM.ErrorHandlingSilent(ex, "")
+                RaiseEvent EVESetStatusText("Die eMail konnte nicht versendet werden!")
                 Return False
             End Try
 

@@ -89,14 +89,13 @@ Partial Public Class Plausibilitaet
             Dim m_params As New List(Of NpgsqlParameter)
             Dim p As NpgsqlParameter
 
-            ' Both parameters receive Now. The Date type keeps only the date part and the Time
-            ' type keeps only the time part.
+            ' The Date type keeps only the date part of Now; the Time type takes its time of day.
             p = New NpgsqlParameter("BLO_Date", NpgsqlDbType.Date)
             p.Value = Now
             m_params.Add(p)
 
             p = New NpgsqlParameter("BLO_Time", NpgsqlDbType.Time)
-            p.Value = Now
+            p.Value = Now.TimeOfDay
             m_params.Add(p)
 
             _ExecQuery.ExecQuery(m_strsql, m_params, 0)

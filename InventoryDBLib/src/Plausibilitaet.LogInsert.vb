@@ -46,7 +46,7 @@ Partial Public Class Plausibilitaet
             param.Value = Now
             paramList.Add(param)
             param = New NpgsqlParameter("BLO_Time", NpgsqlTypes.NpgsqlDbType.Time)
-            param.Value = Now
+            param.Value = Now.TimeOfDay
             paramList.Add(param)
 
             _ExecQuery.ExecQuery(tmp, paramList, 0)
@@ -107,7 +107,7 @@ Partial Public Class Plausibilitaet
             param.Value = Now
             paramList.Add(param)
             param = New NpgsqlParameter("BLO_Time", NpgsqlTypes.NpgsqlDbType.Time)
-            param.Value = Now
+            param.Value = Now.TimeOfDay
             paramList.Add(param)
 
             _ExecQuery.ExecQuery(tmp, paramList, 0)

@@ -53,6 +53,18 @@ Public Class ExemplarTests
         Assert.Equal(0, P.getDB_BU_INDIBooksGeliehenMitBesta("4711").Rows.Count)
 
         Assert.Equal("AR", LogVorgaenge(id))
+        Assert.Equal(0, U.Tabelle("select * from bu_log where blo_bu_indi_id = '" & id & "' and blo_time is null").Rows.Count)
+        Assert.Empty(U.Meldungen())
+    End Sub
+
+    <Fact>
+    Public Sub Geloeschtes_Exemplar_wird_mit_Uhrzeit_protokolliert()
+        Dim id = NeuesExemplar()
+        P.deleteDB_BU_INDI_Dummy(id)
+        Assert.Equal(0, U.Tabelle("select * from bu_indi where id = '" & id & "'").Rows.Count)
+        Dim log = U.Tabelle("select * from bu_log where blo_bu_indi_id = '" & id & "'")
+        Assert.Equal(1, log.Rows.Count)
+        Assert.False(IsDBNull(log.Rows(0)("blo_time")))
         Assert.Empty(U.Meldungen())
     End Sub
 

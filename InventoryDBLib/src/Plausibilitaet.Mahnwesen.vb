@@ -314,7 +314,7 @@ Partial Public Class Plausibilitaet
         tmp.Id = GetNewIdBU_Mahnwesen()
 
 
-        Dim sqlstring As String = "INSERT INTO BU_MAHNWESEN (MW_ID,MW_SCH_ID ,MW_BU_INDI_ID ,MW_STATUS ,MW_BEMERKUNG,MW_DAT_ANLAGE,MW_DAT_BEARBEITET) VALUES('" & tmp.Id.ToString & "','" & EscapeSqlLiteral(CStr(tmp.PersonID)) & "','" & EscapeSqlLiteral(CStr(tmp.ExemplarId)) & "','" & CInt(tmp.Status) & "','" & Left(tmp.Bemerkung.ToString.Replace("'", "''"), 254) & "','" & DateAndTime.Now.ToShortDateString & "','" & DateAndTime.Now.ToShortDateString & "')"
+        Dim sqlstring As String = "INSERT INTO BU_MAHNWESEN (MW_ID,MW_SCH_ID ,MW_BU_INDI_ID ,MW_STATUS ,MW_BEMERKUNG,MW_DAT_ANLAGE,MW_DAT_BEARBEITET) VALUES('" & tmp.Id.ToString & "','" & EscapeSqlLiteral(CStr(tmp.PersonID)) & "','" & EscapeSqlLiteral(CStr(tmp.ExemplarId)) & "','" & CInt(tmp.Status) & "','" & Left(tmp.Bemerkung.ToString, 254).Replace("'", "''") & "','" & DateAndTime.Now.ToShortDateString & "','" & DateAndTime.Now.ToShortDateString & "')"
         Me._ExecQuery.ExecQuery(sqlstring, 0)
 
         Return tmp.Id.ToString

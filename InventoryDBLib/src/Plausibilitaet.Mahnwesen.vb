@@ -360,10 +360,10 @@ Partial Public Class Plausibilitaet
     Public Function UpdateDB_bu_ort(ByVal tmp As Entities.Ort) As Integer
 
         Dim sqlstring As String
-        ' Name and remark have their quotes doubled and are cut to 254 characters. Both must
-        ' not be Nothing. Without a LagerArt the stored type is kept.
+        ' Name and remark are cut to 254 characters before their quotes are doubled. Without a
+        ' LagerArt the stored type is kept.
         Dim art As String = If(tmp.LagerArt Is Nothing, "OR_ART", "'" & CStr(tmp.LagerArt.Id) & "'")
-        sqlstring = "UPDATE  BU_ORTE SET  OR_BEZEICHNUNG =  '" & Left(tmp.Bezeichnung.Replace("'", "''"), 254) & "', OR_BEMERKUNG =  '" & Left(tmp.Bemerkung.Replace("'", "''"), 254) & "', OR_ART =  " & art & " WHERE OR_ID = " & tmp.Id.ToString & ""
+        sqlstring = "UPDATE  BU_ORTE SET  OR_BEZEICHNUNG =  '" & Left(tmp.Bezeichnung, 254).Replace("'", "''") & "', OR_BEMERKUNG =  '" & Left(tmp.Bemerkung, 254).Replace("'", "''") & "', OR_ART =  " & art & " WHERE OR_ID = " & tmp.Id.ToString & ""
         Return Me._ExecQuery.ExecQuery(sqlstring, 0)
 
     End Function

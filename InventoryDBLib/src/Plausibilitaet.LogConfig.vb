@@ -99,7 +99,7 @@ Partial Public Class Plausibilitaet
             m_params.Add(p)
 
             _ExecQuery.ExecQuery(m_strsql, m_params, 0)
-        ElseIf m_HostAnwendung = helper.HostProgramm.Standalone Or m_HostAnwendung = helper.HostProgramm.SPlan Then
+        ElseIf m_HostAnwendung = helper.HostProgramm.Standalone Or m_HostAnwendung = helper.HostProgramm.SPlan Or m_HostAnwendung = helper.HostProgramm.Schild Then
 
             If m_isPerson = 2 Then
                 ' An Access date literal #M/D/YYYY# always expects month first, so the parts are

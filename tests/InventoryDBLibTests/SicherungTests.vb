@@ -54,4 +54,17 @@ Public Class SicherungTests
         Assert.Equal("Mathematik 7", U.Tabelle("select buchtitel1 from bu_besta where buchid = '" & buchId & "'").Rows(0)(0))
         Assert.Empty(U.Meldungen())
     End Sub
+
+    <Fact>
+    Public Sub Protokollzeile_aus_Access_wird_mit_ihrer_Uhrzeit_zurueckgesichert()
+        ' A time read from an Access database carries the day 30.12.1899 before it.
+        Dim log As New DataTable
+        For Each spalte In {"bu_log_id", "blo_bu_indi_id", "blo_bu_besta_id", "blo_sch_id", "blo_leh_id", "blo_vorgang", "blo_zustand_alt", "blo_zustand_neu", "blo_datum", "blo_time"}
+            log.Columns.Add(spalte)
+        Next
+        P.insertDB_BU_LOG_BU_INDI(log.Rows.Add("7", "0000000007", "0000000001", "4711", "", "A", "N", "N", "31.07.2025", "30.12.1899 10:15:00"))
+
+        Assert.Equal(New TimeSpan(10, 15, 0), U.Tabelle("select blo_time from bu_log where blo_bu_indi_id = '0000000007'").Rows(0)(0))
+        Assert.Empty(U.Meldungen())
+    End Sub
 End Class

@@ -75,6 +75,19 @@ Public Class MahnwesenTests
         Assert.False(IO.File.Exists(IO.Path.Combine(_maildir, "1.eml")))
     End Sub
 
+    <Fact>
+    Public Sub Lange_Bemerkung_mit_Apostroph_an_der_Grenze_wird_gespeichert()
+        ' The apostrophe is the 254th character, the last one the remark keeps.
+        Dim bemerkung = New String("x"c, 253) & "'s Atlas fehlt"
+        Dim m As New MahnwesenObj With {.PersonID = "4713", .ExemplarId = "0000000001", .Status = StatusMW.sending, .Bemerkung = bemerkung}
+        P.insertDB_bu_Mahnwesen(m)
+        Assert.Equal(Left(bemerkung, 254), U.Tabelle("select mw_bemerkung from bu_mahnwesen where mw_id = " & m.Id).Rows(0)(0))
+
+        m.Bemerkung = New String("y"c, 253) & "'s Atlas ist da"
+        P.updateDB_bu_Mahnwesen(m)
+        Assert.Equal(Left(m.Bemerkung, 254), U.Tabelle("select mw_bemerkung from bu_mahnwesen where mw_id = " & m.Id).Rows(0)(0))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         ServicePointManager.ServerCertificateValidationCallback = Nothing
         If Not _smtp.HasExited Then _smtp.Kill()

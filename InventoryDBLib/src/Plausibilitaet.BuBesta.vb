@@ -444,21 +444,21 @@ Partial Public Class Plausibilitaet
         ' leaves the value as "". The same applies to Auflage and Jahrgang. The other columns read
         ' below have no such guard and must exist.
         Try
-            Fach = Left(tmp("Fach").ToString().Replace("'", "''"), 254)
+            Fach = Left(tmp("Fach").ToString(), 254).Replace("'", "''")
 
         Catch ex As Exception
 
         End Try
         Dim Auflage As String = ""
         Try
-            Auflage = Left(tmp("Auflage").ToString().Replace("'", "''"), 254)
+            Auflage = Left(tmp("Auflage").ToString(), 254).Replace("'", "''")
 
         Catch ex As Exception
 
         End Try
         Dim Jahrgang As String = ""
         Try
-            Jahrgang = Left(tmp("Jahrgang").ToString().Replace("'", "''"), 254)
+            Jahrgang = Left(tmp("Jahrgang").ToString(), 254).Replace("'", "''")
 
         Catch ex As Exception
 
@@ -467,15 +467,15 @@ Partial Public Class Plausibilitaet
         Dim strInsertQuery As String = "INSERT INTO BU_BESTA(BuchID,ISBNNr,Buchtitel1,Buchtitel2,Herausgeber,SchulEKPreis,Fach,Auflage,Jahrgang,Bemerkungen,Autoren ) VALUES (" _
  & "'" & CStr(EscapeSqlLiteral(Add10Null(tmp("Id").ToString()))) _
  & "','" & CStr(tmp("ISBN").ToString().Replace("'", "''")) _
- & "','" & CStr(Left(tmp("Titel1").ToString().Replace("'", "''"), 254)) _
- & "','" & CStr(Left(tmp("Titel2").ToString().Replace("'", "''"), 254)) _
- & "','" & CStr(Left(tmp("Verlag").ToString().Replace("'", "''"), 254)) _
- & "','" & CStr(Left(EscapeSqlLiteral(preis), 254)) _
+ & "','" & CStr(Left(tmp("Titel1").ToString(), 254).Replace("'", "''")) _
+ & "','" & CStr(Left(tmp("Titel2").ToString(), 254).Replace("'", "''")) _
+ & "','" & CStr(Left(tmp("Verlag").ToString(), 254).Replace("'", "''")) _
+ & "','" & CStr(EscapeSqlLiteral(Left(preis, 254))) _
  & "','" & CStr(Fach) _
  & "','" & CStr(Auflage) _
 & "','" & CStr(Jahrgang) _
- & "','" & CStr(Left(tmp("Bemerkungen").ToString().Replace("'", "''"), 254)) _
-& "','" & CStr(Left(tmp("Autor").ToString().Replace("'", "''"), 254)) _
+ & "','" & CStr(Left(tmp("Bemerkungen").ToString(), 254).Replace("'", "''")) _
+& "','" & CStr(Left(tmp("Autor").ToString(), 254).Replace("'", "''")) _
 & "' )"
         _ExecQuery.ExecQuery(strInsertQuery, 0)
 

@@ -178,10 +178,10 @@ Partial Public Class Plausibilitaet
                                   "ausgeliehen = :ausgeliehen, " &
                                   "verkauft = :verkauft, " &
                                   "verschwunden = :verschwunden, " &
-                                  "Auflage =  '" & Trim(tmp.Item("Auflage").ToString) & "', " &
+                                  "Auflage =  '" & Trim(tmp.Item("Auflage").ToString).Replace("'", "''") & "', " &
                                   "BCDruckJN =  '" & Trim(tmp.Item("BCDruckJN").ToString) & "', " &
                                   "PaketJN =  '" & Trim(tmp.Item("PaketJN").ToString) & "', " &
-                                  "Bemerkungen =  '" & Left(Trim(tmp.Item("Bemerkungen").ToString).Replace("'", "''"), 254) & "', " &
+                                  "Bemerkungen =  '" & Left(Trim(tmp.Item("Bemerkungen").ToString), 254).Replace("'", "''") & "', " &
                                    "LeihSchuelerID = :LSID, " &
                                    "LeihLehrerID = :LLID, " &
                                    "InventurJN =  '" & tmp.Item("InventurJN").ToString & "', " &
@@ -230,10 +230,10 @@ Partial Public Class Plausibilitaet
                                   "ausgeliehen =  '" & Trim(tmp.Item("ausgeliehen").ToString) & "', " &
                                   "verkauft =  '" & Trim(tmp.Item("verkauft").ToString) & "', " &
                                   "verschwunden =  '" & Trim(tmp.Item("verschwunden").ToString) & "', " &
-                                  "Auflage =  '" & Trim(tmp.Item("Auflage").ToString) & "', " &
+                                  "Auflage =  '" & Trim(tmp.Item("Auflage").ToString).Replace("'", "''") & "', " &
                                   "BCDruckJN =  '" & Trim(tmp.Item("BCDruckJN").ToString) & "', " &
                                   "PaketJN =  '" & Trim(tmp.Item("PaketJN").ToString) & "', " &
-                                  "Bemerkungen =  '" & Left(Trim(tmp.Item("Bemerkungen").ToString).Replace("'", "''"), 254) & "', " &
+                                  "Bemerkungen =  '" & Left(Trim(tmp.Item("Bemerkungen").ToString), 254).Replace("'", "''") & "', " &
                                    "LeihSchuelerID =  '" & tmp.Item("LeihSchuelerID").ToString.Replace("'", "''") & "', " &
                                    "LeihLehrerID =  '" & tmp.Item("LeihLehrerID").ToString.Replace("'", "''") & "', " &
                                    "InventurJN =  '" & tmp.Item("InventurJN").ToString.Replace("'", "''") & "', " &

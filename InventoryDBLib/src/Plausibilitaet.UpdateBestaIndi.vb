@@ -13,7 +13,7 @@ Partial Public Class Plausibilitaet
                                  verschwunden As String, Lagerbestand As String, LagerbestStr As String, Preis_ms As String, KeinePauRueck As String, Autoren As String, InventurJN As String, BeschDat As String,
                                  BuchId As String, OrtId As String, ProfilId As String, longLast As Integer)
         Dim sSQL As String = "UPDATE  BU_BESTA SET " &
-                              " ISBNNr =  '" & ClearISBN(ISBNNr) & "', " &
+                              " ISBNNr =  '" & ClearISBN(ISBNNr).Replace("'", "''") & "', " &
                               "Buchtitel1 =  '" & Left(Buchtitel1, 254).Replace("'", "''") & "', " &
                               "Buchtitel2 =  '" & Left(Buchtitel2, 254).Replace("'", "''") & "', " &
                               "Herausgeber =  '" & Left(Herausgeber, 254).Replace("'", "''") & "', " &
@@ -148,7 +148,7 @@ Partial Public Class Plausibilitaet
     End Function
 
     Public Function CheckIfISBNExists(isbn As String) As Boolean
-        Dim sSql As String = "select * from bu_besta where ISBNNR ='" & ClearISBN(isbn) & "'"
+        Dim sSql As String = "select * from bu_besta where ISBNNR ='" & ClearISBN(isbn).Replace("'", "''") & "'"
         Dim tmp As DataTable = _ExecQuery.ExecQueryDTAdapter(sSql, 0)
         If tmp.Rows.Count > 0 Then
             Return True
@@ -157,7 +157,7 @@ Partial Public Class Plausibilitaet
         End If
     End Function
     Public Function CheckIfISBNExistsReturnResults(isbn As String) As DataTable
-        Dim sSql As String = "select * from bu_besta where isbnNR ='" & ClearISBN(isbn) & "'"
+        Dim sSql As String = "select * from bu_besta where isbnNR ='" & ClearISBN(isbn).Replace("'", "''") & "'"
         Return _ExecQuery.ExecQueryDTAdapter(sSql, 0)
     End Function
 
@@ -410,7 +410,7 @@ Partial Public Class Plausibilitaet
         Return _ExecQuery.ExecQuery(sSQL, 0)
     End Function
     Public Function updateDB_BU_INDI_InventurJN_alleExemplareDesBuchesISBN(ISBN_ID As String, InventurJN As String) As Integer
-        Dim sSQL As String = "SELECT * FROM bu_besta where ISBNNR ='" & ClearISBN(ISBN_ID) & "'"
+        Dim sSQL As String = "SELECT * FROM bu_besta where ISBNNR ='" & ClearISBN(ISBN_ID).Replace("'", "''") & "'"
         Dim tmpDT As DataTable = _ExecQuery.ExecQueryDTAdapter(sSQL, 0)
         If tmpDT.Rows.Count > 0 Then
             updateDB_BU_INDI_InventurJN_alleExemplareDesBuches(tmpDT.Rows(0).Item("buchid").ToString, InventurJN)

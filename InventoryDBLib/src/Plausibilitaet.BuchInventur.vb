@@ -200,10 +200,10 @@ Partial Public Class Plausibilitaet
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function getDB_BU_INDIBooksAnzahlZustandAusgeliehen(ByVal BuchID As String) As DataTable
-        ' count(zustand) has no alias, so its column name is whatever the database assigns; read
-        ' it by position. Copies with a NULL zustand form their own group with a count of 0,
-        ' because count ignores NULLs.
-        Dim strsql As String = "select count(zustand),zustand  from bu_indi where buchid ='" & Replace(BuchID, "'", "''") & "' AND ausgeliehen = 'J' group by zustand   "
+        ' count(bu_indi.zustand) has no alias, so its column name is whatever the database
+        ' assigns; the statistics read it under the name their host gives it. Copies with a NULL
+        ' zustand form their own group with a count of 0, because count ignores NULLs.
+        Dim strsql As String = "select count(bu_indi.zustand),zustand  from bu_indi where buchid ='" & Replace(BuchID, "'", "''") & "' AND ausgeliehen = 'J' group by zustand   "
         Return Me._ExecQuery.ExecQueryDTAdapter(strsql, 0)
 
     End Function
@@ -215,7 +215,7 @@ Partial Public Class Plausibilitaet
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function getDB_BU_INDIBooksAnzahlZustandVerkauft(ByVal BuchID As String) As DataTable
-        Dim strsql As String = "select count(zustand),zustand  from bu_indi where buchid ='" & Replace(BuchID, "'", "''") & "' AND verkauft = 'J' group by zustand   "
+        Dim strsql As String = "select count(bu_indi.zustand),zustand  from bu_indi where buchid ='" & Replace(BuchID, "'", "''") & "' AND verkauft = 'J' group by zustand   "
         Return Me._ExecQuery.ExecQueryDTAdapter(strsql, 0)
 
     End Function
@@ -227,7 +227,7 @@ Partial Public Class Plausibilitaet
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function getDB_BU_INDIBooksAnzahlZustandVerschwunden(ByVal BuchID As String) As DataTable
-        Dim strsql As String = "select count(zustand),zustand  from bu_indi where buchid ='" & Replace(BuchID, "'", "''") & "' AND verschwunden = 'J' group by zustand   "
+        Dim strsql As String = "select count(bu_indi.zustand),zustand  from bu_indi where buchid ='" & Replace(BuchID, "'", "''") & "' AND verschwunden = 'J' group by zustand   "
         Return Me._ExecQuery.ExecQueryDTAdapter(strsql, 0)
 
     End Function
@@ -242,7 +242,7 @@ Partial Public Class Plausibilitaet
         ' In stock means all three flags are 'N'. A copy with NULL or any other value in one of
         ' the flags falls into no status count. A copy flagged 'J' twice falls into two. The
         ' status counts therefore need not add up to the per-condition total.
-        Dim strsql As String = "select count(zustand),zustand  from bu_indi where buchid ='" & Replace(BuchID, "'", "''") & "' AND ausgeliehen = 'N'  AND verschwunden = 'N'  AND verkauft = 'N' group by zustand   "
+        Dim strsql As String = "select count(bu_indi.zustand),zustand  from bu_indi where buchid ='" & Replace(BuchID, "'", "''") & "' AND ausgeliehen = 'N'  AND verschwunden = 'N'  AND verkauft = 'N' group by zustand   "
         Return Me._ExecQuery.ExecQueryDTAdapter(strsql, 0)
 
     End Function
@@ -254,7 +254,7 @@ Partial Public Class Plausibilitaet
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function getDB_BU_INDIBooksAnzahlZustandGesamt(ByVal BuchID As String) As DataTable
-        Dim strsql As String = "select count(zustand),zustand  from bu_indi where buchid ='" & Replace(BuchID, "'", "''") & "'  group by zustand   "
+        Dim strsql As String = "select count(bu_indi.zustand),zustand  from bu_indi where buchid ='" & Replace(BuchID, "'", "''") & "'  group by zustand   "
         Return Me._ExecQuery.ExecQueryDTAdapter(strsql, 0)
 
     End Function

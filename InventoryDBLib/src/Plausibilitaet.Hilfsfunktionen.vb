@@ -336,7 +336,7 @@ Partial Public Class Plausibilitaet
 
         ElseIf m_HostAnwendung = helper.HostProgramm.Atlantis Then        'it works with IDs and not with Klassennames
             sqlStr = "SELECT schueler.name_1 as name,schueler.name_2 as vorname,schueler.pu_id as id,s_geschl as geschlecht, dat_geburt as geburtstag,adresse.plz,strasse,ort,haus_nr as hausnr, email as email1,tel_1 as telefon1, tel_2 as telefon2,bu_indi.buchid, bu_indi.leihschuelerid " &
-              " FROM (	bu_indi Inner Join schueler ON bu_indi.leihschuelerid = schueler.pu_id),( schueler 	INNER JOIN adresse 	ON schueler.id_hauptadresse = adresse.ad_id ) WHERE bu_indi.buchid='" & EscapeSqlText(BuchID) & "'"
+              " FROM (	bu_indi Inner Join schueler ON bu_indi.leihschuelerid = schueler.pu_id) 	INNER JOIN adresse 	ON schueler.id_hauptadresse = adresse.ad_id  WHERE bu_indi.buchid='" & EscapeSqlText(BuchID) & "'"
 
         ElseIf m_HostAnwendung = helper.HostProgramm.Schild Then
             sqlStr = "SELECT bu_indi.id,bu_indi.buchid,bu_indi.leihschuelerid,bu_indi.leihlehrerid  FROM	bu_indi bu_indi  WHERE(bu_indi.buchid ='" & EscapeSqlText(BuchID) & "') "

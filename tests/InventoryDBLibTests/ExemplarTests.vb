@@ -88,4 +88,16 @@ Public Class ExemplarTests
         Assert.Equal("N", LogVorgaenge(verloren))
         Assert.Empty(U.Meldungen())
     End Sub
+
+    <Fact>
+    Public Sub Exemplar_ohne_Ausleih_und_Rueckgabedatum_speichern()
+        ' As LernmittelService.SaveUpdateExemplar saves a copy that was never lent (both dates Nothing).
+        Dim id = NeuesExemplar()
+        P.updateDB_BU_INDI(id, "N"c, "N"c, "G"c, Nothing, Nothing, "N"c, "N"c)
+        Dim gespeichert = Exemplar(id)
+        Assert.Equal("G", gespeichert("zustand").ToString().Trim())
+        Assert.True(IsDBNull(gespeichert("ausleihdatum")))
+        Assert.True(IsDBNull(gespeichert("rueckdatum")))
+        Assert.Empty(U.Meldungen())
+    End Sub
 End Class

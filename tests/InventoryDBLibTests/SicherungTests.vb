@@ -67,4 +67,30 @@ Public Class SicherungTests
         Assert.Equal(New TimeSpan(10, 15, 0), U.Tabelle("select blo_time from bu_log where blo_bu_indi_id = '0000000007'").Rows(0)(0))
         Assert.Empty(U.Meldungen())
     End Sub
+
+    <Fact>
+    Public Sub Ruecksicherung_uebernimmt_Apostrophe_und_leere_Felder()
+        ' The quote of the remark is its 254th character, where the restore cuts it.
+        Dim bemerkung = New String("x"c, 253) & "'s"
+        Dim buchId = P.insertDB_BU_BESTA("978-3-12-345678-9", "Mathematik 7", "", "Klett", bemerkung, "M", "1", "7", "25,00", "20,00", "5,00", "GY", "1", "", "", "", "", "", "", "7", "7", "", "", "", "", "", "", "", "Autor", "N", "01.08.2024", "", "", "")
+        Dim id = P.CreateNewBU_IndiDummy(buchId)
+        U.Ausfuehren("update bu_indi set bemerkungen = 'Rücken ''geklebt''' where id = '" & id & "';" &
+                     "insert into bu_praktikanten values ('900000001', 'Muster', 'Max', '01.02.2008', 'M', '', '', '', '', '', '', '', '', '', '', '', '', '', '01.08.2024')," &
+                     " ('900000002', 'Alt', 'Anna', '03.04.2007', 'W', '', '', '', '', '', '', '', '', '', '', '', '', '', null);" &
+                     "insert into bu_paket values ('0000000001', 'Deutsch 5', 'GY', 'D', '5', 1), ('0000000002', 'Mathe 7', 'GY', 'M', '7', null)")
+
+        Assert.True(New ImportManagerSicherung(P, Ordner, Sub()
+                                                          End Sub, Sub(d)
+                                                                   End Sub).StartImportSicherung())
+        U.Meldungen()
+        Assert.True(New ImportManagerSicherung(P, Ordner & "\\InvDS" & Date.Now.ToShortDateString, Sub()
+                                                                                                  End Sub, Sub(d)
+                                                                                                           End Sub).StartImportRuecksicherung(False))
+
+        Assert.Equal(Left(bemerkung, 254), U.Tabelle("select bemerkungen from bu_besta where buchid = '" & buchId & "'").Rows(0)(0))
+        Assert.Equal("Rücken 'geklebt'", U.Tabelle("select bemerkungen from bu_indi where id = '" & id & "'").Rows(0)(0))
+        Assert.Equal(2, U.Tabelle("select * from bu_praktikanten").Rows.Count)
+        Assert.Equal(2, U.Tabelle("select * from bu_paket").Rows.Count)
+        Assert.Empty(U.Meldungen())
+    End Sub
 End Class

@@ -243,6 +243,17 @@ namespace InventoryTests
             DataTable copies = _db.Query("SELECT id FROM bu_indi WHERE buchid = @p0", "W000000001");
             Assert.Equal("0000004711", Assert.Single(copies.Rows.Cast<DataRow>()).ItemArray[0].ToString().Trim());
         }
+
+        [Fact]
+        public void EditedTitleKeepsAnOrderNumberWithAnApostrophe()
+        {
+            _db.Copies("W000000002");
+
+            // The call SaveUpdateLernmittel makes for a title it has (Lernmittel itself does not load here).
+            _db.Base.db.updateDB_BU_BESTA("978-3-12-345678-9", "Titel W000000002", "", "Klett", "", "M", "1", "7", "25,00", "20,00", "5,00", "GY", "", "", "", "12'345", "", "", "", "7", "7", "", "", "", "", "", "", "", "Autor", "N", "01.08.2024", "W000000002", "", "", 0);
+
+            Assert.Equal("12'345", _db.Query("SELECT verlagsbestnr FROM bu_besta WHERE buchid = @p0", "W000000002").Rows[0][0]);
+        }
     }
 
     [Collection("CommonServices")]

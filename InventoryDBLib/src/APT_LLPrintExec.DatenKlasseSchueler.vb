@@ -299,8 +299,9 @@ Partial Public Class APT_LLPrintExec
             End If
         Catch ex As Exception
             ' Any failure outside the per-pupil handler, for example a missing row 0 in SubjDaten,
-            ' is reported as "no class selected".
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            ' is shown with the selection hint and logged.
+            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
+            m_Plausi.EM.ErrorHandlingSilent(ex, "")
             Return False
         End Try
         Return True
@@ -390,7 +391,8 @@ Partial Public Class APT_LLPrintExec
                 Next dr
             End If
         Catch ex As Exception
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
+            m_Plausi.EM.ErrorHandlingSilent(ex, "")
         End Try
 
     End Sub
@@ -427,7 +429,8 @@ Partial Public Class APT_LLPrintExec
                 End Try
             Next dr
         Catch ex As Exception
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
+            m_Plausi.EM.ErrorHandlingSilent(ex, "")
         End Try
 
     End Sub

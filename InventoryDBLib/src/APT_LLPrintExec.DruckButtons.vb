@@ -163,8 +163,8 @@ Partial Public Class APT_LLPrintExec
             Next aktPerson
             OneStarterForAll(DS1, "\Listen\alleLernmitteldesSchuelers2.lst", LlProject.List, "Klassen", "")
         Catch ex As Exception
-            ' The user sees the selection hint, while the real exception is logged silently.
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            ' The user sees the selection hint with the error, which is also logged silently.
+            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
             m_Plausi.EM.ErrorHandlingSilent(ex, "")
             Return
 
@@ -229,7 +229,8 @@ Partial Public Class APT_LLPrintExec
                 End If
             End If
         Catch ex As Exception
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
+            m_Plausi.EM.ErrorHandlingSilent(ex, "")
 
         End Try
     End Sub

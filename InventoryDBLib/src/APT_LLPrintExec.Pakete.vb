@@ -487,7 +487,8 @@ Partial Public Class APT_LLPrintExec
             Return True
 
         Catch ex As Exception
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
+            m_Plausi.EM.ErrorHandlingSilent(ex, "")
         End Try
 
         Return False

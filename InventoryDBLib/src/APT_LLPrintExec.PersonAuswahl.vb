@@ -530,7 +530,8 @@ Partial Public Class APT_LLPrintExec
             End If
         Catch ex As Exception
             ' The "err:" prefix tells an exception apart from the plain no-selection prompt.
-            MessageBox.Show("err:Bitte wählen Sie im Navigator eine Klasse aus.")
+            MessageBox.Show("err:Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
+            m_Plausi.EM.ErrorHandlingSilent(ex, "")
         End Try
     End Sub
 

@@ -450,6 +450,7 @@ Partial Public Class APT_LLPrintExec
                 End If
             Catch ex As Exception
                 MessageBox.Show("btnDLLogBuchExemplarHistory 2" & vbCrLf & ex.Message)
+                Return
 
             End Try
 
@@ -487,6 +488,7 @@ Partial Public Class APT_LLPrintExec
                 End If
             Catch ex As Exception
                 MessageBox.Show("btnDLLogBuch_Click 2" & vbCrLf & ex.Message)
+                Return
 
             End Try
 
@@ -533,6 +535,7 @@ Partial Public Class APT_LLPrintExec
                 End If
             Catch ex As Exception
                 MessageBox.Show("btnDLLogBuch_Click 2" & vbCrLf & ex.Message)
+                Return
 
             End Try
 

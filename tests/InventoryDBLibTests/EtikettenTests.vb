@@ -52,4 +52,41 @@ Public Class EtikettenTests
         Assert.Equal("N", U.Tabelle("select bcdruckjn from bu_indi where id = '" & zweites & "'").Rows(0)(0).ToString())
         Assert.Equal({"Haben Sie"}, U.Meldungen().Select(Function(m) m.Substring(0, 9)))
     End Sub
+
+    <Fact>
+    Public Sub Die_geaenderte_Etikettenvorlage_bleibt_und_zeigt_die_Preise()
+        Dim ordner = TestUmgebung.NeuerOrdner()
+        Dim installation = TestUmgebung.NeuerOrdner()
+        Dim p = U.NeuePlausi(ordner)
+        p.CreateDBTables()
+        Dim buchId = p.insertDB_BU_BESTA("978-3-12-345678-9", "Mathematik 7", "", "Klett", "", "M", "1", "7", "25,00", "20,00", "5,00", "GY", "2", "", "", "", "", "", "", "7", "7", "", "", "", "", "", "", "", "Autor", "N", "01.08.2024", "", "", "")
+        Dim exemplar = p.CreateNewBU_IndiDummy(buchId)
+        ' The shipped layout in the program folder, and the school's edited copy in its user folder.
+        IO.Directory.CreateDirectory(IO.Path.Combine(installation, "Listen"))
+        IO.File.WriteAllText(IO.Path.Combine(installation, "Listen", "LabelLernmittel.lbl"), "UEAP: Barcode")
+        IO.Directory.CreateDirectory(IO.Path.Combine(ordner, "Listen"))
+        IO.File.WriteAllText(IO.Path.Combine(ordner, "Listen", "LabelLernmittel.lbl"), "UEAP: Barcode Kaufpreis Preis_ms Preis_Schule")
+        p._optionen.optCreatePrintPDF = True
+        ' As in the program: layouts are kept in the user folder and copied there from the program folder.
+        Dim druck As New APT_LLPrintExec(p, installation, True)
+        U.Meldungen()
+
+        U.Antworten("Haben Sie die angezeigten Labels ausgedruckt?") = "Yes"
+        U.FormHandler = Function(f)
+                            If Not TypeOf f Is dlgDruckAnzExemplare Then Return False
+                            f.BeginInvoke(New Action(Sub() f.Controls.OfType(Of TableLayoutPanel)().Single().Controls.OfType(Of Button)().Single(Function(b) b.Text = "Drucken").PerformClick()))
+                            Return True
+                        End Function
+        Try
+            druck.CheckExemplare()
+        Finally
+            U.FormHandler = Nothing
+            U.Antworten.Clear()
+        End Try
+
+        ' Listenpreis, Schülerpreis and Schulpreis of the title, after the school's layout.
+        Assert.Equal({"B" & exemplar & vbTab & "25,00 €" & vbTab & "5,00 €" & vbTab & "20,00 €"},
+                     IO.File.ReadAllLines(IO.Directory.GetFiles(IO.Path.Combine(ordner, "Docs")).Single()))
+        Assert.Equal({"Haben Sie"}, U.Meldungen().Select(Function(m) m.Substring(0, 9)))
+    End Sub
 End Class

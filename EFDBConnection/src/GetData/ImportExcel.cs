@@ -25,22 +25,25 @@ namespace EFDBConnection.GetData
         }
         public bool CreateExcelFileSamplePreisliste(string FilePath, List<Lernmittel> ListeLernmittel)
         {
+            Application excelApp = null;
+            Workbook wb = null;
+            Worksheet ws = null;
             try
             {
                 // If Excel is not registered, the constructor throws a COMException, which is
                 // caught below, so the null check that follows only adds a message and does not
                 // stop execution.
-                Application excelApp = new Application();
+                excelApp = new Application();
 
                 if (excelApp == null)
                 {
                     _imr.SetInfoMessage(new InfoMsg("Excel ist nicht installiert", enumErrorIcons.Error));
                 }
                 object misValue = System.Reflection.Missing.Value;
-                Workbook wb = excelApp.Workbooks.Add(misValue);
+                wb = excelApp.Workbooks.Add(misValue);
                 // The sheet is looked up by the German default name, so on an Excel with a
                 // different UI language this lookup fails and ends in one of the catch blocks.
-                Worksheet ws = wb.Sheets["Tabelle1"];
+                ws = wb.Sheets["Tabelle1"];
                 // This header order is the column layout the price import expects. Moving a column
                 // here also changes what the import reads.
                 ws.Cells[1, 1] = "ISBN";
@@ -79,14 +82,6 @@ namespace EFDBConnection.GetData
                 // separator.
                 wb.SaveAs(FilePath + @"\MusterPreislistenImport.xls", XlFileFormat.xlExcel8, Type.Missing, Type.Missing, Type.Missing, Type.Missing, XlSaveAsAccessMode.xlNoChange, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing);
                 wb.Close(true, misValue, misValue);
-                excelApp.Quit();
-                // Release order runs from the sheet to the workbook to the application, so no
-                // Excel process is left holding references. Cell and Range objects created on the
-                // way are not released here.
-                releaseObject(ws);
-                releaseObject(wb);
-                releaseObject(excelApp);
-               
             }
             catch (COMException)
             {
@@ -98,24 +93,41 @@ namespace EFDBConnection.GetData
                 _imr.SetInfoMessage(new InfoMsg(ex.Message, enumErrorIcons.Error));
                 return false;
             }
+            finally
+            {
+                if (excelApp != null)
+                {
+                    excelApp.DisplayAlerts = false;
+                    excelApp.Quit();
+                }
+                // Release order runs from the sheet to the workbook to the application, so no
+                // Excel process is left holding references. Cell and Range objects created on the
+                // way are not released here.
+                releaseObject(ws);
+                releaseObject(wb);
+                releaseObject(excelApp);
+            }
             return true;
         }
         public bool CreateExcelFileSampleImportSchuelerASV(string FilePath)
         {
+            Application excelApp = null;
+            Workbook wb = null;
+            Worksheet ws = null;
             try
             {
                 // Same flow as the price list sample, except that only a COMException is not
                 // handled separately, so a missing Excel installation shows its raw exception
                 // message.
-                Application excelApp = new Application();
+                excelApp = new Application();
 
                 if (excelApp == null)
                 {
                     _imr.SetInfoMessage(new InfoMsg("Excel ist nicht installiert", enumErrorIcons.Error));
                 }
                 object misValue = System.Reflection.Missing.Value;
-                Workbook wb = excelApp.Workbooks.Add(misValue);
-                Worksheet ws = wb.Sheets["Tabelle1"];
+                wb = excelApp.Workbooks.Add(misValue);
+                ws = wb.Sheets["Tabelle1"];
                 ws.Cells[1, 1] = "ISBN";
                 // In this header the price columns are ordered school, student, list, which is the
                 // reverse of the price list sample.
@@ -127,16 +139,22 @@ namespace EFDBConnection.GetData
 
                 wb.SaveAs(FilePath + @"\MusterImportSchuelerASV.xls", XlFileFormat.xlExcel8, Type.Missing, Type.Missing, Type.Missing, Type.Missing, XlSaveAsAccessMode.xlNoChange, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing);
                 wb.Close(true, misValue, misValue);
-                excelApp.Quit();
-                releaseObject(ws);
-                releaseObject(wb);
-                releaseObject(excelApp);
-
             }
             catch (Exception ex)
             {
                 _imr.SetInfoMessage(new InfoMsg(ex.Message, enumErrorIcons.Error));
                 return false;
+            }
+            finally
+            {
+                if (excelApp != null)
+                {
+                    excelApp.DisplayAlerts = false;
+                    excelApp.Quit();
+                }
+                releaseObject(ws);
+                releaseObject(wb);
+                releaseObject(excelApp);
             }
             return true;
 

@@ -85,4 +85,69 @@ Public Class ImpAssWinTests
         Assert.Equal("Ringstr. 2", lehrer(1)("strasse"))
         Assert.Empty(U.Meldungen())
     End Sub
+
+    <Fact>
+    Public Sub Bestand_aus_der_Schulkartei_und_ein_misslungener_zweiter_Versuch()
+        Dim ordner = TestUmgebung.NeuerOrdner()
+        Dim p = U.NeuePlausi(ordner)
+        ConfigurationDatabase.Schulverwaltung = "SAXSVS"
+        IO.Directory.CreateDirectory(IO.Path.Combine(ordner, "Tabellen"))
+        For Each datei In IO.Directory.GetFiles(IO.Path.GetDirectoryName(TestUmgebung.RepoDatei("WpfInventory/Tabellen/Lehrer.xml")))
+            IO.File.Copy(datei, IO.Path.Combine(ordner, "Tabellen", IO.Path.GetFileName(datei)))
+        Next
+
+        ' The school register's layout: ISBN, -, title, subtitle, subject, publisher, price.
+        Dim xlsx = IO.Path.Combine(ordner, "bestand.xlsx")
+        Using paket As New ExcelPackage(New IO.FileInfo(xlsx))
+            Dim blatt = paket.Workbook.Worksheets.Add("Tabelle1")
+            Dim zeilen = {({"ISBN-Nummer", "Nr", "Titel", "Untertitel", "Fach-Nr.", "Verlagsabkürzung", "Bruttopreis"}),
+                          ({"9783120001011", "1", "Mathematik 5" & vbLf, "Arbeitsheft", "12", "KLE", "19,90"}),
+                          ({"9783120001028", "2", Nothing, "Lösungen", "12", "CC", "12,50"})}
+            For r = 0 To zeilen.Length - 1
+                For c = 0 To zeilen(r).Length - 1
+                    blatt.Cells(r + 1, c + 1).Value = zeilen(r)(c)
+                Next
+            Next
+            paket.Save()
+        End Using
+
+        Dim fenster As New ImpAssWin(helper.enumImpAssWin.importASVSax, p)
+        fenster.m_USERAppPath = ordner & "/"
+        U.FormHandler = Function(f)
+                            If f Is fenster Then
+                                ' Stock file read once; then, with the mapping file emptied, a second try fails.
+                                f.BeginInvoke(New Action(Sub()
+                                                             Dim knopf = Suche(Of ToolStrip)(f, Function(t) t.Items.ContainsKey("Bestand")).Items("Bestand")
+                                                             knopf.PerformClick()
+                                                             IO.File.WriteAllBytes(IO.Path.Combine(ordner, "Tabellen", "AssBU_BESTA.inv"), {})
+                                                             knopf.PerformClick()
+                                                             f.Close()
+                                                         End Sub))
+                                Return True
+                            ElseIf f.Text = "Open" Then
+                                f.BeginInvoke(New Action(Sub()
+                                                             Suche(Of ComboBox)(f, Function(c) c.Text = "Bestand").Text = xlsx
+                                                             Suche(Of Button)(f, Function(b) b.Text = "Open").PerformClick()
+                                                         End Sub))
+                                Return True
+                            End If
+                            Return False
+                        End Function
+        Try
+            fenster.ShowDialog()
+        Finally
+            U.FormHandler = Nothing
+        End Try
+        Dim meldungen = U.Meldungen()
+
+        Dim ergebnis As New DataSet
+        ergebnis.ReadXml(IO.Path.Combine(ordner, "Tabellen", "BU_BESTA.xml"))
+        Dim bestand = ergebnis.Tables("BU_BESTA").Rows.Cast(Of DataRow).ToList()
+        Assert.Equal({"9783120001011", "9783120001028"}, bestand.Select(Function(r) r("ISBN").ToString()))
+        Assert.Equal({"Mathematik 5", ""}, bestand.Select(Function(r) r("Titel1").ToString()))
+        Assert.Equal({"KLE", "CC"}, bestand.Select(Function(r) r("Verlag").ToString()))
+        ' Only the failed second try is reported, and the old stock file is no longer offered.
+        Assert.Single(meldungen)
+        Assert.False(fenster.m_impBestand)
+    End Sub
 End Class

@@ -88,6 +88,18 @@ Public Class MahnwesenTests
         Assert.Equal(Left(m.Bemerkung, 254), U.Tabelle("select mw_bemerkung from bu_mahnwesen where mw_id = " & m.Id).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub Fehler_beim_Versand_wird_gemeldet()
+        ' A port setting that is no number.
+        Dim lm As New logicMahnwesen(P, "bibliothek@schule.example", "Testschule", "", "", False, "127.0.0.1", "smtp", False)
+        Dim texte As New List(Of String)
+        AddHandler lm.EVESetStatusText, Sub(t) texte.Add(t)
+
+        Assert.False(lm.sendMail(New List(Of MahnwesenObj) From {Mahnung("4713")}, "w", "eltern@example.org", "Eva", "Muster"))
+
+        Assert.Equal({"Die eMail konnte nicht versendet werden!"}, texte)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         ServicePointManager.ServerCertificateValidationCallback = Nothing
         If Not _smtp.HasExited Then _smtp.Kill()

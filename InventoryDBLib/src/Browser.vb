@@ -651,6 +651,7 @@ Public Class InternetPageManager
                     _lookupAmazon.Titel1 = ""
                     _lookupAmazon.Herausgeber = ""
                     _lookupAmazon.Autor = ""
+                    _lookupAmazon.Preis = ""
                     Dim test As String = row("ISBNNr").ToString
                     ' Rows whose cover already exists under the cleaned ISBN are skipped entirely.
                     If Not System.IO.File.Exists(Me.m_USERAppPath + (m_Plausi.ClearISBN(test) & ".jpg")) Then
@@ -673,9 +674,8 @@ Public Class InternetPageManager
                                 Dim PREIS As Double
                                 ' TryParse uses the current culture, so "12,99" reads as 12.99
                                 ' only where the comma is the decimal separator. A failed parse
-                                ' leaves PREIS at 0, and 0 is written.
-                                Double.TryParse(_lookupAmazon.Preis, PREIS)
-                                row("listenpreis") = PREIS
+                                ' writes nothing, so a row without a price found keeps its own.
+                                If Double.TryParse(_lookupAmazon.Preis, PREIS) Then row("listenpreis") = PREIS
                             Catch ex As Exception
 
                             End Try

@@ -54,8 +54,9 @@ Partial Public Class APT_LLPrintExec
                 OneStarterForAll(DS, "\Listen\Schueler.lst", LlProject.List, "SubjDaten", "")
             End If
         Catch ex As Exception
-            ' Any failure here, including data errors, is reported as a missing class selection.
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            ' Any failure here is shown together with its message and logged silently.
+            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
+            m_Plausi.EM.ErrorHandlingSilent(ex, "")
             Return
 
         End Try
@@ -162,8 +163,8 @@ Partial Public Class APT_LLPrintExec
             Next aktPerson
             OneStarterForAll(DS1, "\Listen\alleLernmitteldesSchuelers2.lst", LlProject.List, "Klassen", "")
         Catch ex As Exception
-            ' The user sees the selection hint, while the real exception is logged silently.
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            ' The user sees the selection hint with the error, which is also logged silently.
+            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
             m_Plausi.EM.ErrorHandlingSilent(ex, "")
             Return
 
@@ -228,7 +229,8 @@ Partial Public Class APT_LLPrintExec
                 End If
             End If
         Catch ex As Exception
-            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus.")
+            MessageBox.Show("Bitte wählen Sie im Navigator eine Klasse aus." & vbCrLf & ex.Message)
+            m_Plausi.EM.ErrorHandlingSilent(ex, "")
 
         End Try
     End Sub
@@ -379,6 +381,7 @@ Partial Public Class APT_LLPrintExec
                     Return
                 End If
             Catch ex As Exception
+                MessageBox.Show("btnDLStatistik_Click 2" & vbCrLf & ex.Message)
                 Return
             End Try
             OneStarterForAll(DS3, "\Listen\alleLernmittelStatistik.lst", LlProject.List, "SubjDaten", "")
@@ -403,6 +406,7 @@ Partial Public Class APT_LLPrintExec
                 End If
             Catch ex As Exception
                 MessageBox.Show("btnDLLogBuch_Click 2" & vbCrLf & ex.Message)
+                Return
 
             End Try
 
@@ -446,6 +450,7 @@ Partial Public Class APT_LLPrintExec
                 End If
             Catch ex As Exception
                 MessageBox.Show("btnDLLogBuchExemplarHistory 2" & vbCrLf & ex.Message)
+                Return
 
             End Try
 
@@ -483,6 +488,7 @@ Partial Public Class APT_LLPrintExec
                 End If
             Catch ex As Exception
                 MessageBox.Show("btnDLLogBuch_Click 2" & vbCrLf & ex.Message)
+                Return
 
             End Try
 
@@ -529,6 +535,7 @@ Partial Public Class APT_LLPrintExec
                 End If
             Catch ex As Exception
                 MessageBox.Show("btnDLLogBuch_Click 2" & vbCrLf & ex.Message)
+                Return
 
             End Try
 
@@ -561,7 +568,7 @@ Partial Public Class APT_LLPrintExec
 
             Dim DS3 As DataSet = CreatePrintTableSubUeap()
 
-            GetDataForPrintLernmittelDesLehrers(DS3, lehObj)
+            If Not GetDataForPrintLernmittelDesLehrers(DS3, lehObj) Then Return
             If m_Plausi.m_DListe3 <> "" Then
 
                 If OneStarterForAll(DS3, "\Listen\alleLernmitteldesLehrers.lst", LlProject.List, "SubjDaten", m_Plausi.m_DListe3) Then

@@ -617,6 +617,7 @@ Public Class InternetPageManager
                 IO.Directory.Delete(m_USERAppPath & "Temp\", True)
                 Threading.Thread.Sleep(500)
             End If
+            IO.Directory.CreateDirectory(m_USERAppPath & "Temp\")
         Catch ex As Exception
             m_Plausi.EM.InfoHandlingSilent("Masterform checkISBNInstant" & vbCrLf & ex.Message)
         End Try
@@ -648,6 +649,9 @@ Public Class InternetPageManager
                     ' Reset so that a title from the previous row cannot carry over into this one,
                     ' because one FilterTitel1 branch fills it only when empty.
                     _lookupAmazon.Titel1 = ""
+                    _lookupAmazon.Herausgeber = ""
+                    _lookupAmazon.Autor = ""
+                    _lookupAmazon.Preis = ""
                     Dim test As String = row("ISBNNr").ToString
                     ' Rows whose cover already exists under the cleaned ISBN are skipped entirely.
                     If Not System.IO.File.Exists(Me.m_USERAppPath + (m_Plausi.ClearISBN(test) & ".jpg")) Then
@@ -659,16 +663,19 @@ Public Class InternetPageManager
                                 row("buchtitel2") = _lookupAmazon.Titel1
                             End If
 
-                            row("Herausgeber") = _lookupAmazon.Herausgeber
-                            row("Autoren") = _lookupAmazon.Autor
+                            If Not String.IsNullOrEmpty(_lookupAmazon.Herausgeber) Then
+                                row("Herausgeber") = _lookupAmazon.Herausgeber
+                            End If
+                            If Not String.IsNullOrEmpty(_lookupAmazon.Autor) Then
+                                row("Autoren") = _lookupAmazon.Autor
+                            End If
 
                             Try
                                 Dim PREIS As Double
                                 ' TryParse uses the current culture, so "12,99" reads as 12.99
                                 ' only where the comma is the decimal separator. A failed parse
-                                ' leaves PREIS at 0, and 0 is written.
-                                Double.TryParse(_lookupAmazon.Preis, PREIS)
-                                row("listenpreis") = PREIS
+                                ' writes nothing, so a row without a price found keeps its own.
+                                If Double.TryParse(_lookupAmazon.Preis, PREIS) Then row("listenpreis") = PREIS
                             Catch ex As Exception
 
                             End Try

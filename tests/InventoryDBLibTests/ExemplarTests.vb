@@ -53,6 +53,18 @@ Public Class ExemplarTests
         Assert.Equal(0, P.getDB_BU_INDIBooksGeliehenMitBesta("4711").Rows.Count)
 
         Assert.Equal("AR", LogVorgaenge(id))
+        Assert.Equal(0, U.Tabelle("select * from bu_log where blo_bu_indi_id = '" & id & "' and blo_time is null").Rows.Count)
+        Assert.Empty(U.Meldungen())
+    End Sub
+
+    <Fact>
+    Public Sub Geloeschtes_Exemplar_wird_mit_Uhrzeit_protokolliert()
+        Dim id = NeuesExemplar()
+        P.deleteDB_BU_INDI_Dummy(id)
+        Assert.Equal(0, U.Tabelle("select * from bu_indi where id = '" & id & "'").Rows.Count)
+        Dim log = U.Tabelle("select * from bu_log where blo_bu_indi_id = '" & id & "'")
+        Assert.Equal(1, log.Rows.Count)
+        Assert.False(IsDBNull(log.Rows(0)("blo_time")))
         Assert.Empty(U.Meldungen())
     End Sub
 
@@ -74,6 +86,18 @@ Public Class ExemplarTests
 
         Assert.Equal("T", LogVorgaenge(verkauft))
         Assert.Equal("N", LogVorgaenge(verloren))
+        Assert.Empty(U.Meldungen())
+    End Sub
+
+    <Fact>
+    Public Sub Exemplar_ohne_Ausleih_und_Rueckgabedatum_speichern()
+        ' As LernmittelService.SaveUpdateExemplar saves a copy that was never lent (both dates Nothing).
+        Dim id = NeuesExemplar()
+        P.updateDB_BU_INDI(id, "N"c, "N"c, "G"c, Nothing, Nothing, "N"c, "N"c)
+        Dim gespeichert = Exemplar(id)
+        Assert.Equal("G", gespeichert("zustand").ToString().Trim())
+        Assert.True(IsDBNull(gespeichert("ausleihdatum")))
+        Assert.True(IsDBNull(gespeichert("rueckdatum")))
         Assert.Empty(U.Meldungen())
     End Sub
 End Class

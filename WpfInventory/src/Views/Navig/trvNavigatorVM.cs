@@ -904,11 +904,11 @@ namespace WpfInventory.Views.Navig
 			{
 				if (TopNode != null)
 				{
-					foreach (KlaGrupVM klaGruterater in TopNode)
+					foreach (KlaGrupVM kgvm in TopNode)
 					{
-						if (klaGruterater.Children.Count == 0)
+						if (kgvm.Children.Count == 0)
 						{
-							klaGruterater.LoadChildren();
+							kgvm.LoadChildren();
 						}
 					}
 				}
@@ -941,15 +941,15 @@ namespace WpfInventory.Views.Navig
 
 			if (TopNode != null)
 			{
-				foreach (KlaGrupVM klaGruterater in TopNode)
+				foreach (KlaGrupVM kgvm in TopNode)
 				{
 					sbtsCmds.ProgressBarMakeOneStep(i);
-					klaGruterater.Children.Clear();
-					klaGruterater.LoadChildren();
-					foreach (TreeViewItemVM lernmvmater in klaGruterater.Children)
+					kgvm.Children.Clear();
+					kgvm.LoadChildren();
+					foreach (TreeViewItemVM prsvm in kgvm.Children)
 					{
-						lernmvmater.Children.Clear();
-						lernmvmater.LoadChildren();
+						prsvm.Children.Clear();
+						prsvm.LoadChildren();
 					}
 					i++;
 				}

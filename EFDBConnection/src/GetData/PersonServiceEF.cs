@@ -393,7 +393,7 @@ namespace EFDBConnection.GetData
             l.Id = "1";
             l1.Bezeichnung = "Lehrer ausgeblendet";
             l1.Id = "2";
-            bool DteHackeAnAnhangen = false;
+            bool bAusgeblendetSetzen = false;
             switch (ConfigurationDatabase.GetSVPrg())
             {
                 case HostProgramm.schild:
@@ -452,7 +452,7 @@ namespace EFDBConnection.GetData
                     }
                     break;
                 case HostProgramm.schildDualLanmelio:
-                    DteHackeAnAnhangen = true;
+                    bAusgeblendetSetzen = true;
                     break;
                 case HostProgramm.standAlone:
                     break;
@@ -464,7 +464,7 @@ namespace EFDBConnection.GetData
             // Inserting at index 0 puts the teachers first. The hidden-teacher node is added only
             // for schildDualLanmelio and never gets any persons.
             res.Insert(0, l);
-            if (DteHackeAnAnhangen) res.Insert(1, l1);
+            if (bAusgeblendetSetzen) res.Insert(1, l1);
         }
         void InitPraktikanten(ref List<MetaKlasse> res, System.Action progressBarAction, Action<double> setProgressBarMaxValue)
         {

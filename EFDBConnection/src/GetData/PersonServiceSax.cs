@@ -472,9 +472,9 @@ namespace EFDBConnection.GetData
 
                     Entities.Gruppe gruppe = Mapping.MapGruppe(invg);
 
-                    foreach (var arrGratt in gruppen_personen)
+                    foreach (var gruppePerson in gruppen_personen)
                     {
-                        var person = GetPersonById(arrGratt.personid, arrGratt.personArt);
+                        var person = GetPersonById(gruppePerson.personid, gruppePerson.personArt);
 
                         if (person != null)
                         {
@@ -904,8 +904,8 @@ namespace EFDBConnection.GetData
                     {
                         if (item.GetType() == typeof(XmlElement))
                         {
-                            XmlElement elshuldend = (XmlElement)item;
-                            foreach (XmlElement element in elshuldend.ChildNodes)
+                            XmlElement wurzel = (XmlElement)item;
+                            foreach (XmlElement element in wurzel.ChildNodes)
                             {
                                 count++;
                                 try
@@ -966,8 +966,8 @@ namespace EFDBConnection.GetData
                                         }
                                         if (fld.LocalName == "adresse")
                                         {
-                                            var foreachdepth2 = fld.ChildNodes;
-                                            foreach (var item2 in foreachdepth2)
+                                            var adressFelder = fld.ChildNodes;
+                                            foreach (var item2 in adressFelder)
                                             {
                                                 XmlElement fldadr = (XmlElement)item2;
                                                 foreach (XmlElement fldad in fldadr)

@@ -2039,11 +2039,11 @@ namespace EFDBConnection.GetData
                                 if (drBESA["id"].ToString() == row["klasse_id"].ToString())
                                 {
                                     string klbez = drBESA["bezeichnung"].ToString();
-                                    SAklassen tmpzoeg = context.DbKlassen.Where(s => s.bezeichnung == klbez).FirstOrDefault();
+                                    SAklassen klasse = context.DbKlassen.Where(s => s.bezeichnung == klbez).FirstOrDefault();
 
-                                    if (tmpzoeg != null)
+                                    if (klasse != null)
                                     {
-                                        tmpsk.klasse_id = tmpzoeg.id;
+                                        tmpsk.klasse_id = klasse.id;
                                         break;
                                     }
                                 }

@@ -2255,12 +2255,12 @@ namespace EFDBConnection.GetData
                         // the tries are max+1, max+2, and so on.
                         tmpl = tmpl + countIter;
                         generatedExemplarID = tmpl.ToString("0000000000");
-                        List < EFEntities.est_exemplar > tmpinventam = db.BU_Indi.Where(i => i.id == generatedExemplarID).ToList();
-                        if (tmpinventam.Count == 0)
+                        List < EFEntities.est_exemplar > vorhandeneExemplare = db.BU_Indi.Where(i => i.id == generatedExemplarID).ToList();
+                        if (vorhandeneExemplare.Count == 0)
                         {
                             neueIdGebraucht = false;
                         }
-                        else if (tmpinventam.Count == 1)
+                        else if (vorhandeneExemplare.Count == 1)
                         {//ein Eintrag wurde gefunden, die id ist schon vergeben
                             // If the next candidate is taken, a full scan for the largest numeric
                             // ID plus one is tried instead.
@@ -2306,8 +2306,8 @@ namespace EFDBConnection.GetData
                 while (neueIdGebraucht)
                 {
                     generatedExemplarID = "EX" + RndStringID(8);
-                    List<EFEntities.est_exemplar> tmpinventam = db.BU_Indi.Where(i => i.id == generatedExemplarID).ToList();
-                    if (tmpinventam.Count == 0)
+                    List<EFEntities.est_exemplar> vorhandeneExemplare = db.BU_Indi.Where(i => i.id == generatedExemplarID).ToList();
+                    if (vorhandeneExemplare.Count == 0)
                     {
                         neueIdGebraucht = false;
                     }

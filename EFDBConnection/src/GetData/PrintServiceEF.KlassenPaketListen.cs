@@ -206,11 +206,11 @@ namespace EFDBConnection.GetData
                                 if (mylist.Where(s => s.Id == item.buchid).FirstOrDefault() == null)
                                 {
                                     // nein - also hinzufügen
-                                    var tmproe = context.BU_Besta.Where(u => u.buchid == item.buchid).FirstOrDefault();
+                                    var besta = context.BU_Besta.Where(u => u.buchid == item.buchid).FirstOrDefault();
                                     // Each title is added once, however many copies the members
-                                    // hold; if no stock record matches buchid, tmproe is null and
+                                    // hold; if no stock record matches buchid, besta is null and
                                     // goes to MapLernmittel as such.
-                                    mylist.Add(Mapping.MapLernmittel(tmproe));
+                                    mylist.Add(Mapping.MapLernmittel(besta));
                                 }
                             }
                         }

@@ -24,8 +24,8 @@ namespace EFDBConnection.GetData
 
             // Ordering by IdLernmittel, then IdExemplar, keeps all copies of one title together in
             // ascending order.
-            var test = _serviceLernmittel.GetExemplareLeihname(ausgeliehenJN).OrderBy(s => s.IdLernmittel).ThenBy(s => s.IdExemplar);
-            DLInventurExemplare(tmpDL, test.ToList(), lpe);
+            var exemplare = _serviceLernmittel.GetExemplareLeihname(ausgeliehenJN).OrderBy(s => s.IdLernmittel).ThenBy(s => s.IdExemplar);
+            DLInventurExemplare(tmpDL, exemplare.ToList(), lpe);
         }
 
         public void InventurShowAusgeliehen()
@@ -38,8 +38,8 @@ namespace EFDBConnection.GetData
 
             // GetExemplareInventur is called with false, and the result is printed with the
             // Lernmittel.lst layout.
-            var test = _serviceLernmittel.GetExemplareInventur(false).OrderBy(s => s.IdLernmittel).ThenBy(s => s.IdExemplar);
-            DLInventur(tmpDL, test.ToList(), lpe);
+            var exemplare = _serviceLernmittel.GetExemplareInventur(false).OrderBy(s => s.IdLernmittel).ThenBy(s => s.IdExemplar);
+            DLInventur(tmpDL, exemplare.ToList(), lpe);
         }
 
         private static System.Data.DataSet SortLMonDataset(System.Data.DataSet ds)
@@ -296,10 +296,10 @@ namespace EFDBConnection.GetData
                             var temp3 = dbContext.BU_Indi.Where(u => u.id == entry.exemplarid).FirstOrDefault();
                             if (temp3 != null)
                             {
-                                InvBase lmittel = Mapping.MapLernmittel(t);
-                                InvBase excmm = Mapping.MapExemplar(temp3);
+                                InvBase lernmittel = Mapping.MapLernmittel(t);
+                                InvBase exemplar = Mapping.MapExemplar(temp3);
 
-                                SubjDatenExtraMappingLM((Lernmittel)lmittel, (Exemplar)excmm, drUeap);
+                                SubjDatenExtraMappingLM((Lernmittel)lernmittel, (Exemplar)exemplar, drUeap);
                             }
                         }
 

@@ -76,28 +76,28 @@ Partial Public Class Plausibilitaet
     ''' </summary>
     Private Function getDB_VorgMahnwesenOBJinfo(ByVal query As String) As List(Of objMahnwesen)
 
-        Dim test As DataTable = Me._ExecQuery.ExecQueryDTAdapter(query, 0)
-        Dim rTeacher As New List(Of objMahnwesen)
-        For Each r As DataRow In test.Rows
-            Dim bucher = GetDB_BU_BESTA_ElementViaBu_indi(r("MW_BU_INDI_ID").ToString)
+        Dim dt As DataTable = Me._ExecQuery.ExecQueryDTAdapter(query, 0)
+        Dim mahnListe As New List(Of objMahnwesen)
+        For Each r As DataRow In dt.Rows
+            Dim bestaRow = GetDB_BU_BESTA_ElementViaBu_indi(r("MW_BU_INDI_ID").ToString)
             Dim mahnwesen As New objMahnwesen
             mahnwesen.InitFromDatarow(r)
 
-            If bucher IsNot Nothing Then
-                mahnwesen.Buchtitel1 = bucher("buchtitel1").ToString
-                mahnwesen.Buchtitel2 = bucher("buchtitel2").ToString
+            If bestaRow IsNot Nothing Then
+                mahnwesen.Buchtitel1 = bestaRow("buchtitel1").ToString
+                mahnwesen.Buchtitel2 = bestaRow("buchtitel2").ToString
                 ' The price shown is the student purchase price (schuelerekpreis), taken as
                 ' text.
-                mahnwesen.Preis = bucher("schuelerekpreis").ToString
+                mahnwesen.Preis = bestaRow("schuelerekpreis").ToString
             Else
                 mahnwesen.Buchtitel1 = "Fehler! Lernmittel nicht im Bestand"
             End If
 
 
-            rTeacher.Add(mahnwesen)
+            mahnListe.Add(mahnwesen)
         Next
 
-        Return rTeacher
+        Return mahnListe
     End Function
 
     Public Function getDB_VorgSchuelerMahnwesenOBJnurInAktive(ByVal Schid As String) As List(Of objMahnwesen)

@@ -141,13 +141,13 @@ namespace WpfInventory.Views
                 // still reports no move to the drag source.
                 e.Effects = DragDropEffects.None; //Standard
                 e.Handled = true;
-                IDataObject bb = e.Data;
-                Type ff = typeof(PersonVM);
+                IDataObject data = e.Data;
+                Type f = typeof(PersonVM);
 
-                if (bb.GetDataPresent(ff) == true && this.aktuelleGruppe != null)
+                if (data.GetDataPresent(f) == true && this.aktuelleGruppe != null)
                 {
-                    var nn = bb.GetData(ff);
-                    PersonVM objPerson = (PersonVM)nn;
+                    var daten = data.GetData(f);
+                    PersonVM objPerson = (PersonVM)daten;
                     // A person counts as already in the group when another entry has the same
                     // Bezeichnung, so a second drop of the same person changes nothing and the
                     // service is not called again.
@@ -161,10 +161,10 @@ namespace WpfInventory.Views
 
                         // Listeners are told only after a real insert, never for a duplicate drop
                         // or for data that is not a PersonVM.
-                        GruppePersonEventArgs ee = new GruppePersonEventArgs(this.aktuelleGruppe, objPerson.objPerson);
+                        GruppePersonEventArgs args = new GruppePersonEventArgs(this.aktuelleGruppe, objPerson.objPerson);
                         if (eveAddNewPersonToGroup != null)
                         {
-                            eveAddNewPersonToGroup(this, ee);
+                            eveAddNewPersonToGroup(this, args);
                         }
                     }
                 }

@@ -160,8 +160,8 @@ namespace WpfInventory.Views
                 ListDrucklisten = new ObservableCollection<est_Druckliste>(servicePrint?.GetDLVersionenAll());
                 if (merker != null)
                 {
-                    var gg = ListDrucklisten.Where(s => s.filename == merker.filename && s.version == merker.version).FirstOrDefault();
-                    aktuelleListe = gg;
+                    var gleicheListe = ListDrucklisten.Where(s => s.filename == merker.filename && s.version == merker.version).FirstOrDefault();
+                    aktuelleListe = gleicheListe;
 
                 }
 

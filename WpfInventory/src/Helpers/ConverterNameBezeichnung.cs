@@ -47,14 +47,14 @@ namespace WpfInventory.Helpers
             object[] p = { myvalues[0], myvalues.Length > 1 ? myvalues[1] : string.Empty };
             if (myvalues.Length > 2)
             {
-                string hg = myvalues[myvalues.Length - 1];
+                string nachname = myvalues[myvalues.Length - 1];
                 string first = (string)myvalues[0];
                 for (int i = 1; i < myvalues.Length - 1; i++)
                 {
                     first = first + " " + myvalues[i];
 
                 }
-                p = new object[] { first, hg };
+                p = new object[] { first, nachname };
             }
             return p;
         }

@@ -59,14 +59,14 @@ namespace WpfInventory.Helpers
             }
             if (myvalues.Length > 2)
             {
-                string hg = myvalues[1];
+                string ort = myvalues[1];
                 string first = myvalues[0];
                 for (int i = 2; i < myvalues.Length; i++)
                 {
-                    hg = hg + " " + myvalues[i];
+                    ort = ort + " " + myvalues[i];
 
                 }
-                p = new object[] { first, hg };
+                p = new object[] { first, ort };
 
             }
             return p;

@@ -105,15 +105,15 @@ namespace WpfInventory.Views
 
         public ICommand MouseEnterCommand
         {
-            get { return new DelegateCommand<object>(lu1, canlu); }
+            get { return new DelegateCommand<object>(ExecMouseEnter, canExecMouseEnter); }
         }
 
-        private bool canlu(object obj)
+        private bool canExecMouseEnter(object obj)
         {
             return true;
         }
 
-        private void lu1(object obj)
+        private void ExecMouseEnter(object obj)
         {
         }
 

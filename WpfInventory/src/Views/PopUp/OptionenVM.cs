@@ -187,16 +187,16 @@ namespace WpfInventory.Views.PopUp
         {
             get
             {
-                return new Common.Infrastructure.DelegateCommand<object>(lu1, canlu);
+                return new Common.Infrastructure.DelegateCommand<object>(ExecMouseEnter, canExecMouseEnter);
             }
         }
 
-        bool canlu(object obj)
+        bool canExecMouseEnter(object obj)
         {
             return true;
         }
 
-        void lu1(object obj)
+        void ExecMouseEnter(object obj)
         {
         }
 

@@ -37,7 +37,7 @@ namespace WpfInventory.Views.Import
         {
             // A new RelayCommand is built on every read of the property, so each binding gets its
             // own instance.
-            get { return new RelayCommand(saExecuteCommand, canExecuteCommand); }
+            get { return new RelayCommand(ExecuteCommand, canExecuteCommand); }
         }
 
         private bool canExecuteCommand(object obj)
@@ -45,7 +45,7 @@ namespace WpfInventory.Views.Import
             return true;
         }
 
-        private void saExecuteCommand(object obj)
+        private void ExecuteCommand(object obj)
         {
 
         }

@@ -282,13 +282,13 @@ Partial Public Class APT_LLPrintExec
         tabSet.Tables.Add(UeAptab)
 
         'Relation einrichten
-        Dim drib = New DataRelation("rel1", KLAIDCol, KLAIDColfortable2, False)
-        tabSet.Relations.Add(drib)
+        Dim rel1 = New DataRelation("rel1", KLAIDCol, KLAIDColfortable2, False)
+        tabSet.Relations.Add(rel1)
 
         ' Created with constraints: SD_ID must be unique, and every non-null UE_SD_ID must exist
         ' in SubjDaten, or adding the row throws.
-        Dim drubei = New DataRelation("rel2", SDIDCol, UESDIDCol)
-        tabSet.Relations.Add(drubei)
+        Dim rel2 = New DataRelation("rel2", SDIDCol, UESDIDCol)
+        tabSet.Relations.Add(rel2)
 
         'Hier werden die Columns für die Schulddaten des Schülers angelegt
         SUBtab.Columns.Add(New DataColumn("Url", GetType(String))) 'Url-Schule

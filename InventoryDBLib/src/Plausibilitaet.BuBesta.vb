@@ -349,35 +349,35 @@ Partial Public Class Plausibilitaet
         Dim strInsertQuery As String = "INSERT INTO BU_BESTA" _
 & "(BuchId,ISBNNr,Buchtitel1,Buchtitel2,Herausgeber,Fach,Auflage,Jahrgang,Listenpreis,SchulEKPreis,SchuelerEKPreis,SchulartKZ,Anzahl,Mindestbestand,Bestellbestand,fuer_Schueler,fuer_Lehrer,BuchJN,Jahrgang_ab,Jahrgang_bis,entliehen,verkauft,verschwunden,Lagerbestand,LagerbestStr,Preis_ms,KeinePauRueck,VerlagsBestNr,Bemerkungen,Autoren,InventurJN,BeschDat,ORT_ID,PROFIL_ID,LongLast) VALUES " _
 & "('" & EscapeSqlLiteral(tmp("BuchId").ToString()) _
-& "','" & CStr(ClearISBN(tmp("ISBNNr").ToString().Replace("'", "''"))) _
-& "','" & CStr(Trim(Left(tmp("Buchtitel1").ToString(), 254).Replace("'", "''"))) _
-& "','" & CStr(Trim(Left(tmp("Buchtitel2").ToString(), 254).Replace("'", "''"))) _
-& "','" & CStr(Trim(Left(tmp("Herausgeber").ToString(), 254).Replace("'", "''"))) _
-& "','" & CStr(Trim(Left(tmp("Fach").ToString(), 254).Replace("'", "''"))) _
-& "','" & CStr(Trim(tmp("Auflage").ToString().Replace("'", "''"))) _
-& "','" & CStr(Trim(tmp("Jahrgang").ToString().Replace("'", "''"))) _
-& "','" & CStr(Trim(Left(tmp("Listenpreis").ToString().Replace("€", ""), 254).Replace("'", "''"))) _
-& "','" & CStr(Trim(Left(tmp("SchulEKPreis").ToString().Replace("€", ""), 254).Replace("'", "''"))) _
-& "','" & CStr(Trim(Left(tmp("SchuelerEKPreis").ToString().Replace("€", ""), 254).Replace("'", "''"))) _
-& "','" & CStr(Trim(Left(tmp("SchulartKZ").ToString(), 254).Replace("'", "''"))) _
-& "','" & CStr(EscapeSqlLiteral(tmp("Anzahl").ToString())) _
-& "','" & CStr(Left(tmp("Mindestbestand").ToString(), 254).Replace("'", "''")) _
-& "','" & CStr(Left(tmp("Bestellbestand").ToString(), 254).Replace("'", "''")) _
-& "','" & CStr(EscapeSqlLiteral(tmp("fuer_Schueler").ToString())) _
-& "','" & CStr(EscapeSqlLiteral(tmp("fuer_Lehrer").ToString())) _
-& "','" & CStr(EscapeSqlLiteral(tmp("BuchJN").ToString())) _
-& "','" & CStr(EscapeSqlLiteral(tmp("Jahrgang_ab").ToString())) _
-& "','" & CStr(EscapeSqlLiteral(tmp("Jahrgang_bis").ToString())) _
-& "','" & CStr(EscapeSqlLiteral(tmp("entliehen").ToString())) _
-& "','" & CStr(EscapeSqlLiteral(tmp("verkauft").ToString())) _
-& "','" & CStr(EscapeSqlLiteral(tmp("verschwunden").ToString())) _
-& "','" & CStr(Left(tmp("Lagerbestand").ToString(), 254).Replace("'", "''")) _
-& "','" & CStr(Left(tmp("LagerbestStr").ToString(), 254).Replace("'", "''")) _
-& "','" & CStr(EscapeSqlLiteral(tmp("Preis_ms").ToString())) _
-& "','" & CStr(EscapeSqlLiteral(tmp("KeinePauRueck").ToString())) _
-& "','" & CStr(Left(tmp("VerlagsBestNr").ToString(), 254).Replace("'", "''")) _
-& "','" & CStr(Left(tmp("Bemerkungen").ToString(), 254).Replace("'", "''")) _
-& "','" & CStr(Left(tmp("Autoren").ToString(), 254).Replace("'", "''")) _
+& "','" & ClearISBN(tmp("ISBNNr").ToString().Replace("'", "''")) _
+& "','" & Trim(Left(tmp("Buchtitel1").ToString(), 254).Replace("'", "''")) _
+& "','" & Trim(Left(tmp("Buchtitel2").ToString(), 254).Replace("'", "''")) _
+& "','" & Trim(Left(tmp("Herausgeber").ToString(), 254).Replace("'", "''")) _
+& "','" & Trim(Left(tmp("Fach").ToString(), 254).Replace("'", "''")) _
+& "','" & Trim(tmp("Auflage").ToString().Replace("'", "''")) _
+& "','" & Trim(tmp("Jahrgang").ToString().Replace("'", "''")) _
+& "','" & Trim(Left(tmp("Listenpreis").ToString().Replace("€", ""), 254).Replace("'", "''")) _
+& "','" & Trim(Left(tmp("SchulEKPreis").ToString().Replace("€", ""), 254).Replace("'", "''")) _
+& "','" & Trim(Left(tmp("SchuelerEKPreis").ToString().Replace("€", ""), 254).Replace("'", "''")) _
+& "','" & Trim(Left(tmp("SchulartKZ").ToString(), 254).Replace("'", "''")) _
+& "','" & EscapeSqlLiteral(tmp("Anzahl").ToString()) _
+& "','" & Left(tmp("Mindestbestand").ToString(), 254).Replace("'", "''") _
+& "','" & Left(tmp("Bestellbestand").ToString(), 254).Replace("'", "''") _
+& "','" & EscapeSqlLiteral(tmp("fuer_Schueler").ToString()) _
+& "','" & EscapeSqlLiteral(tmp("fuer_Lehrer").ToString()) _
+& "','" & EscapeSqlLiteral(tmp("BuchJN").ToString()) _
+& "','" & EscapeSqlLiteral(tmp("Jahrgang_ab").ToString()) _
+& "','" & EscapeSqlLiteral(tmp("Jahrgang_bis").ToString()) _
+& "','" & EscapeSqlLiteral(tmp("entliehen").ToString()) _
+& "','" & EscapeSqlLiteral(tmp("verkauft").ToString()) _
+& "','" & EscapeSqlLiteral(tmp("verschwunden").ToString()) _
+& "','" & Left(tmp("Lagerbestand").ToString(), 254).Replace("'", "''") _
+& "','" & Left(tmp("LagerbestStr").ToString(), 254).Replace("'", "''") _
+& "','" & EscapeSqlLiteral(tmp("Preis_ms").ToString()) _
+& "','" & EscapeSqlLiteral(tmp("KeinePauRueck").ToString()) _
+& "','" & Left(tmp("VerlagsBestNr").ToString(), 254).Replace("'", "''") _
+& "','" & Left(tmp("Bemerkungen").ToString(), 254).Replace("'", "''") _
+& "','" & Left(tmp("Autoren").ToString(), 254).Replace("'", "''") _
 & "','" & Left(tmp("InventurJN").ToString(), 1).Replace("'", "''") _
 & "','" & Left(tmp("BeschDat").ToString(), 50).Replace("'", "''") _
 & "'," & SqlNumericLiteral(OrtId) _
@@ -465,17 +465,17 @@ Partial Public Class Plausibilitaet
         End Try
 
         Dim strInsertQuery As String = "INSERT INTO BU_BESTA(BuchID,ISBNNr,Buchtitel1,Buchtitel2,Herausgeber,SchulEKPreis,Fach,Auflage,Jahrgang,Bemerkungen,Autoren ) VALUES (" _
- & "'" & CStr(EscapeSqlLiteral(Add10Null(tmp("Id").ToString()))) _
- & "','" & CStr(tmp("ISBN").ToString().Replace("'", "''")) _
- & "','" & CStr(Left(tmp("Titel1").ToString(), 254).Replace("'", "''")) _
- & "','" & CStr(Left(tmp("Titel2").ToString(), 254).Replace("'", "''")) _
- & "','" & CStr(Left(tmp("Verlag").ToString(), 254).Replace("'", "''")) _
- & "','" & CStr(EscapeSqlLiteral(Left(preis, 254))) _
- & "','" & CStr(Fach) _
- & "','" & CStr(Auflage) _
-& "','" & CStr(Jahrgang) _
- & "','" & CStr(Left(tmp("Bemerkungen").ToString(), 254).Replace("'", "''")) _
-& "','" & CStr(Left(tmp("Autor").ToString(), 254).Replace("'", "''")) _
+ & "'" & EscapeSqlLiteral(Add10Null(tmp("Id").ToString())) _
+ & "','" & tmp("ISBN").ToString().Replace("'", "''") _
+ & "','" & Left(tmp("Titel1").ToString(), 254).Replace("'", "''") _
+ & "','" & Left(tmp("Titel2").ToString(), 254).Replace("'", "''") _
+ & "','" & Left(tmp("Verlag").ToString(), 254).Replace("'", "''") _
+ & "','" & EscapeSqlLiteral(Left(preis, 254)) _
+ & "','" & Fach _
+ & "','" & Auflage _
+& "','" & Jahrgang _
+ & "','" & Left(tmp("Bemerkungen").ToString(), 254).Replace("'", "''") _
+& "','" & Left(tmp("Autor").ToString(), 254).Replace("'", "''") _
 & "' )"
         _ExecQuery.ExecQuery(strInsertQuery, 0)
 

@@ -314,7 +314,7 @@ Partial Public Class Plausibilitaet
         tmp.Id = GetNewIdBU_Mahnwesen()
 
 
-        Dim sqlstring As String = "INSERT INTO BU_MAHNWESEN (MW_ID,MW_SCH_ID ,MW_BU_INDI_ID ,MW_STATUS ,MW_BEMERKUNG,MW_DAT_ANLAGE,MW_DAT_BEARBEITET) VALUES('" & tmp.Id.ToString & "','" & EscapeSqlLiteral(CStr(tmp.PersonID)) & "','" & EscapeSqlLiteral(CStr(tmp.ExemplarId)) & "','" & CInt(tmp.Status) & "','" & Left(tmp.Bemerkung.ToString, 254).Replace("'", "''") & "','" & DateAndTime.Now.ToShortDateString & "','" & DateAndTime.Now.ToShortDateString & "')"
+        Dim sqlstring As String = "INSERT INTO BU_MAHNWESEN (MW_ID,MW_SCH_ID ,MW_BU_INDI_ID ,MW_STATUS ,MW_BEMERKUNG,MW_DAT_ANLAGE,MW_DAT_BEARBEITET) VALUES('" & tmp.Id.ToString & "','" & EscapeSqlLiteral(tmp.PersonID) & "','" & EscapeSqlLiteral(tmp.ExemplarId) & "','" & CInt(tmp.Status) & "','" & Left(tmp.Bemerkung.ToString, 254).Replace("'", "''") & "','" & DateAndTime.Now.ToShortDateString & "','" & DateAndTime.Now.ToShortDateString & "')"
         Me._ExecQuery.ExecQuery(sqlstring, 0)
 
         Return tmp.Id.ToString
@@ -325,7 +325,7 @@ Partial Public Class Plausibilitaet
         Dim sqlstring As String
         ' MW_DAT_ANLAGE is left unchanged and MW_DAT_BEARBEITET is set to today. Bemerkung
         ' is cut to 254 characters before its quotes are doubled.
-        sqlstring = "UPDATE  BU_MAHNWESEN SET  MW_SCH_ID =  '" & EscapeSqlLiteral(CStr(tmp.PersonID)) & "', MW_BU_INDI_ID =  '" & EscapeSqlLiteral(CStr(tmp.ExemplarId)) & "', MW_STATUS =  '" & CStr(tmp.Status) & "', MW_DAT_BEARBEITET =  '" & DateAndTime.Now.ToShortDateString & "', MW_BEMERKUNG =  '" & Left(tmp.Bemerkung, 254).Replace("'", "''") & "' WHERE MW_ID = " & tmp.Id.ToString & ""
+        sqlstring = "UPDATE  BU_MAHNWESEN SET  MW_SCH_ID =  '" & EscapeSqlLiteral(tmp.PersonID) & "', MW_BU_INDI_ID =  '" & EscapeSqlLiteral(tmp.ExemplarId) & "', MW_STATUS =  '" & CStr(tmp.Status) & "', MW_DAT_BEARBEITET =  '" & DateAndTime.Now.ToShortDateString & "', MW_BEMERKUNG =  '" & Left(tmp.Bemerkung, 254).Replace("'", "''") & "' WHERE MW_ID = " & tmp.Id.ToString & ""
 
         Return Me._ExecQuery.ExecQuery(sqlstring, 0)
 
@@ -362,7 +362,7 @@ Partial Public Class Plausibilitaet
         Dim sqlstring As String
         ' Name and remark are cut to 254 characters before their quotes are doubled. Without a
         ' LagerArt the stored type is kept.
-        Dim art As String = If(tmp.LagerArt Is Nothing, "OR_ART", "'" & CStr(tmp.LagerArt.Id) & "'")
+        Dim art As String = If(tmp.LagerArt Is Nothing, "OR_ART", "'" & tmp.LagerArt.Id & "'")
         sqlstring = "UPDATE  BU_ORTE SET  OR_BEZEICHNUNG =  '" & Left(tmp.Bezeichnung, 254).Replace("'", "''") & "', OR_BEMERKUNG =  '" & Left(tmp.Bemerkung, 254).Replace("'", "''") & "', OR_ART =  " & art & " WHERE OR_ID = " & tmp.Id.ToString & ""
         Return Me._ExecQuery.ExecQuery(sqlstring, 0)
 

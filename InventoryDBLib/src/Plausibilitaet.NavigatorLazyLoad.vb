@@ -188,14 +188,14 @@ Partial Public Class Plausibilitaet
                     ' the key. DISTINCT turns one row per student into one row per class.
                     ' Bezeichnung goes in unquoted, so it must be a literal the database accepts
                     ' for aktschuljahr.
-                    SQL = "SELECT distinct Klasse as bezeichnung,Klasse as id from schueler where aktschuljahr=" & CStr(schuljahr_id.Bezeichnung) & " order by Klasse"
+                    SQL = "SELECT distinct Klasse as bezeichnung,Klasse as id from schueler where aktschuljahr=" & schuljahr_id.Bezeichnung & " order by Klasse"
                     datentabelle = _ExecQuery.ExecQueryDTAdapter(SQL, 1)
 
                 Case helper.HostProgramm.ASV
                     ' ASV filters by the school year's Bezeichnung, not its Id, with single quotes
                     ' doubled. schemaASV is placed in front of the table name exactly as it is.
                     SQL = "SELECT id,klassenname as bezeichnung FROM " & schemaASV & "svp_klasse  " &
-                                          " Where svp_klasse.schule_schuljahr_id = '" & Replace(CStr(schuljahr_id.Bezeichnung), "'", "''") & "'" &
+                                          " Where svp_klasse.schule_schuljahr_id = '" & Replace(schuljahr_id.Bezeichnung, "'", "''") & "'" &
                                           "   ORDER BY svp_klasse.klassenname"
                     datentabelle = _ExecQuery.ExecQueryDTAdapter(SQL, 1)
 

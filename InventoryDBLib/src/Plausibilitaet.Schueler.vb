@@ -236,7 +236,7 @@ Partial Public Class Plausibilitaet
 
 
                         Dim schildId As Long
-                        If Not Long.TryParse(Trim(CStr(schid)), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, schildId) Then
+                        If Not Long.TryParse(Trim(schid), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, schildId) Then
                             Throw New ArgumentException("SchuelerId ist keine Zahl: " & schid)
                         End If
                         sql = "select * from schueler where id=" & schildId.ToString(System.Globalization.CultureInfo.InvariantCulture)
@@ -256,7 +256,7 @@ Partial Public Class Plausibilitaet
                 Else
 
 
-                    sql = "select schueler.*, schueler_in_klassen.*, *  from ( schueler_in_klassen INNER JOIN schueler ON schueler_in_klassen.schueler_id = schueler.id) where schueler.id = '" & Replace(Trim(CStr(schid)), "'", "''") & "'"
+                    sql = "select schueler.*, schueler_in_klassen.*, *  from ( schueler_in_klassen INNER JOIN schueler ON schueler_in_klassen.schueler_id = schueler.id) where schueler.id = '" & Replace(Trim(schid), "'", "''") & "'"
                     dt = _ExecQuery.ExecQueryDTAdapter(sql, 0)
 
                 End If

@@ -35,7 +35,7 @@ Partial Public Class APT_LLPrintExec
                     newRow("SubjVorname") = rowInstance("vorname").ToString
                     newRow("SubjNachname") = rowInstance("name").ToString
 
-                    dtInstance = CType(ds.Tables("SubjDaten"), DataTable)
+                    dtInstance = ds.Tables("SubjDaten")
                     InitSchuldatenDruck(dtInstance, newRow)
 
                     ' SD_ID and SD_KLA_ID both take the 1-based running index. The same index goes
@@ -91,7 +91,7 @@ Partial Public Class APT_LLPrintExec
                         newRow("SubjVorname") = persTemp.Vorname
                         newRow("SubjNachname") = persTemp.Name
 
-                        dtInstance = CType(ds.Tables("SubjDaten"), DataTable)
+                        dtInstance = ds.Tables("SubjDaten")
                         InitSchuldatenDruck(dtInstance, newRow)
 
                         newRow("SD_ID") = index
@@ -115,7 +115,7 @@ Partial Public Class APT_LLPrintExec
                         newRow("SubjVorname") = rowInstance("vorname").ToString
                         newRow("SubjNachname") = rowInstance("schuelername").ToString
 
-                        dtInstance = CType(ds.Tables("SubjDaten"), DataTable)
+                        dtInstance = ds.Tables("SubjDaten")
                         InitSchuldatenDruck(dtInstance, newRow)
 
                         newRow("SD_ID") = index

@@ -66,13 +66,13 @@ Partial Public Class APT_LLPrintExec
                     row("SubjOrt") = sus.Ort
 
                     ' Schule
-                    row("Schulname") = Trim(m_Plausi.m_Schulname).ToString
-                    row("Strasse") = Trim(m_Plausi.m_SchStr).ToString
-                    row("PLZ") = Trim(m_Plausi.m_Schplz).ToString
-                    row("Ort") = Trim(m_Plausi.m_SchOrt).ToString
-                    row("Telefon") = Trim(m_Plausi.m_Schtel).ToString
-                    row("FaxNummer") = Trim(m_Plausi.m_Schfax).ToString
-                    row("EMail") = Trim(m_Plausi.m_SchMail).ToString
+                    row("Schulname") = Trim(m_Plausi.m_Schulname)
+                    row("Strasse") = Trim(m_Plausi.m_SchStr)
+                    row("PLZ") = Trim(m_Plausi.m_Schplz)
+                    row("Ort") = Trim(m_Plausi.m_SchOrt)
+                    row("Telefon") = Trim(m_Plausi.m_Schtel)
+                    row("FaxNummer") = Trim(m_Plausi.m_Schfax)
+                    row("EMail") = Trim(m_Plausi.m_SchMail)
 
                     ds.Tables("SubjDaten").Rows.Add(row)
 

@@ -250,13 +250,13 @@ Partial Public Class APT_LLPrintExec
             tmprow.Item("SD_KLA_ID") = 0
             ' Trim turns a Nothing option value into an empty string, so an unset option prints
             ' empty rather than null.
-            tmprow.Item("Schulname") = Trim(m_Plausi._optionen.Schulname).ToString
-            tmprow.Item("Strasse") = Trim(m_Plausi._optionen.Strasse).ToString
-            tmprow.Item("PLZ") = Trim(m_Plausi._optionen.PLZ).ToString
-            tmprow.Item("Ort") = Trim(m_Plausi._optionen.Ort).ToString
-            tmprow.Item("Telefon") = Trim(m_Plausi._optionen.Telefon).ToString
-            tmprow.Item("FaxNummer") = Trim(m_Plausi._optionen.Fax).ToString
-            tmprow.Item("EMail") = Trim(m_Plausi._optionen.Email).ToString
+            tmprow.Item("Schulname") = Trim(m_Plausi._optionen.Schulname)
+            tmprow.Item("Strasse") = Trim(m_Plausi._optionen.Strasse)
+            tmprow.Item("PLZ") = Trim(m_Plausi._optionen.PLZ)
+            tmprow.Item("Ort") = Trim(m_Plausi._optionen.Ort)
+            tmprow.Item("Telefon") = Trim(m_Plausi._optionen.Telefon)
+            tmprow.Item("FaxNummer") = Trim(m_Plausi._optionen.Fax)
+            tmprow.Item("EMail") = Trim(m_Plausi._optionen.Email)
         Catch ex As Exception
             MessageBox.Show("InitSchuldatenDruck" + ex.Message)
         End Try

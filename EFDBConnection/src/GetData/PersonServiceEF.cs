@@ -572,7 +572,7 @@ namespace EFDBConnection.GetData
                         {
                             // Group members who are interns get the group name as their class
                             // label.
-                            if (p.personArt == PersonArt.Praktikant) ((Schueler)((Praktikant)p)).KlassenKZ = _gruppe.bezeichnung;
+                            if (p.personArt == PersonArt.Praktikant) ((Praktikant)p).KlassenKZ = _gruppe.bezeichnung;
                             grp.Personen.Add(p);
                         }
                     }

@@ -343,7 +343,7 @@ namespace EFDBConnection.GetData
                 foreach (var item in praktikant)
                 {
                     var invpr = Mapping.MapPerson(item);
-                    ((Person)invpr).KonfessKnz.Id = item.konfession;
+                    invpr.KonfessKnz.Id = item.konfession;
                     klas.Personen.Add(invpr);
                 }
             }

@@ -1169,7 +1169,7 @@ namespace EFDBConnection.GetData
                                                 tempskla.schueler_id = tempsasschu.id;
                                                 // The class reference comes from the klasse-id
                                                 // attribute, not from the element text.
-                                                tempskla.klasse_id = ((XmlElement)node4).GetAttribute("klasse-id");
+                                                tempskla.klasse_id = node4.GetAttribute("klasse-id");
                                                 break;
 
                                             default:

@@ -50,7 +50,7 @@ namespace EFDBConnection.GetData
         {
             try
             {
-                BitmapImage bitmap = LoadPictureFromFile(filePathname) as BitmapImage;
+                BitmapImage bitmap = LoadPictureFromFile(filePathname);
                 if (bitmap != null)
                 {
                     // The name is the text after the last backslash, with every ".jpg" removed

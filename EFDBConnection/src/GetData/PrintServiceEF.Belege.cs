@@ -258,7 +258,7 @@ namespace EFDBConnection.GetData
 
                     // MapPrintDataSchuelerUEAP reads the person from _aktuellePerson, so it has to
                     // be set before each row is mapped.
-                    _aktuellePerson = ((Entities.Person)item);
+                    _aktuellePerson = item;
                     DataRow row = ds.Tables["UEAP"].NewRow();
 
                     InitUEAPDruck(ref row);
@@ -312,7 +312,7 @@ namespace EFDBConnection.GetData
                 // The study material is fetched again only when its id differs from the last one.
                 // For a list sorted by IdLernmittel this means one lookup per title, not one per
                 // copy.
-                if (fullLernmittelDB == null || ((InvBase)fullLernmittelDB).Id != exemplar.IdLernmittel)
+                if (fullLernmittelDB == null || fullLernmittelDB.Id != exemplar.IdLernmittel)
                 {
                     fullLernmittelDB = _serviceLernmittel.GetLernmittelById(exemplar.IdLernmittel);
                 }
@@ -348,7 +348,7 @@ namespace EFDBConnection.GetData
             {
                 DataRow row = ds.Tables["UEAP"].NewRow();
 
-                if (lm == null || ((InvBase)lm).Id != item.IdLernmittel)
+                if (lm == null || lm.Id != item.IdLernmittel)
                 {
                     lm = _serviceLernmittel.GetLernmittelById(item.IdLernmittel);
                 }

@@ -296,10 +296,10 @@ namespace EFDBConnection.GetData
                             var temp3 = dbContext.BU_Indi.Where(u => u.id == entry.exemplarid).FirstOrDefault();
                             if (temp3 != null)
                             {
-                                InvBase lernmittel = Mapping.MapLernmittel(t);
-                                InvBase exemplar = Mapping.MapExemplar(temp3);
+                                Lernmittel lernmittel = Mapping.MapLernmittel(t);
+                                Exemplar exemplar = Mapping.MapExemplar(temp3);
 
-                                SubjDatenExtraMappingLM((Lernmittel)lernmittel, (Exemplar)exemplar, drUeap);
+                                SubjDatenExtraMappingLM(lernmittel, exemplar, drUeap);
                             }
                         }
 

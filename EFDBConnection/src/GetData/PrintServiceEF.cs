@@ -613,9 +613,9 @@ namespace EFDBConnection.GetData
                 {
                     try
                     {
-                        // This cast assumes personArt holds a valid PersonArt value. Values not
+                        // personArt values that are not
                         // listed leave the row unchanged.
-                        switch ((PersonArt)_aktuellePerson.personArt)
+                        switch (_aktuellePerson.personArt)
                         {
                             case PersonArt.Lehrer:
                                 if (tmprow.Table.Columns.Contains("Klassenbezeichnung"))
@@ -647,10 +647,10 @@ namespace EFDBConnection.GetData
                                 {
                                     if (tmprow.Table.Columns.Contains("Klassenbezeichnung"))
                                     {
-                                        // Praktikant is cast through Schueler to reach KlassenKZ.
+                                        // KlassenKZ is read through a cast to Praktikant.
                                         // If the cast fails, the inner catch logs it and the name
                                         // fields below are still filled.
-                                        tmprow["Klassenbezeichnung"] = ((Schueler)(Praktikant)_aktuellePerson).KlassenKZ;
+                                        tmprow["Klassenbezeichnung"] = ((Praktikant)_aktuellePerson).KlassenKZ;
                                     }
                                 }
                                 break;

@@ -772,21 +772,21 @@ namespace WpfInventory
 
         void eventPersonProperties_PraktikantCreated(object sender, EventArgs e)
         {
-            Schueler neuerPraktikant = (Schueler)(object)sender;
+            Schueler neuerPraktikant = (Schueler)sender;
             _container.Resolve<trvNavigatorVM>().SetNewPraktikant(neuerPraktikant);
             _container.Resolve<VorgangBuchenVM>(name: "VorgBvm").SetSelectedInvBaseObj(neuerPraktikant);
         }
 
         void eventPersonProperties_NewPraktikantChoosen(object sender, EventArgs e)
         {
-            Schueler praktikant = (Schueler)(object)sender;
+            Schueler praktikant = (Schueler)sender;
             // Choosing a new intern clears the booking selection until the intern is created.
             _container.Resolve<VorgangBuchenVM>(name: "VorgBvm").SetSelectedInvBaseObj(null);
         }
 
         void eventPersonProperties_PraktikantDeleted(object sender, EventArgs e)
         {
-            Schueler loeschPraktikant = (Schueler)(object)sender;
+            Schueler loeschPraktikant = (Schueler)sender;
             _container.Resolve<trvNavigatorVM>().DeletePraktikant(loeschPraktikant);
         }
 

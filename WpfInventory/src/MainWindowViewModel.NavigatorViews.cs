@@ -190,7 +190,7 @@ namespace WpfInventory {
                     DrucklistenDbVM _drucklistenDbVM = _container.Resolve<DrucklistenDbVM>();
                     // The class for the print list is taken from the person node's parent. This
                     // relies on the parent always being a class/group node.
-                    MetaKlasse klasse = ((KlaGrupVM)((TreeViewItemVM)((PersonVM)sender).Parent)).KlasseOderGruppe;
+                    MetaKlasse klasse = ((KlaGrupVM)((PersonVM)sender).Parent).KlasseOderGruppe;
                     _drucklistenDbVM.SetNewPerson(NavigatorSelectedItem, klasse);
                 }
                 if (_AktuellerView == InventoryFunktionen.Dokumente) {

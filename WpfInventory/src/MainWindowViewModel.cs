@@ -233,7 +233,7 @@ namespace WpfInventory
                         // registers it under its concrete type, so code that resolves
                         // ConfigurationService directly gets that same configured object.
                         var configService = (ConfigurationService)_container.Resolve<IConfigurationService>();
-                        _container.RegisterInstance(((ConfigurationService)configService));
+                        _container.RegisterInstance(configService);
 
                         configService.SetConfigurationDatabase(_configurationDatabase, _container);
 

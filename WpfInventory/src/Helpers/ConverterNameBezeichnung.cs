@@ -48,7 +48,7 @@ namespace WpfInventory.Helpers
             if (myvalues.Length > 2)
             {
                 string nachname = myvalues[myvalues.Length - 1];
-                string first = (string)myvalues[0];
+                string first = myvalues[0];
                 for (int i = 1; i < myvalues.Length - 1; i++)
                 {
                     first = first + " " + myvalues[i];

@@ -37,7 +37,7 @@ namespace WpfInventory.Views
             foreach(Entities.Exemplar element in parent.ListLernmittel)
             {
                 InventoryBibliothek.InvBase baseExt;
-                baseExt = (InventoryBibliothek.InvBase)element;
+                baseExt = element;
 
                 baseExt.isSelected = !baseExt.isSelected;
             }

@@ -50,7 +50,7 @@ namespace WpfInventory.Views
                         // The date is parsed with the current culture; any payment date up to the
                         // day after it counts as unset.
                         DateTime datumAlt = DateTime.Parse("01.01.1900");
-                        var listExemplareStauk = vm._lernmittelService.GetExemplarePerson(lm.Exemplare[0].IdLeihnehmer,((Exemplar)lm.Exemplare[0]).personArt);
+                        var listExemplareStauk = vm._lernmittelService.GetExemplarePerson(lm.Exemplare[0].IdLeihnehmer,lm.Exemplare[0].personArt);
                         foreach (Exemplar ex in listExemplareStauk)
                         {
                             // Only sold copies without a real payment date get today's date;

@@ -640,8 +640,8 @@ namespace WpfInventory.Views
                 {
 
                     ErrorManager err = new ErrorManager(false, "", "");
-                    Plausibilitaet pl = new Plausibilitaet((OptionenObj)null, err, (string)null, (IExecQuery)null, (string)null, "",
-                        false, (Action)null, (Action<double>)null, (ConfigurationDatabase)null);
+                    Plausibilitaet pl = new Plausibilitaet(null, err, null, null, null, "",
+                        false, null, null, null);
                     DataService dbService = (DataService)_container.Resolve<IDataService>();
                     global::InventoryDBLib.ImpAssWin imAs = new global::InventoryDBLib.ImpAssWin(helper.enumImpAssWin.importASVSax, dbService.b.db);
                     imAs.ShowDialog();

@@ -33,7 +33,7 @@ namespace WpfInventory.Views
                 return;
             }
 
-            if (((Users)vm.selectedUser).passwort != vm.enteredPasswort)
+            if (vm.selectedUser.passwort != vm.enteredPasswort)
             {
                 vm.ErrorMsg = "Passwort falsch!";
                 return;

@@ -337,7 +337,7 @@ namespace WpfInventory.Views
             {
                 return false;
             }
-            Person tmpSchueler = (Person)AktuellesPersObjekt;
+            Person tmpSchueler = AktuellesPersObjekt;
             if (tmpSchueler.personArt == PersonArt.Praktikant)
             {
                 if (tmpSchueler.hasChanges)

@@ -33,7 +33,7 @@ namespace Entities
 
         public void InitFromExemplar(Exemplar obj)
         {
-            Exemplar tmp = (Exemplar)obj;
+            Exemplar tmp = obj;
             this.IdLernmittel = tmp.Id ;
             // Titel and ISBN are only overwritten when the copy has a value. Otherwise any earlier
             // value is kept.

@@ -71,7 +71,7 @@ namespace WpfInventory.Common.Services
             if (string.IsNullOrEmpty(p.Id))
             {
                 // insert
-                string newId = this.b.db.getDB_bu_paket_ID() as string;
+                string newId = this.b.db.getDB_bu_paket_ID();
                 this.b.db.insertDB_bu_paket(newId, p.Bezeichnung, p.Schulart, p.Fach, p.Jahrgang, p.SortOrder);
             }
             else

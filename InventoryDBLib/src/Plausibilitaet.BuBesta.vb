@@ -265,9 +265,8 @@ Partial Public Class Plausibilitaet
         Try
 
             Dim strQuery As String = "select * from bu_besta where buchid ='" & EscapeSqlLiteral(BuchID) & "'"
-            Dim BuchViaID As DataTable = _ExecQuery.ExecQueryDTAdapter(strQuery, 0)
             ' An empty table means no match. Nothing means the query failed.
-            Return BuchViaID
+            Return _ExecQuery.ExecQueryDTAdapter(strQuery, 0)
         Catch ex As Exception
 
         End Try

@@ -17,8 +17,7 @@ Partial Public Class Plausibilitaet
         ' A non-integer KlassenId throws from FormatSqlIdLiteral to the caller before any query
         ' runs.
         query = " Select * from klassen where id =" & FormatSqlIdLiteral(KlassenId)
-        Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(query, 0)
-        Return dt
+        Return _ExecQuery.ExecQueryDTAdapter(query, 0)
     End Function
 
     Public Function checkLehrerExistsVIAKZ(LehrerKZ As String) As DataTable
@@ -26,8 +25,7 @@ Partial Public Class Plausibilitaet
 
         ' The teacher code is matched against the id column, with single quotes doubled.
         query = " Select * from lehrer where id ='" & Replace(LehrerKZ, "'", "''") & "'"
-        Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(query, 0)
-        Return dt
+        Return _ExecQuery.ExecQueryDTAdapter(query, 0)
     End Function
 
     Public Function insertDBKlassenExcelimport(row As DataRow, Optional ByVal klassenBezeich As String = "", Optional ByVal schid As String = "") As Boolean
@@ -423,8 +421,7 @@ Partial Public Class Plausibilitaet
 
         End If
 
-        Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(query, 0)
-        Return dt
+        Return _ExecQuery.ExecQueryDTAdapter(query, 0)
     End Function
 
 
@@ -436,8 +433,7 @@ Partial Public Class Plausibilitaet
             ' with its own separator. ASV queries use connection index 1.
             query = "select id,schulart_kurzform,dienststellenname,schullogo from " & schemaASV & "svp_schule_stamm where id<>'sys'"
 
-            Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(query, 1)
-            Return dt
+            Return _ExecQuery.ExecQueryDTAdapter(query, 1)
         End If
 
         Return Nothing
@@ -447,27 +443,23 @@ Partial Public Class Plausibilitaet
         Dim query As String = ""
         If m_HostAnwendung = HostProgramm.SVP Then
             query = "Select id, schuljahr from schuljahre  order by rangfolge desc"
-            Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(query, 0)
-            Return dt
+            Return _ExecQuery.ExecQueryDTAdapter(query, 0)
         ElseIf m_HostAnwendung = HostProgramm.ASV Then
             query = " Select svp_wl_schuljahr.id,svp_schule_schuljahr.id as SSid,schule_stamm_id , schuljahr_id , kurzform   from " & schemaASV & "svp_schule_schuljahr  inner join    " & schemaASV & "svp_wl_schuljahr    on svp_schule_schuljahr.schuljahr_id = svp_wl_schuljahr.id "
 
-            Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(query, 1)
-            Return dt
+            Return _ExecQuery.ExecQueryDTAdapter(query, 1)
         ElseIf m_HostAnwendung = HostProgramm.Atlantis Then
             ' This sorts on the current-year flag first, then by year descending within each flag
             ' value.
             query = "Select sj_id as id, schul_jahr as schuljahr, schul_jahr_akt_jn as rangfolge from schuljahr  order by schul_jahr_akt_jn ,schul_jahr desc"
-            Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(query, 0)
-            Return dt
+            Return _ExecQuery.ExecQueryDTAdapter(query, 0)
         ElseIf m_HostAnwendung = HostProgramm.SPlan Or m_HostAnwendung = HostProgramm.Standalone Then
             ' Callers must handle Nothing: Standalone and SPlan have no school-year table to read
             ' here.
             Return Nothing
         ElseIf m_HostAnwendung = HostProgramm.Schild Then
             query = " SELECT distinct schueler.AktSchuljahr as schuljahr FROM schueler ORDER BY schueler.AktSchuljahr DESC;"
-            Dim dt As DataTable = _ExecQuery.ExecQueryDTAdapter(query, 1)
-            Return dt
+            Return _ExecQuery.ExecQueryDTAdapter(query, 1)
         Else
             EM.ErrorHandling(New Exception(), "not implemented error#56732")
         End If

@@ -193,8 +193,7 @@ Partial Public Class Plausibilitaet
             p.Value = Now()
             params.Add(p)
 
-            Dim ret As Integer = _ExecQuery.ExecQuery(sqlStr, params, 0)
-            Return ret
+            Return _ExecQuery.ExecQuery(sqlStr, params, 0)
 
         ElseIf m_HostAnwendung = helper.HostProgramm.Standalone Or m_HostAnwendung = helper.HostProgramm.SPlan Or m_HostAnwendung = helper.HostProgramm.Schild Then
             ' Here Datum is written as Now.ToString(), so its format follows the current culture

@@ -621,8 +621,7 @@ namespace WpfInventory.Common.Services
         {
             // The stream is left open because GDI+ may need it for the lifetime of the returned
             // Image.
-            Image returnImage = Image.FromStream(new MemoryStream(byteArrayIn));
-            return returnImage;
+            return Image.FromStream(new MemoryStream(byteArrayIn));
         }
 
         public BitmapSource ByteToBitmapSource(byte[] image)

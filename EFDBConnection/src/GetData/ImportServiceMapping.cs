@@ -2534,8 +2534,7 @@ namespace EFDBConnection.GetData
             try
             {
 
-                enumLernmittelZustand ret = (enumLernmittelZustand)Enum.Parse(typeof(enumLernmittelZustand), v, true);
-                return ret;
+                return (enumLernmittelZustand)Enum.Parse(typeof(enumLernmittelZustand), v, true);
             }
             catch (Exception ex)
             {

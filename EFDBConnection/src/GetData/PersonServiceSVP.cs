@@ -104,8 +104,7 @@ namespace EFDBConnection.GetData
             {
                 return null;
             }
-                            var person= Mapping.MapPerson(personDB);
-                            return person;
+                            return Mapping.MapPerson(personDB);
                         }
 
                     case PersonArt.Schueler:
@@ -143,8 +142,7 @@ namespace EFDBConnection.GetData
                             {
                                 return null;
                             }
-                            var person = Mapping.MapPerson(personDB);
-                            return person;
+                            return Mapping.MapPerson(personDB);
                         }
 
                     // Guests are never resolved here.

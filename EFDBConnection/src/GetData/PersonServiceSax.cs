@@ -362,9 +362,7 @@ namespace EFDBConnection.GetData
 
         private Lehrer GetKlassenLehrer(string IdKlasse)
         {
-            Lehrer res = null;
-
-            return res;
+            return null;
         }
 
         public List<MetaKlasse> GetNavigatorSchuljahr(string Schuljahr)

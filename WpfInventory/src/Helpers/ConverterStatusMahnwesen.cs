@@ -29,8 +29,7 @@ namespace WpfInventory.Helpers
 
             // Copies not returned are green until the deadline passes, red from then on, compared
             // with the local clock.
-            var result= exemplar.RueckgabeDatum > DateTime.Now ? new SolidColorBrush(Colors.Green):  new SolidColorBrush(Colors.Red);
-                return result;
+            return exemplar.RueckgabeDatum > DateTime.Now ? new SolidColorBrush(Colors.Green):  new SolidColorBrush(Colors.Red);
         }
 
         public object ConvertBack(object value, Type targetType, object parameter, CultureInfo culture)

@@ -585,7 +585,7 @@ Partial Public Class APT_LLPrintExec
 
 #End Region
 
-    ' BUG #18 - Drucken Gruppen
+    ' Prints, class by class, the titles each pupil of the chosen classes or groups has borrowed.
     Public Sub btnAlleLManSchuelerVergeben(klagru As List(Of MetaKlasse))
         Try
 

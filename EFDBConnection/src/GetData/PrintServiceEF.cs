@@ -613,8 +613,7 @@ namespace EFDBConnection.GetData
                 {
                     try
                     {
-                        // personArt values that are not
-                        // listed leave the row unchanged.
+                        // personArt values not listed leave the row unchanged.
                         switch (_aktuellePerson.personArt)
                         {
                             case PersonArt.Lehrer:

@@ -25,23 +25,17 @@ Public Class ImpAssWinTests
         Return Nothing
     End Function
 
-    <Fact>
-    Public Sub Lehrer_aus_Excel_landen_in_Tabellen_und_der_Dialog_endet_mit_OK()
-        Dim ordner = TestUmgebung.NeuerOrdner()
-        Dim p = U.NeuePlausi(ordner)
-        ConfigurationDatabase.Schulverwaltung = "SAXSVS"
-        ' Only the Tabellen folder the program ships lies beside it.
+    ''' <summary>Copies the Tabellen folder the program ships into the folder.</summary>
+    Private Shared Sub TabellenKopieren(ordner As String)
         IO.Directory.CreateDirectory(IO.Path.Combine(ordner, "Tabellen"))
         For Each datei In IO.Directory.GetFiles(IO.Path.GetDirectoryName(TestUmgebung.RepoDatei("WpfInventory/Tabellen/Lehrer.xml")))
             IO.File.Copy(datei, IO.Path.Combine(ordner, "Tabellen", IO.Path.GetFileName(datei)))
         Next
+    End Sub
 
-        Dim xlsx = IO.Path.Combine(ordner, "lehrer.xlsx")
+    Private Shared Sub MappeSchreiben(xlsx As String, zeilen As String()())
         Using paket As New ExcelPackage(New IO.FileInfo(xlsx))
             Dim blatt = paket.Workbook.Worksheets.Add("Tabelle1")
-            Dim zeilen = {({"Nr", "Geschlecht", "Name", "Vorname", "Geburtsdatum", "Telefon", "Ort", "Strasse"}),
-                          ({"17", "w", "Lehmann", "Lena", "01.02.1980", "0911 1", "Fürth", "Hauptstr. 1"}),
-                          ({"18", "m", "Berger", "Bernd", "03.04.1975", "0911 2", "Erlangen", "Ringstr. 2"})}
             For r = 0 To zeilen.Length - 1
                 For c = 0 To zeilen(r).Length - 1
                     blatt.Cells(r + 1, c + 1).Value = zeilen(r)(c)
@@ -49,6 +43,20 @@ Public Class ImpAssWinTests
             Next
             paket.Save()
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Lehrer_aus_Excel_landen_in_Tabellen_und_der_Dialog_endet_mit_OK()
+        Dim ordner = TestUmgebung.NeuerOrdner()
+        Dim p = U.NeuePlausi(ordner)
+        ConfigurationDatabase.Schulverwaltung = "SAXSVS"
+        ' Only the Tabellen folder the program ships lies beside it.
+        TabellenKopieren(ordner)
+
+        Dim xlsx = IO.Path.Combine(ordner, "lehrer.xlsx")
+        MappeSchreiben(xlsx, {({"Nr", "Geschlecht", "Name", "Vorname", "Geburtsdatum", "Telefon", "Ort", "Strasse"}),
+                              ({"17", "w", "Lehmann", "Lena", "01.02.1980", "0911 1", "Fürth", "Hauptstr. 1"}),
+                              ({"18", "m", "Berger", "Bernd", "03.04.1975", "0911 2", "Erlangen", "Ringstr. 2"})})
 
         Dim fenster As New ImpAssWin(helper.enumImpAssWin.importASVSax, p)
         fenster.m_USERAppPath = ordner & "/"
@@ -91,25 +99,13 @@ Public Class ImpAssWinTests
         Dim ordner = TestUmgebung.NeuerOrdner()
         Dim p = U.NeuePlausi(ordner)
         ConfigurationDatabase.Schulverwaltung = "SAXSVS"
-        IO.Directory.CreateDirectory(IO.Path.Combine(ordner, "Tabellen"))
-        For Each datei In IO.Directory.GetFiles(IO.Path.GetDirectoryName(TestUmgebung.RepoDatei("WpfInventory/Tabellen/Lehrer.xml")))
-            IO.File.Copy(datei, IO.Path.Combine(ordner, "Tabellen", IO.Path.GetFileName(datei)))
-        Next
+        TabellenKopieren(ordner)
 
         ' The school register's layout: ISBN, -, title, subtitle, subject, publisher, price.
         Dim xlsx = IO.Path.Combine(ordner, "bestand.xlsx")
-        Using paket As New ExcelPackage(New IO.FileInfo(xlsx))
-            Dim blatt = paket.Workbook.Worksheets.Add("Tabelle1")
-            Dim zeilen = {({"ISBN-Nummer", "Nr", "Titel", "Untertitel", "Fach-Nr.", "Verlagsabkürzung", "Bruttopreis"}),
-                          ({"9783120001011", "1", "Mathematik 5" & vbLf, "Arbeitsheft", "12", "KLE", "19,90"}),
-                          ({"9783120001028", "2", Nothing, "Lösungen", "12", "CC", "12,50"})}
-            For r = 0 To zeilen.Length - 1
-                For c = 0 To zeilen(r).Length - 1
-                    blatt.Cells(r + 1, c + 1).Value = zeilen(r)(c)
-                Next
-            Next
-            paket.Save()
-        End Using
+        MappeSchreiben(xlsx, {({"ISBN-Nummer", "Nr", "Titel", "Untertitel", "Fach-Nr.", "Verlagsabkürzung", "Bruttopreis"}),
+                              ({"9783120001011", "1", "Mathematik 5" & vbLf, "Arbeitsheft", "12", "KLE", "19,90"}),
+                              ({"9783120001028", "2", Nothing, "Lösungen", "12", "CC", "12,50"})})
 
         Dim fenster As New ImpAssWin(helper.enumImpAssWin.importASVSax, p)
         fenster.m_USERAppPath = ordner & "/"

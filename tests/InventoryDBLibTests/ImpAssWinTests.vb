@@ -25,6 +25,16 @@ Public Class ImpAssWinTests
         Return Nothing
     End Function
 
+    ''' <summary>Enters the sheet in the open-file dialog whose file box shows the kind (e.g. "Lehrer") and confirms it.</summary>
+    Private Shared Function DateiWaehlen(f As Form, art As String, xlsx As String) As Boolean
+        If f.Text <> "Open" Then Return False
+        f.BeginInvoke(New Action(Sub()
+                                     Suche(Of ComboBox)(f, Function(c) c.Text = art).Text = xlsx
+                                     Suche(Of Button)(f, Function(b) b.Text = "Open").PerformClick()
+                                 End Sub))
+        Return True
+    End Function
+
     ''' <summary>Copies the Tabellen folder the program ships into the folder.</summary>
     Private Shared Sub TabellenKopieren(ordner As String)
         IO.Directory.CreateDirectory(IO.Path.Combine(ordner, "Tabellen"))
@@ -68,14 +78,8 @@ Public Class ImpAssWinTests
                                                              Suche(Of Button)(f, Function(b) b.Name = "ButtonExecImport").PerformClick()
                                                          End Sub))
                                 Return True
-                            ElseIf f.Text = "Open" Then
-                                f.BeginInvoke(New Action(Sub()
-                                                             Suche(Of ComboBox)(f, Function(c) c.Text = "Lehrer").Text = xlsx
-                                                             Suche(Of Button)(f, Function(b) b.Text = "Open").PerformClick()
-                                                         End Sub))
-                                Return True
                             End If
-                            Return False
+                            Return DateiWaehlen(f, "Lehrer", xlsx)
                         End Function
         Try
             Assert.Equal(DialogResult.OK, fenster.ShowDialog())
@@ -120,14 +124,8 @@ Public Class ImpAssWinTests
                                                              f.Close()
                                                          End Sub))
                                 Return True
-                            ElseIf f.Text = "Open" Then
-                                f.BeginInvoke(New Action(Sub()
-                                                             Suche(Of ComboBox)(f, Function(c) c.Text = "Bestand").Text = xlsx
-                                                             Suche(Of Button)(f, Function(b) b.Text = "Open").PerformClick()
-                                                         End Sub))
-                                Return True
                             End If
-                            Return False
+                            Return DateiWaehlen(f, "Bestand", xlsx)
                         End Function
         Try
             fenster.ShowDialog()

@@ -234,8 +234,8 @@ Partial Public Class Plausibilitaet
 
     Public Function getDBBU_MOBILVersion(ByVal version As String) As DataTable
         ' A non-numeric version becomes "Version = null", which always returns an empty table.
-        ' Only rows with Eingecheckt = 0 are returned.
-        Dim sqlStr As String = "Select * from BU_Mobil where Eingecheckt=0 and Version = " & AlsZahlLiteral(version)
+        ' Rows come in ascending Eingecheckt, so the last one holds the highest count.
+        Dim sqlStr As String = "Select * from BU_Mobil where Version = " & AlsZahlLiteral(version) & " order by Eingecheckt"
         Return _ExecQuery.ExecQueryDTAdapter(sqlStr, 0)
     End Function
 

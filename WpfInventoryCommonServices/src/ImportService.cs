@@ -517,8 +517,9 @@ namespace WpfInventory.Common.Services
                             var resultarr = result1.Split('#');
                             string versionnumber = resultarr[1].ToString().Replace("Version:", "");
                             BU_MOBIL bm = new BU_MOBIL();
-                            // With several log rows for the version, the last mapped row wins;
-                            // with none, a fresh BU_MOBIL with Eingecheckt 0 is used.
+                            // With several log rows for the version, the last mapped row (the
+                            // highest count) wins; with none, a fresh BU_MOBIL with Eingecheckt 0
+                            // is used.
                             foreach (DataRow row in b.db.getDBBU_MOBILVersion(versionnumber).Rows)
                             {
                                 bm = MapBu_Mobil(row);

@@ -341,9 +341,10 @@ namespace EFDBConnection.GetData
                             using (var mod = new ModelDBInventory())
                             {
                                 var lstold = new BU_MOBIL();
-                                // If several unchecked rows match, the last one wins. If none
-                                // match, a fresh BU_MOBIL with Eingecheckt 0 is used.
-                                foreach (var item in mod.BU_Mobil.Where(u => u.eingecheckt == 0 && u.version == version).ToList())
+                                // The row with the highest count wins, so a file read before
+                                // is seen as such. If none match, a fresh BU_MOBIL with
+                                // Eingecheckt 0 is used.
+                                foreach (var item in mod.BU_Mobil.Where(u => u.version == version).OrderBy(u => u.eingecheckt).ToList())
                                 {
                                     lstold = MapBu_Mobil(item);
                                 }

@@ -804,7 +804,7 @@ Public Class ImportManagerSicherung
                             personid = row("lehrer_id").ToString
                             bLehrer = False
                         End If
-                        m_Plausi.insertDB_bu_gruppe_person(row("gruppe_id").ToString, row("schueler_id").ToString, bLehrer)
+                        m_Plausi.insertDB_bu_gruppe_person(row("gruppe_id").ToString, personid, bLehrer)
 
                         m_SetProgressBarValue.Invoke()
                     Next

@@ -77,7 +77,8 @@ Public Class SicherungTests
         U.Ausfuehren("update bu_indi set bemerkungen = 'Rücken ''geklebt''' where id = '" & id & "';" &
                      "insert into bu_praktikanten values ('900000001', 'Muster', 'Max', '01.02.2008', 'M', '', '', '', '', '', '', '', '', '', '', '', '', '', '01.08.2024')," &
                      " ('900000002', 'Alt', 'Anna', '03.04.2007', 'W', '', '', '', '', '', '', '', '', '', '', '', '', '', null);" &
-                     "insert into bu_paket values ('0000000001', 'Deutsch 5', 'GY', 'D', '5', 1), ('0000000002', 'Mathe 7', 'GY', 'M', '7', null)")
+                     "insert into bu_paket values ('0000000001', 'Deutsch 5', 'GY', 'D', '5', 1), ('0000000002', 'Mathe 7', 'GY', 'M', '7', null);" &
+                     "insert into bu_gruppe_person values ('0000000001', '0000000009', '4711', null), ('0000000002', '0000000009', null, '0815')")
 
         Assert.True(New ImportManagerSicherung(P, Ordner, Sub()
                                                           End Sub, Sub(d)
@@ -91,6 +92,9 @@ Public Class SicherungTests
         Assert.Equal("Rücken 'geklebt'", U.Tabelle("select bemerkungen from bu_indi where id = '" & id & "'").Rows(0)(0))
         Assert.Equal(2, U.Tabelle("select * from bu_praktikanten").Rows.Count)
         Assert.Equal(2, U.Tabelle("select * from bu_paket").Rows.Count)
+        ' A pupil's group membership comes back with the pupil's id, a teacher's with the teacher's.
+        Assert.Equal({"4711|", "|0815"}, U.Tabelle("select trim(coalesce(schueler_id, '')) || '|' || trim(coalesce(lehrer_id, '')) from bu_gruppe_person").Rows.
+                     Cast(Of DataRow).Select(Function(r) r(0).ToString()).Distinct().OrderBy(Function(s) s, StringComparer.Ordinal))
         Assert.Empty(U.Meldungen())
     End Sub
 End Class

@@ -382,12 +382,15 @@ Partial Public Class Plausibilitaet
                                     For Each rowInsert As System.Data.DataRow In dtSchuelerInKlassen.Rows
                                         Dim newMetaKlasse As Entities.MetaKlasse
                                         newMetaKlasse = New Entities.Klasse
-                                        newMetaKlasse.Bezeichnung = KlammerKla & "{" & newMetaKlasse.Bezeichnung & "}"
+                                        newMetaKlasse.Bezeichnung = KlammerKla & "{" & rowInsert("bezeichnung").ToString & "}"
+                                        newMetaKlasse.Personen.Add(New Entities.Schueler With {.Id = rowInsert("schueler_id").ToString, .Name = rowInsert("name").ToString, .Vorname = rowInsert("vorname").ToString, .KlassenKZ = newMetaKlasse.Bezeichnung})
 
 
-                                        ' Each student row becomes its own entry inserted at pos,
-                                        ' so the new entries land just before the bracketed class
-                                        ' and pos moves past each one. Example: with list A(id 5),
+                                        ' Each student row becomes its own entry, named after the
+                                        ' bracket and the row's class and holding that student,
+                                        ' inserted at pos, so the new entries land just before the
+                                        ' bracketed class and pos moves past each one. Example:
+                                        ' with list A(id 5),
                                         ' B(id 7) and class 7 bracketed as "ma" with two students,
                                         ' i is 1, the inserts go to 1 and 2, and the list becomes
                                         ' A, two new entries, then B renamed to ma{B}.

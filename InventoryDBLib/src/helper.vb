@@ -155,7 +155,7 @@ Public Module helper
         ' Matching ignores case. Any letter not listed falls through to the error text.
         Select Case item.ToUpper()
             Case "U"
-                Return "pauschale Rückgabe"
+                Return "LM umkonfiguriert"
             Case "S"
                 Return "Paket Rückgabe"
             Case "R"
@@ -175,11 +175,11 @@ Public Module helper
             Case "T"
                 Return "LM ist verkauft"
             Case "D"
-                Return "LM gelöscht"
+                Return "pauschale Rückgabe"
             Case "X"
                 Return "LM umkonfiguriert"
             Case "C"
-                Return "Rückgabe mit Tausch"
+                Return "LM gelöscht"
         End Select
         Return "Fehler: nicht implementiert 0008"
     End Function

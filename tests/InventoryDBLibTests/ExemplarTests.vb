@@ -65,6 +65,7 @@ Public Class ExemplarTests
         Dim log = U.Tabelle("select * from bu_log where blo_bu_indi_id = '" & id & "'")
         Assert.Equal(1, log.Rows.Count)
         Assert.False(IsDBNull(log.Rows(0)("blo_time")))
+        Assert.Equal("LM gelöscht", P.getDB_BU_LOG_HistoryExemplar(id).Rows(0)("blo_vorgang"))
         Assert.Empty(U.Meldungen())
     End Sub
 

@@ -45,15 +45,15 @@ namespace WpfInventory.Common.Services
 
         }
         /// <summary>
-        /// Same as the single-argument overload: personId and art do not narrow the deletion, every
-        /// file in Docs is removed.
+        /// Deletes the files in Docs whose name holds personId; dokart and art do not narrow the
+        /// deletion.
         /// </summary>
         public void DeleteAllDokuments(string dokart, string personId, EFEntities.PersonArt art)
         {
 
             string[] files = System.IO.Directory.GetFiles(b.db.m_USERAppPath + "\\Docs");
 
-            foreach (var f in files)
+            foreach (var f in files.Where(d => Path.GetFileName(d).Contains(personId)))
             {
                 System.IO.File.Delete(f);
             }

@@ -33,10 +33,11 @@ namespace WpfInventory.Common.Services
             ex.ausgeliehen = helpers.charToBool(dr["ausgeliehen"].ToString());
             try
             {
-                // A null or unparsable ausleihdatum throws here, and the BeschaffungsDatum
-                // assignments below are then skipped, so that property keeps whatever value ex had
-                // before.
-                ex.AusleihDatum = Convert.ToDateTime(dr["ausleihdatum"]);
+                // A copy that is not lent has no ausleihdatum and keeps its AusleihDatum. An
+                // unparsable one throws here, and the BeschaffungsDatum assignments below are then
+                // skipped, so that property keeps whatever value ex had before.
+                if (!string.IsNullOrEmpty(dr["ausleihdatum"].ToString()))
+                    ex.AusleihDatum = Convert.ToDateTime(dr["ausleihdatum"]);
                 // Some queries return the procurement date as plain beschdat, others as the
                 // join-qualified name bu_indi.beschdat; one of the two must exist.
                 if (dr.Table.Columns.Contains("beschdat"))

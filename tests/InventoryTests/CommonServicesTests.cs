@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.IO;
 using System.Linq;
 using EFEntities;
 using Entities;
@@ -90,11 +91,14 @@ namespace InventoryTests
         public void FreeCopyIsOneNotLentOut()
         {
             _db.Copies("L000000001", ("E000000001", "S1"), ("E000000002", ""));
+            _db.Query("UPDATE bu_indi SET beschdat = '2024-08-01' WHERE id = 'E000000002'");
             var lending = new LendingService(_db.Base, null, new OptionenObj(), null);
 
             Exemplar frei = lending.GetFreeExemplarViaLernmittelID("L000000001");
 
             Assert.Equal("E000000002", frei.IdExemplar.Trim());
+            // A copy that is not lent has no loan date; its procurement date is still read.
+            Assert.Equal(new DateTime(2024, 8, 1), frei.BeschaffungsDatum);
             Assert.Null(lending.GetFreeExemplarViaLernmittelID("L999999999"));
         }
     }
@@ -253,6 +257,35 @@ namespace InventoryTests
             _db.Base.db.updateDB_BU_BESTA("978-3-12-345678-9", "Titel W000000002", "", "Klett", "", "M", "1", "7", "25,00", "20,00", "5,00", "GY", "", "", "", "12'345", "", "", "", "7", "7", "", "", "", "", "", "", "", "Autor", "N", "01.08.2024", "W000000002", "", "", 0);
 
             Assert.Equal("12'345", _db.Query("SELECT verlagsbestnr FROM bu_besta WHERE buchid = @p0", "W000000002").Rows[0][0]);
+        }
+    }
+
+    [Collection("CommonServices")]
+    public class DokumentenServiceTests
+    {
+        readonly CommonServicesDb _db;
+        public DokumentenServiceTests(CommonServicesDb db) { _db = db; }
+
+        [Fact]
+        public void DeletingTheDocumentsOfOnePersonKeepsTheOthers()
+        {
+            string dir = Path.Combine(Path.GetTempPath(), "inv_t_docs_" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(Path.Combine(dir, "Docs"));
+            File.WriteAllText(Path.Combine(dir, "Docs", "Muster-Eva-4711-638000000000000000.pdf"), "Eva");
+            File.WriteAllText(Path.Combine(dir, "Docs", "Alt-Anna-4712-638000000000000000.pdf"), "Anna");
+            string userAppPath = _db.Base.db.m_USERAppPath;
+            _db.Base.db.m_USERAppPath = dir;
+            try
+            {
+                new DokumentenService(_db.Base, null).DeleteAllDokuments("pdf", "4711", PersonArt.Schueler);
+
+                Assert.Equal(new[] { "Alt-Anna-4712-638000000000000000.pdf" }, Directory.GetFiles(Path.Combine(dir, "Docs")).Select(Path.GetFileName));
+            }
+            finally
+            {
+                _db.Base.db.m_USERAppPath = userAppPath;
+                Directory.Delete(dir, true);
+            }
         }
     }
 

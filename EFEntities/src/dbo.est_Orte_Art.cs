@@ -13,13 +13,9 @@ namespace EFEntities {
             orte = new HashSet<est_Ort>();
         }
 
-        /// <summary>
-        /// Key and Column stand above the collection, yet the column name "id" must stay on the int
-        /// key; keep the two attributes on id if they are moved.
-        /// </summary>
+        public virtual ICollection<est_Ort> orte { get; set; }
         [Key]
         [Column("id")]
-        public virtual ICollection<est_Ort> orte { get; set; }
         public int id { get; set; }
 
         public string bezeichnung { get; set; }

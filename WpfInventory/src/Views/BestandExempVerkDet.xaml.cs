@@ -108,11 +108,13 @@ namespace WpfInventory.Views
             }
             catch(Exception ex)
             {
+                WpfInventory.Common.Infrastructure.ObservableObject.log.Error(ex);
                 this.DialogResult = false;
+                return;
             }
 
 
-            // Always ends with true, even after an exception, so the caller reloads in both cases.
+            // Ends with true only when every copy was saved, so the caller reloads.
             this.DialogResult = true;
         }
         private void Button_Click_Beenden(object sender, RoutedEventArgs e)

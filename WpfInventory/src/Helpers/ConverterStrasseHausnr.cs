@@ -1,5 +1,6 @@
 using System;
 using System.Globalization;
+using System.Text.RegularExpressions;
 using System.Windows;
 using System.Windows.Data;
 
@@ -88,6 +89,14 @@ namespace WpfInventory.Helpers
 
                 // trim damit nicht eine leerzeichen geteilt wird
                 string str = ((string)value).Trim();
+                // The number starts after the last dot or space that a digit follows, e.g. "Lange
+                // Straße 5 b" gives "Lange Straße" and "5 b", "Bahnhofstr. 5" gives "Bahnhofstr."
+                // and "5".
+                Match nr = Regex.Match(str, @"[. ](?=\d)", RegexOptions.RightToLeft);
+                if (nr.Success)
+                {
+                    return new object[] { str.Substring(0, nr.Index).TrimEnd(), str.Substring(nr.Index + 1).Trim() };
+                }
                 // backward zerlegen: in SOLL: bspw.: Bahnstrasse 23 b bzw 'Bahnstrasse.23b'
                 // str mit punkt zerlegen oder mit leerzeichen
                 string[] sa = str.Split(new char[] { '.' });
@@ -104,8 +113,8 @@ namespace WpfInventory.Helpers
                     aobResult[0] = sa[0];
                     return aobResult;
                 }
-                // Example: "Bahnstrasse 23 b" gives "Bahnstrasse" and "23 b"; all parts after the
-                // first become the number.
+                // Reached when no digit follows a separator: all parts after the first become the
+                // number, e.g. "Am Markt a" gives "Am" and "Markt a".
                 if (sa.Length > 2)
                 {
                     string val2 = sa[1];

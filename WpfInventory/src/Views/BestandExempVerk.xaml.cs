@@ -185,10 +185,10 @@ namespace WpfInventory.Views
                             AktuelleAuswahl.PersonVorname == virtexemplar.MasterData.PersonVorname)
                             AktuelleAuswahl.Bezahlt = true;
                     }
-                    else
+                    else if (AktuelleAuswahl == virtexemplar.MasterData)
                     {
-                        // Without saved payments the row is reset to unpaid even if it was paid
-                        // before.
+                        // Without saved payments only the row whose details were opened is reset
+                        // to unpaid.
                         AktuelleAuswahl.Bezahlt = false;
                         AktuelleAuswahl.BezahltDatum = null;
 

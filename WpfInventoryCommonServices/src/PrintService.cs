@@ -136,8 +136,7 @@ namespace WpfInventory.Common.Services
         /// </summary>
         private void FindDruckliste(DrucklistenVorschau tmpDL, InvBase tmpObj, MetaKlasse mk)
         {
-            // A null list only shows a warning, but the public callers have already read
-            // tmpDL.printWithDesigner before they get here.
+            // A null list only shows a warning.
             if (tmpDL == null)
             {
                 _imr.SetInfoMessage(new InfoMsg("Bitte eine Druckliste auswählen !", DateTime.Now, enumErrorIcons.Warnung));
@@ -830,12 +829,12 @@ namespace WpfInventory.Common.Services
 
         /// <summary>
         /// The designer flag is set before the dispatch because the report engine reads it when the
-        /// report runs. A null tmpDL throws here before FindDruckliste can show its warning. The
+        /// report runs. A null tmpDL clears the flag, and FindDruckliste shows its warning. The
         /// result is always true.
         /// </summary>
         public bool PrintDruckliste(DrucklistenVorschau tmpDL, InventoryBibliothek.InvBase tmpObj, MetaKlasse mk)
         {
-            b.db.LLPrintManager.PrinterOrDesigner = tmpDL.printWithDesigner;
+            b.db.LLPrintManager.PrinterOrDesigner = tmpDL?.printWithDesigner ?? false;
             FindDruckliste(tmpDL, tmpObj, mk);
             return true;
         }

@@ -131,10 +131,14 @@ namespace ASVApiClient
                 var schuleContainer = await client.GetStringAsync(myUri);
                 List<Schule> myschulen = (List<Schule>)JsonConvert.DeserializeObject(schuleContainer, typeof(List<Schule>));
 
+                // The address is handed on only when it is complete, so the waiting step reads
+                // the last school's and no address in between.
+                Uri step2 = null;
                 foreach (var item in myschulen)
                 {
-                    _myUriStep2 = new Uri($"https://localhost:7178/api/ASVSchuljahr/{item.Id}");
+                    step2 = new Uri($"https://localhost:7178/api/ASVSchuljahr/{item.Id}");
                 }
+                _myUriStep2 = step2;
                 
             } catch (Exception ex) { SetError(ex); }
 
@@ -150,10 +154,12 @@ namespace ASVApiClient
             var schuljahre = await client.GetStringAsync(_myUriStep2);
             List<Schuljahr> schuljahreList = (List<Schuljahr>)JsonConvert.DeserializeObject(schuljahre, typeof(List<Schuljahr>));
 
+            Uri step3 = null;
             foreach (var item in schuljahreList)
             {
-                _myUriStep3 = new Uri($"https://localhost:7178/api/ASVKlassen/{item.SchuljahrId}");
+                step3 = new Uri($"https://localhost:7178/api/ASVKlassen/{item.SchuljahrId}");
             }
+            _myUriStep3 = step3;
             return schuljahreList;
         }
 

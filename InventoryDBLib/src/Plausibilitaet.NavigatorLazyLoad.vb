@@ -390,10 +390,10 @@ Partial Public Class Plausibilitaet
                                         ' bracket and the row's class and holding that student,
                                         ' inserted at pos, so the new entries land just before the
                                         ' bracketed class and pos moves past each one. Example:
-                                        ' with list A(id 5),
-                                        ' B(id 7) and class 7 bracketed as "ma" with two students,
-                                        ' i is 1, the inserts go to 1 and 2, and the list becomes
-                                        ' A, two new entries, then B renamed to ma{B}.
+                                        ' with list A(id 5), B(id 7) and class 7 bracketed as "ma"
+                                        ' with two students, i is 1, the inserts go to 1 and 2,
+                                        ' and the list becomes A, two new entries, then B renamed
+                                        ' to ma{B}.
                                         klassenliste.Insert(pos, newMetaKlasse)
                                         pos += 1
 

@@ -495,7 +495,7 @@ Public Class ImportManagerSicherung
             End If
             RaiseEvent evemsgToolstripProgressBar()
             ' This condition must match the one in DoRuecksicherung1Read. For other hosts these
-            ' DataSets are never loaded.
+            ' DataSets are not read (only the SPlan mapping reads the teachers).
             If m_Plausi.m_HostAnwendung = helper.HostProgramm.Standalone Or m_Plausi.m_HostAnwendung = helper.HostProgramm.SPlan Then
                 ImportInsertToLehrerSTANDALONE(m_dsLehrer)
                 RaiseEvent evemsgToolstripProgressBar()
@@ -573,6 +573,12 @@ Public Class ImportManagerSicherung
 
         Dim found As Boolean = False
 
+        ' The backup's teachers are read only for Standalone and SPlan hosts, so this mapping
+        ' reads them here when they are not loaded.
+        If m_dsLehrer Is Nothing Then
+            m_dsLehrer = New DataSet
+            m_dsLehrer.ReadXml(path & "\_EHRER.xml")
+        End If
 
         For Each row As DataRow In ds.Tables(0).Rows
             Try

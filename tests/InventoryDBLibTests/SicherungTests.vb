@@ -56,6 +56,27 @@ Public Class SicherungTests
     End Sub
 
     <Fact>
+    Public Sub Ruecksicherung_aus_SPlan_ordnet_die_Lehrerausleihe_dem_Lehrer_zu()
+        ' The SPlan backup's teacher 7 is teacher 8 of the SVP host, found by name.
+        U.Ausfuehren("alter table lehrer add column if not exists vorname varchar(40); delete from lehrer; insert into lehrer values (7, 'Lehrer', 'Lea')")
+        Dim buchId = P.insertDB_BU_BESTA("978-3-12-345678-9", "Mathematik 7", "", "Klett", "", "M", "1", "7", "25,00", "20,00", "5,00", "GY", "1", "", "", "", "", "", "", "7", "7", "", "", "", "", "", "", "", "Autor", "N", "01.08.2024", "", "", "")
+        Dim id = P.CreateNewBU_IndiDummy(buchId)
+        U.Ausfuehren("update bu_indi set ausgeliehen = 'J', leihlehrerid = '7' where id = '" & id & "'")
+        Assert.True(New ImportManagerSicherung(P, Ordner, Sub()
+                                                          End Sub, Sub(d)
+                                                                   End Sub).StartImportSicherung())
+        U.Ausfuehren("delete from bu_indi; delete from bu_besta; update lehrer set id = 8")
+        U.Meldungen()
+
+        Assert.True(New ImportManagerSicherung(P, Ordner & "\\InvDS" & Date.Now.ToShortDateString, Sub()
+                                                                                                  End Sub, Sub(d)
+                                                                                                           End Sub).StartImportRuecksicherung(True))
+
+        Assert.Equal({"8"}, U.Tabelle("select leihlehrerid from bu_indi").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString().Trim()))
+        Assert.Empty(U.Meldungen())
+    End Sub
+
+    <Fact>
     Public Sub Protokollzeile_aus_Access_wird_mit_ihrer_Uhrzeit_zurueckgesichert()
         ' A time read from an Access database carries the day 30.12.1899 before it.
         Dim log As New DataTable

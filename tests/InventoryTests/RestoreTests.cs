@@ -1,4 +1,5 @@
 using System;
+using System.Data;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -82,6 +83,33 @@ namespace InventoryTests
                 ctx.SaveChanges();
             }
             Assert.False(Import().BestandsdatenRuecksicherungFromDB(1, () => { }, _ => { }));
+        }
+
+        [Fact]
+        public void ATitleOfTheOlderFormatKeepsItsPrices()
+        {
+            var besta = new DataSet();
+            DataTable titles = besta.Tables.Add();
+            foreach (var column in ("buchid isbnnr buchtitel1 buchtitel2 autoren verlagsbestnr herausgeber auflage anzahl mindestbestand bestellbestand fuer_lehrer " +
+                                    "fuer_schueler buchjn keinepaurueck bemerkungen fach jahrgang jahrgang_ab jahrgang_bis listenpreis schuelerekpreis schulekpreis preis_ms schulartkz").Split(' '))
+                titles.Columns.Add(column);
+            DataRow title = titles.Rows.Add();
+            title["buchid"] = "LM1";
+            title["jahrgang_bis"] = "7";
+            title["schuelerekpreis"] = "5,00";
+            title["schulekpreis"] = "20,00";
+            title["preis_ms"] = "12,50";
+            var mapping = new ImportServiceMapping(_dir, () => { }, _ => { });
+            typeof(ImportServiceMapping).GetField("m_dsBU_BESTA", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(mapping, besta);
+            typeof(ImportServiceMapping).GetField("m_dsBU_INDI", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(mapping, new DataSet());
+
+            mapping.ImportInsertToBu_Besta();
+
+            using (var ctx = new ModelDBInventory())
+            {
+                est_lernmittel lm = ctx.BU_Besta.Single();
+                Assert.Equal(new[] { "5,00", "20,00", "12,50" }, new[] { lm.preis_leiher, lm.preis_schule, lm.preis_ms });
+            }
         }
     }
 }

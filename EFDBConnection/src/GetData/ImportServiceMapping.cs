@@ -1281,7 +1281,7 @@ namespace EFDBConnection.GetData
                             bu_besta.listenpreis = drBesta["listenpreis"].ToString()?.Trim();
                             bu_besta.preis_leiher = drBesta["schuelerekpreis"].ToString()?.Trim();
                             bu_besta.preis_schule = drBesta["schulekpreis"].ToString()?.Trim();
-                            bu_besta.preis_ms = drBesta["jahrgang_bis"].ToString()?.Trim();
+                            if (drBesta.Table.Columns.Contains("preis_ms")) bu_besta.preis_ms = drBesta["preis_ms"].ToString()?.Trim();
 
                             string schuakz = drBesta["schulartkz"].ToString()?.Trim();
                             if (!string.IsNullOrEmpty(schuakz))

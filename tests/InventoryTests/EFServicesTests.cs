@@ -53,14 +53,16 @@ namespace InventoryTests
     }
 
     /// <summary>
-    /// Registered in App.config for ModelDBInventory and ModelDBInvLogIn: runs the program's own
+    /// Registered in App.config for ModelDBInventory, ModelDBInvLogIn and ModelDBStandalone: runs the program's own
     /// migrations configuration (automatic migrations, its context key), with only the look-up
     /// for explicit migrations pointed at EntityFramework itself, because Mono cannot list the
     /// types of EFDBConnection. The program has no explicit migrations EF would find there anyway.
     /// </summary>
-    public sealed class ProgramMigrations : IDatabaseInitializer<ModelDBInventory>, IDatabaseInitializer<ModelDBInvLogIn>
+    public sealed class ProgramMigrations : IDatabaseInitializer<ModelDBInventory>, IDatabaseInitializer<ModelDBInvLogIn>, IDatabaseInitializer<ModelDBStandalone>
     {
         public void InitializeDatabase(ModelDBInventory context) => Migrate(context, "ConfigurationDbInventory");
+
+        public void InitializeDatabase(ModelDBStandalone context) => Migrate(context, "Configuration");
 
         public void InitializeDatabase(ModelDBInvLogIn context) => Migrate(context, "ConfigurationDbInventoryStartUp");
 
@@ -91,6 +93,44 @@ namespace InventoryTests
 
     [CollectionDefinition("EF")]
     public class EFCollection { }
+
+    /// <summary>The teacher sync of the SAX host on a standalone database of its own.</summary>
+    [Collection("EF")]
+    public class EFStandaloneTests
+    {
+        [Fact]
+        public void TeacherSyncWithoutAnIdColumnFindsTheTeacherByTheFirstColumn()
+        {
+            ModelDBStandalone.myConnection = EFInventoryDb.ConnectionFor("inv_t_sax");
+            using (var ctx = new ModelDBStandalone())
+            {
+                ctx.Database.Delete();
+                ctx.DbLehrer.Add(new SALehrer { id = "L7", name = "Alt", vorname = "Lea", gebdat = new DateTime(1980, 1, 1) });
+                ctx.SaveChanges();
+            }
+            try
+            {
+                var teachers = new System.Data.DataTable();
+                foreach (var column in new[] { "Lehrerid", "Name", "Vorname", "Geschlecht" })
+                    teachers.Columns.Add(column);
+                teachers.Rows.Add("L7", "Neu", "Lea", "w");
+                var container = new UnityContainer();
+                container.RegisterInstance(new CallRecorder<ILernmittelService>(_ => new List<Entities.Exemplar>()).Object);
+                var sax = new PersonServiceSax();
+                sax.SetContainer(container);
+
+                sax.LehrerImportToDBBasisSync(teachers);
+
+                using (var ctx = new ModelDBStandalone())
+                    Assert.Equal(new[] { "L7 Neu" }, ctx.DbLehrer.Select(l => l.id + " " + l.name).ToArray());
+            }
+            finally
+            {
+                using (var ctx = new ModelDBStandalone())
+                    ctx.Database.Delete();
+            }
+        }
+    }
 
     [Collection("EF")]
     public class EFStartTests : IDisposable

@@ -1882,7 +1882,7 @@ namespace EFDBConnection.GetData
                     string lehid = "";
                     foreach (DataRow item in dataTable.Rows)
                     {
-                        // Without an ID column the id is taken from column 2. Name, first name and
+                        // Without an ID column the id is taken from column 0. Name, first name and
                         // gender are always read from positions 1, 2 and 3.
                         if (dataTable.Columns.Contains("ID"))
                         {
@@ -1890,7 +1890,7 @@ namespace EFDBConnection.GetData
                         }
                         else
                         {
-                            lehid = item[2].ToString();
+                            lehid = item[0].ToString();
                         }
                         if (lehid == itemmp.id)
                         {
@@ -1955,7 +1955,7 @@ namespace EFDBConnection.GetData
                     }
                     else
                     {
-                        lehid = item[2].ToString();
+                        lehid = item[0].ToString();
                     }
 
                     var tmp = Context.DbLehrer.Where(u => u.id == lehid).FirstOrDefault();

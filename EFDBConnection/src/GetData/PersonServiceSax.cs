@@ -1716,7 +1716,9 @@ namespace EFDBConnection.GetData
             }
             catch (Exception exx)
             {
+                // Classes and memberships may already be deleted, so the caller is told.
                 log.Error(exx);
+                throw;
             }
         }
 

@@ -75,7 +75,7 @@ namespace InventoryTests
         }
     }
 
-    /// <summary>Records the calls made on an interface the code under test is handed; each answers what answer gives, else true.</summary>
+    /// <summary>Records the calls made on an interface the code under test is handed; each answers what answer gives, else true (nothing for a void method).</summary>
     public sealed class CallRecorder<T> : RealProxy
     {
         public readonly List<string> Calls = new List<string>();
@@ -87,7 +87,8 @@ namespace InventoryTests
         {
             var call = (IMethodCallMessage)msg;
             Calls.Add(call.MethodName);
-            return new ReturnMessage(_answer?.Invoke(call) ?? true, null, 0, call.LogicalCallContext, call);
+            object result = ((System.Reflection.MethodInfo)call.MethodBase).ReturnType == typeof(void) ? null : _answer?.Invoke(call) ?? true;
+            return new ReturnMessage(result, null, 0, call.LogicalCallContext, call);
         }
     }
 

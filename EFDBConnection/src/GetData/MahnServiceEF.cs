@@ -39,7 +39,7 @@ namespace EFDBConnection.GetData
                 {
                     // Each case gets its own short context, so a failed save for one item only
                     // affects the items not yet processed. The loop stops at the first exception,
-                    // and the catch below only logs it.
+                    // which the catch below logs and shows.
                     using (var context = new ModelDBInventory())
                     {
                         if (!string.IsNullOrEmpty(item.Id))
@@ -145,8 +145,12 @@ namespace EFDBConnection.GetData
             catch (Exception ex)
             {
                 log.Error(ex);
+                ShowError(ex);
             }
         }
+
+        /// <summary>Shows a failure in the message list, as SendMail shows a failed mail.</summary>
+        private void ShowError(Exception ex) => _serviceInfoMsgRepo.SetInfoMessage(new InfoMsg(ex.Message, enumErrorIcons.Error));
 
         public void CloseVorgangSimple(string exemplarid)
         {

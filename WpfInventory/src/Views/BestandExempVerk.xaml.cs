@@ -194,10 +194,10 @@ namespace WpfInventory.Views
 
                     }
                 }
-                else
+                else if (sendetLernmittel != null)
                 {
                     // Without a detail window the click toggles paid from the grid's selected row;
-                    // a null selection throws here.
+                    // a click with no selected row changes nothing.
                     AktuelleAuswahl.Bezahlt = !sendetLernmittel.Bezahlt;
                 }
                 //

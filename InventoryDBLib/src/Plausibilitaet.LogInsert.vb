@@ -29,6 +29,8 @@ Partial Public Class Plausibilitaet
         BLO_BU_INDI_ID = Replace(BLO_BU_INDI_ID, "'", "''")
         tmp = "Select zustand,buchid,LeihSchuelerID,LeihLehrerID from Bu_INDI where id = '" & BLO_BU_INDI_ID & "'"
         Dim dtalt As DataTable = _ExecQuery.ExecQueryDTAdapter(tmp, 0)
+        ' A copy that is not stored has nothing to log.
+        If dtalt.Rows.Count = 0 Then Return ""
         Dim ZustandAlt As Char
         ZustandAlt = Trim(dtalt.Rows(0).Item("Zustand").ToString)
 
@@ -87,6 +89,8 @@ Partial Public Class Plausibilitaet
         personenid = Replace(personenid, "'", "''")
         tmp = "Select zustand,buchid,LeihSchuelerID,LeihLehrerID from Bu_INDI where id = '" & BLO_BU_INDI_ID & "'"
         Dim dtalt As DataTable = _ExecQuery.ExecQueryDTAdapter(tmp, 0)
+        ' A copy that is not stored has nothing to log.
+        If dtalt.Rows.Count = 0 Then Return ""
         Dim ZustandAlt As Char
         ZustandAlt = Trim(dtalt.Rows(0).Item("Zustand").ToString)
         If BLO_ZUSTAND_NEU = "A" Then

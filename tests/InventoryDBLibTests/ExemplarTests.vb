@@ -62,6 +62,8 @@ Public Class ExemplarTests
         Dim id = NeuesExemplar()
         P.deleteDB_BU_INDI_Dummy(id)
         Assert.Equal(0, U.Tabelle("select * from bu_indi where id = '" & id & "'").Rows.Count)
+        ' Deleting it again finds no copy, so nothing more is logged.
+        P.deleteDB_BU_INDI_Dummy(id)
         Dim log = U.Tabelle("select * from bu_log where blo_bu_indi_id = '" & id & "'")
         Assert.Equal(1, log.Rows.Count)
         Assert.False(IsDBNull(log.Rows(0)("blo_time")))

@@ -179,22 +179,21 @@ Public Class objLehrer
         End If
     End Function
     ''' <summary>
-    ''' Fields are set in order, and an error leaves the rest unset without notice. An empty or
-    ''' DBNull birth date makes CDate throw, so Kürzel, first name and address stay empty. A missing
-    ''' column has the same effect from that column on.
+    ''' Fields are set in order, and an error leaves the rest unset without notice. A birth date
+    ''' or Kürzel that the row lacks or leaves empty stays unset, as the ASV query has neither.
     ''' </summary>
     Public Sub InitFromDatarow(ByVal row As DataRow)
         Try
             Me.ID = row("id").ToString()
             Me.Name = row("name").ToString()
-            Me.GebDat = CDate(row("geburtstag").ToString())
+            If row.Table.Columns.Contains("geburtstag") AndAlso IsDate(row("geburtstag").ToString()) Then Me.GebDat = CDate(row("geburtstag").ToString())
             If "w" = row("geschlecht").ToString.ToLower Then
                 Me.Geschlecht = True
             Else
                 Me.Geschlecht = False
             End If
 
-            Me.Kürzel = row("namenskuerzel").ToString()
+            If row.Table.Columns.Contains("namenskuerzel") Then Me.Kürzel = row("namenskuerzel").ToString()
             Me.VorName = row("vorname").ToString()
             Me.PrivatStrasse = row("strasse").ToString()
             Me.PrivatPLZ = row("plz").ToString()

@@ -297,11 +297,10 @@ namespace WpfInventory.Common.Services
                         else if (tmpObj.GetType() == typeof(Gruppe))
                         {
                             List<Lehrer> tmpList = new List<Lehrer>();
-                            // Every member of the group is cast to Lehrer. A member of any other
-                            // person type throws InvalidCastException here.
-                            foreach (Person p in ((Gruppe)tmpObj).Personen)
+                            // Only the teachers among the group's members are listed.
+                            foreach (Lehrer p in ((Gruppe)tmpObj).Personen.OfType<Lehrer>())
                             {
-                                tmpList.Add((Lehrer)p);
+                                tmpList.Add(p);
                             }
                             b.db.LLPrintManager.btnDLLehrer_Click(tmpList, AktuellesSchuljahr);
                         }

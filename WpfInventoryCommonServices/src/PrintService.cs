@@ -512,15 +512,15 @@ namespace WpfInventory.Common.Services
                     break;
 
                 case 46: //"LernmittelPerson_History":
-                    // tmpObj is cast to Person with no type check. A null selection goes through
-                    // as a null student, and any non-Person object throws.
-                    b.db.LLPrintManager.btnDLLogBuch_Click(ConvertSchuelerToSchueler((Person)tmpObj), "LogBuchungenPerson.lst");
+                    // A selection that is no person, or none, reaches the print as a null
+                    // student, which asks for a person.
+                    b.db.LLPrintManager.btnDLLogBuch_Click(ConvertSchuelerToSchueler(tmpObj as Person), "LogBuchungenPerson.lst");
                     break;
 
                 case 47: //"LernmittelPerson_History_Einzeln":
                     // Same log-book report as case 46, but with the single-entry template
                     // "LogBuch.lst".
-                    b.db.LLPrintManager.btnDLLogBuch_Click(ConvertSchuelerToSchueler((Person)tmpObj), "LogBuch.lst");
+                    b.db.LLPrintManager.btnDLLogBuch_Click(ConvertSchuelerToSchueler(tmpObj as Person), "LogBuch.lst");
                     break;
 
                 case 48:

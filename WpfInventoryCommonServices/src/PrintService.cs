@@ -737,8 +737,7 @@ namespace WpfInventory.Common.Services
 
         /// <summary>
         /// Schools are loaded only for the ASV_IQES_Mvp3 host, and any other host gets an empty
-        /// list. Any error, such as a DBNull logo that fails the byte[] cast, aborts the loop and
-        /// returns the schools read so far.
+        /// list. Any error aborts the loop and returns the schools read so far.
         /// </summary>
         public List<Schule> InitSchulen()
         {
@@ -754,7 +753,7 @@ namespace WpfInventory.Common.Services
                         tmpS.Bezeichnung = adr["schulart_kurzform"].ToString();
                         tmpS.Id = adr["id"].ToString();
                         tmpS.Dienststellenname = adr["dienststellenname"].ToString();
-                        tmpS.Logo = ByteToBitmapSource((byte[])adr["schullogo"]);
+                        tmpS.Logo = ByteToBitmapSource(adr["schullogo"] as byte[]);
                         tmpList.Add(tmpS);
                     }
                 }

@@ -53,10 +53,11 @@ namespace InventoryTests
     }
 
     /// <summary>
-    /// Registered in App.config for ModelDBInventory, ModelDBInvLogIn and ModelDBStandalone: runs the program's own
-    /// migrations configuration (automatic migrations, its context key), with only the look-up
-    /// for explicit migrations pointed at EntityFramework itself, because Mono cannot list the
-    /// types of EFDBConnection. The program has no explicit migrations EF would find there anyway.
+    /// Registered in App.config for ModelDBInventory, ModelDBInvLogIn and ModelDBStandalone: runs
+    /// the program's own migrations configuration (automatic migrations, its context key), with
+    /// only the look-up for explicit migrations pointed at EntityFramework itself, because Mono
+    /// cannot list the types of EFDBConnection. The program has no explicit migrations EF would
+    /// find there anyway.
     /// </summary>
     public sealed class ProgramMigrations : IDatabaseInitializer<ModelDBInventory>, IDatabaseInitializer<ModelDBInvLogIn>, IDatabaseInitializer<ModelDBStandalone>
     {
